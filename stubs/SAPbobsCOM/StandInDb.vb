@@ -1,0 +1,130 @@
+' Stand-in for the ERP host's SQL server access: the one database module shared by the DI, UI and ADODB stand-ins.
+Imports System.Text.RegularExpressions
+Imports MySqlConnector
+
+Public Module StandInDb
+    Private _cs As String
+
+    ' SDONE_DB setting (MySqlConnector string); tests may set their own database.
+    Public Property ConnectionString As String
+        Get
+            If String.IsNullOrEmpty(_cs) Then
+                _cs = Environment.GetEnvironmentVariable("SDONE_DB")
+                If String.IsNullOrEmpty(_cs) Then _cs = "Server=127.0.0.1;Port=3307;Database=SBODEMO;User ID=root"
+            End If
+            Return _cs
+        End Get
+        Set(value As String)
+            _cs = value
+        End Set
+    End Property
+
+    ' Opens a new connection in MSSQL mode ([name] and "name" quote identifiers).
+    Public Function Open() As MySqlConnection
+        Dim b As New MySqlConnectionStringBuilder(ConnectionString)
+        b.AllowUserVariables = True
+        b.AllowZeroDateTime = False
+        b.ConvertZeroDateTime = True
+        Dim cn As New MySqlConnection(b.ConnectionString)
+        cn.Open()
+        Using cmd As New MySqlCommand("SET sql_mode='MSSQL'", cn)
+            cmd.ExecuteNonQuery()
+        End Using
+        Return cn
+    End Function
+
+    Private Const O As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
+
+    ' Rewrites only the T-SQL forms MariaDB rejects and the code sends; string literals stay untouched.
+    Public Function Rewrite(sql As String) As String
+        If String.IsNullOrEmpty(sql) Then Return sql
+        Dim lits As New List(Of String)
+        Dim s = Regex.Replace(sql, "N?'(?:[^']|'')*'", Function(m)
+                                                         lits.Add(m.Value)
+                                                         Return ChrW(1) & (lits.Count - 1) & ChrW(2)
+                                                     End Function)
+        ' Declare @v as type / Set @v = x  ->  user variable
+        s = Regex.Replace(s, "^\s*DECLARE\s+@\w+\s+(AS\s+)?\w+(\s*\([^)]*\))?[ \t]*", "", O Or RegexOptions.Multiline)
+        s = Regex.Replace(s, "^(\s*SET\s+@\w+\s*=[^\r\n;]*)(\r?\n)", "$1;$2", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
+        ' EXEC p a, b  ->  CALL p(a, b)
+        s = Regex.Replace(s, "^\s*EXEC(?:UTE)?\s+(""[^""]+""|\[[^\]]+\]|[\w.]+)\s*(.*?)\s*;?\s*$", "CALL $1($2)", O)
+        s = Regex.Replace(s, "\bisnull\s*\(", "IFNULL(", O)
+        s = Regex.Replace(s, "\blen\s*\(", "CHAR_LENGTH(", O)
+        s = Regex.Replace(s, "\bstuff\s*\(", "INSERT(", O)
+        s = Regex.Replace(s, "\bcharindex\s*\(", "LOCATE(", O)
+        s = Regex.Replace(s, "\bgetdate\s*\(\s*\)", "NOW()", O)
+        s = Regex.Replace(s, "\b(DATEADD|DATEDIFF)\s*\(\s*(\w+)\s*,", Function(m) If(m.Groups(1).Value.ToUpper() = "DATEADD", "TIMESTAMPADD(", "TIMESTAMPDIFF(") & DatePart(m.Groups(2).Value) & ",", O)
+        s = Regex.Replace(s, "\bCONVERT\s*\(\s*N?VARCHAR\s*(\(\s*\d+\s*\))?\s*,([^,()]+(\([^()]*\))?),\s*112\s*\)", "DATE_FORMAT($2, '%Y%m%d')", O)
+        s = Regex.Replace(s, "\bAS\s+N?VARCHAR\s*\(\s*(\d+)\s*\)", "AS CHAR($1)", O)
+        s = Regex.Replace(s, "\bAS\s+(N?VARCHAR(\s*\(\s*max\s*\))?|NTEXT|TEXT|NCLOB)\b", "AS CHAR", O)
+        s = Regex.Replace(s, "\bAS\s+NUMERIC\s*\(", "AS DECIMAL(", O)
+        s = Regex.Replace(s, "\bCOLLATE\s+\w+_CS_AS\b", "COLLATE utf8mb4_bin", O)
+        s = Regex.Replace(s, "\bCOLLATE\s+\w+_CI_A[SI]\b", "COLLATE utf8mb4_general_ci", O)
+        ' isnumeric(x)  ->  x matches a number
+        Dim m2 = Regex.Match(s, "\bisnumeric\s*\(", O)
+        While m2.Success
+            Dim e = CloseOf(s, m2.Index + m2.Length)
+            s = s.Substring(0, m2.Index) & "((" & s.Substring(m2.Index + m2.Length, e - m2.Index - m2.Length) & ") REGEXP '^[[:space:]]*[-+]?([0-9]+[.]?[0-9]*|[.][0-9]+)[[:space:]]*$')" & s.Substring(e + 1)
+            m2 = Regex.Match(s, "\bisnumeric\s*\(", O)
+        End While
+        ' SELECT TOP n ...  ->  SELECT ... LIMIT n (at the end of its statement or sub-query)
+        m2 = Regex.Match(s, "\bSELECT\s+(DISTINCT\s+)?TOP\s*\(?\s*(\d+)\s*\)?\s", O)
+        While m2.Success
+            Dim e = CloseOf(s, m2.Index + m2.Length)
+            s = s.Substring(0, m2.Index) & "SELECT " & m2.Groups(1).Value & s.Substring(m2.Index + m2.Length, e - m2.Index - m2.Length).TrimEnd(" "c, ";"c) & " LIMIT " & m2.Groups(2).Value & s.Substring(e)
+            m2 = Regex.Match(s, "\bSELECT\s+(DISTINCT\s+)?TOP\s*\(?\s*(\d+)\s*\)?\s", O)
+        End While
+        ' string + string  ->  string || string (a literal or a CAST to text on one side)
+        s = Regex.Replace(s, "(\u0002|\bAS\s+CHAR(\(\d+\))?\s*\))\s*\+", "$1 ||", O)
+        s = Regex.Replace(s, "\+\s*(N?\u0001)", "|| $1", O)
+        ' UPDATE a SET ... FROM t a JOIN ... WHERE ...  ->  UPDATE t a JOIN ... SET ... WHERE ...
+        Dim u = Regex.Match(s, "^\s*UPDATE\s+\S+\s+SET\s", O)
+        If u.Success Then
+            Dim f = TopLevel(s, "FROM", u.Length)
+            If f > 0 Then
+                Dim w = TopLevel(s, "WHERE", f)
+                If w < 0 Then w = s.Length
+                s = "UPDATE " & s.Substring(f + 4, w - f - 4).Trim() & " SET " & s.Substring(u.Length, f - u.Length).Trim() & " " & s.Substring(w)
+            End If
+        End If
+        Return Regex.Replace(s, "\u0001(\d+)\u0002", Function(m) lits(CInt(m.Groups(1).Value)))
+    End Function
+
+    Private Function DatePart(p As String) As String
+        Select Case p.ToLower()
+            Case "d", "dd", "day" : Return "DAY"
+            Case "m", "mm", "month" : Return "MONTH"
+            Case "yy", "yyyy", "year" : Return "YEAR"
+            Case "hh", "hour" : Return "HOUR"
+            Case "mi", "n", "minute" : Return "MINUTE"
+            Case "s", "ss", "second" : Return "SECOND"
+            Case "wk", "ww", "week" : Return "WEEK"
+        End Select
+        Return p
+    End Function
+
+    ' Index of the parenthesis closing the group open at start (or the end of the text).
+    Private Function CloseOf(s As String, start As Integer) As Integer
+        Dim depth = 0
+        For i = start To s.Length - 1
+            If s(i) = "("c Then depth += 1
+            If s(i) = ")"c Then
+                If depth = 0 Then Return i
+                depth -= 1
+            End If
+        Next
+        Return s.Length
+    End Function
+
+    ' Position of a keyword outside parentheses, from start on; -1 if none.
+    Private Function TopLevel(s As String, word As String, start As Integer) As Integer
+        Dim depth = 0
+        For i = start To s.Length - word.Length
+            If s(i) = "("c Then depth += 1
+            If s(i) = ")"c Then depth -= 1
+            If depth = 0 AndAlso String.Compare(s, i, word, 0, word.Length, True) = 0 AndAlso (i = 0 OrElse Not Char.IsLetterOrDigit(s(i - 1))) AndAlso
+               (i + word.Length = s.Length OrElse Not Char.IsLetterOrDigit(s(i + word.Length))) Then Return i
+        Next
+        Return -1
+    End Function
+End Module
