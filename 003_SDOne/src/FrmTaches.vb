@@ -508,7 +508,7 @@ Public Class FrmTaches
         Dim lRs As SAPbobsCOM.Recordset
         Try
             Dim oCombo As ComboBox
-            Dim oValid As ValidValue
+            Dim oValid As SAPbouiCOM.ValidValue
             Dim lCtrlStr As String
             'Chargement / rechargement des combos en ayant conservé leur valeur sélectionnée
             oCombo = SBOforms.Item(pFormUID).Items.Item("cTacheSup").Specific

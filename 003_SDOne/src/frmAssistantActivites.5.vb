@@ -2,9 +2,9 @@ Option Explicit On
 
 Imports SAPbobsCOM
 Imports SAPbouiCOM
-Imports MG2S_Waiter
-Imports MG2S_ClassLib
-Imports MG2S_SBOClass
+Imports IXVINOR_Waiter
+Imports IXVINOR_ClassLib
+Imports IXVINOR_SBOClass
 Imports SD_One_Tools
 
 Partial Public Class frmAssistantActivites
@@ -52,12 +52,12 @@ Partial Public Class frmAssistantActivites
             ' The casts to VARCHAR make these columns text, so their values match the string keys
             ' later added to their combo boxes. Here Total is the sum of the three hour columns.
             strSQL = "SELECT T1.""Code"" AS ""Dossier"", T1.""U_Libelle"" AS ""Libelle"", " + _
-                        "T0.""U_MG2S_LinkedTache"" AS ""Tâche liée"", " + _
-                        "T0.""U_MG2S_LinkedObj"" AS ""Type de document"", " + _
-                        "T0.""U_MG2S_LinkedOrder"" AS ""Document lié"", " + _
-                        "T0.""U_MG2S_LinkOrdrL"" AS ""Ligne de document"", " + _
+                        "T0.""U_IXVINOR_LinkedTache"" AS ""Tâche liée"", " + _
+                        "T0.""U_IXVINOR_LinkedObj"" AS ""Type de document"", " + _
+                        "T0.""U_IXVINOR_LinkedOrder"" AS ""Document lié"", " + _
+                        "T0.""U_IXVINOR_LinkOrdrL"" AS ""Ligne de document"", " + _
                         "CAST(T0.""AttendUser"" AS VARCHAR(4)) AS ""Traité par"", " + _
-                        "T0.""U_MG2S_Taux"" AS ""Taux horaire"", " + _
+                        "T0.""U_IXVINOR_Taux"" AS ""Taux horaire"", " + _
                         "CAST(T3.""U_ShortDesc"" AS VARCHAR(60)) AS ""Remarques"", " + _
                         "T0.""CardCode"" AS ""Partenaire"", " + _
                         "T2.""CardName"" AS ""Nom"", " + _
@@ -68,16 +68,16 @@ Partial Public Class frmAssistantActivites
                         "T0.""BeginTime"" AS ""Heure de début"", " + _
                         "T0.""endDate"" AS ""Date de fin"", " + _
                         "T0.""ENDTime"" AS ""Heure de fin"", " + _
-                        "T0.""U_MG2S_Effectif"" AS ""Heures effectives"", " + _
-                        "T0.""U_MG2S_Trajet"" AS ""Heures de déplacement"", " + _
-                        "T0.""U_MG2S_Pause"" AS ""Heures de pause"", " + _
-                        "T0.""U_MG2S_Effectif"" + " + _
-                        "T0.""U_MG2S_Trajet"" + " + _
-                        "T0.""U_MG2S_Pause"" AS ""Total"", " + _
+                        "T0.""U_IXVINOR_Effectif"" AS ""Heures effectives"", " + _
+                        "T0.""U_IXVINOR_Trajet"" AS ""Heures de déplacement"", " + _
+                        "T0.""U_IXVINOR_Pause"" AS ""Heures de pause"", " + _
+                        "T0.""U_IXVINOR_Effectif"" + " + _
+                        "T0.""U_IXVINOR_Trajet"" + " + _
+                        "T0.""U_IXVINOR_Pause"" AS ""Total"", " + _
                         "CAST(T0.""Location"" AS VARCHAR(10)) AS ""Lieu"", " + _
                         "T0.""Notes"" AS ""Contenus"", " + _
-                        "T0.""U_MG2S_Facturabl"" AS ""Facturable"", " + _
-                        "T0.""U_MG2S_FactuHT"" AS ""Facturation HT"" "
+                        "T0.""U_IXVINOR_Facturabl"" AS ""Facturable"", " + _
+                        "T0.""U_IXVINOR_FactuHT"" AS ""Facturation HT"" "
 
 
             ' Adds one output column per displayed user field of OCLG. These are the same fields
@@ -85,7 +85,7 @@ Partial Public Class frmAssistantActivites
             rcTemp = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             strKeyTableLine = "SELECT ""U_FieldID"", ""U_Description"", " + _
                                     "T1.""TypeID"" " + _
-                                "FROM ""@MG2S_OPTSAISIE"" T0 " + _
+                                "FROM ""@IXVINOR_OPTSAISIE"" T0 " + _
                                 "INNER JOIN CUFD T1 ON T0.""U_FieldID"" = T1.""AliasID"" " + _
                                 "WHERE ""U_IsDisplayed"" = 'Y' AND T1.""TableID"" = 'OCLG'"
             rcTemp.DoQuery(strKeyTableLine)
@@ -115,9 +115,9 @@ Partial Public Class frmAssistantActivites
             rcTemp.MoveFirst()
 
             strSQL += "FROM OCLG T0 " + _
-                        "INNER JOIN ""@MG2S_DOSSIER"" T1 ON T0.""U_MG2S_Dossier"" = T1.""Code"" " + _
+                        "INNER JOIN ""@IXVINOR_DOSSIER"" T1 ON T0.""U_IXVINOR_Dossier"" = T1.""Code"" " + _
                         "INNER JOIN OCRD T2 ON T0.""CardCode"" = T2.""CardCode"" " + _
-                        "INNER JOIN ""@MG2S_SUIVITACHE"" T3 ON T3.""U_Dossier"" = T1.""Code"" " + _
+                        "INNER JOIN ""@IXVINOR_SUIVITACHE"" T3 ON T3.""U_Dossier"" = T1.""Code"" " + _
                         "WHERE 1 = 2"
 
             GR_3 = SBOforms.Item(pformUID).Items.Item("GR_3").Specific()
@@ -132,7 +132,7 @@ Partial Public Class frmAssistantActivites
             DocDossier.DisplayType = BoComboDisplayType.cdt_Value
 
             rcTemp = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            strKeyTableLine = "SELECT ""Code"", ""U_Libelle"" FROM ""@MG2S_DOSSIER"" WHERE "
+            strKeyTableLine = "SELECT ""Code"", ""U_Libelle"" FROM ""@IXVINOR_DOSSIER"" WHERE "
 
             ' The entry point decides which case files are offered. From menu or command, they are
             ' the rows selected in GR_1; from a case file, only that one.
@@ -172,7 +172,7 @@ Partial Public Class frmAssistantActivites
             TypeDoc = GR_3.Columns.Item("Type de document")
             TypeDoc.DisplayType = BoComboDisplayType.cdt_Description
             ' Keys and descriptions come from the valid values defined for this field of OCLG.
-            TypeDocValue = clsUFD1.FieldValues("OCLG", "MG2S_LinkedObj")
+            TypeDocValue = clsUFD1.FieldValues("OCLG", "IXVINOR_LinkedObj")
 
             For Each keyTypeDoc As String In TypeDocValue.Keys
                 TypeDoc.ValidValues.Add(keyTypeDoc, TypeDocValue.Item(keyTypeDoc))
@@ -239,7 +239,7 @@ Partial Public Class frmAssistantActivites
             'Ajout des zone utilisateur sur table operations client
             strKeyTableLine = "SELECT T0.""U_FieldID"" AS ""ZU"", T0.""U_Description"" AS ""Description"", " + _
                                     "T1.""TypeID"", T1.""RTable"", T1.""NotNull"" " + _
-                                    "FROM ""@MG2S_OPTSAISIE"" T0 " + _
+                                    "FROM ""@IXVINOR_OPTSAISIE"" T0 " + _
                                     "INNER JOIN CUFD T1 ON T0.""U_FieldID"" = T1.""AliasID""" + _
                                     IIf(SBOTools.IsB1HVersion, "", " COLLATE FRENCH_CS_AS") + _
                                     " WHERE T0.""U_IsDisplayed"" = 'Y' AND T1.""TableID"" = 'OCLG'"
@@ -268,7 +268,7 @@ Partial Public Class frmAssistantActivites
                         End While
                     Else
                         LDnumAtCard = "SELECT T2.""FldValue"" AS ""Valeur"", T2.""Descr"" AS ""DescrValeur""" + _
-                                            " FROM ""@MG2S_OPTSAISIE"" T0" + _
+                                            " FROM ""@IXVINOR_OPTSAISIE"" T0" + _
                                             " INNER JOIN CUFD T1 ON T0.""U_FieldID"" = T1.""AliasID""" + _
                                             IIf(SBOTools.IsB1HVersion, "", " COLLATE FRENCH_CS_AS") + _
                                             (" LEFT JOIN UFD1 T2 ON T1.""FieldID"" = T2.""FieldID""" + _
@@ -338,7 +338,7 @@ Partial Public Class frmAssistantActivites
                                     rwUti = clsOHEM.GetEmployeeDataRow(grDoc.DataTable.GetValue("Responsable", iLigneTemp))
                                     .SetValue("Traité par", intTarget, rwUti.Item("userId").ToString)
 
-                                    .SetValue("Taux horaire", intTarget, rwUti.Item("U_MG2S_Taux").ToString)
+                                    .SetValue("Taux horaire", intTarget, rwUti.Item("U_IXVINOR_Taux").ToString)
 
                                     ' The follow-up line's own short description and comments win
                                     ' when not empty; otherwise the task's defaults are used. The
@@ -347,8 +347,8 @@ Partial Public Class frmAssistantActivites
                                                 "THEN T1.""U_Description"" ELSE T0.""U_ShortDesc"" END AS ""U_Description"", " + _
                                                 "CASE WHEN CAST(COALESCE(T0.""U_Commentaires"", '') AS NVARCHAR(20)) = '' " + _
                                                 "THEN T1.""U_Contenus"" ELSE T0.""U_Commentaires"" END AS ""U_Commentaires"" " + _
-                                                "FROM ""@MG2S_SUIVITACHE"" T0 " + _
-                                                "INNER JOIN ""@MG2S_TACHE"" T1 ON T0.""U_Tache"" = T1.""Code"" " + _
+                                                "FROM ""@IXVINOR_SUIVITACHE"" T0 " + _
+                                                "INNER JOIN ""@IXVINOR_TACHE"" T1 ON T0.""U_Tache"" = T1.""Code"" " + _
                                                 "WHERE T0.""U_Dossier"" = '" + _
                                                 Replace(grDoc.DataTable.GetValue("Dossier", iLigneTemp).ToString, "'", "''") + _
                                                 "' AND T0.""U_Tache"" = '" & _
@@ -366,7 +366,7 @@ Partial Public Class frmAssistantActivites
                                     'récupération des informations client
                                     StrLieux = "SELECT T0.""U_CardCode"", T1.""CardName"", " + _
                                                 "T1.""CntctPrsn"" " + _
-                                                "FROM ""@MG2S_DOSSIER"" T0 " + _
+                                                "FROM ""@IXVINOR_DOSSIER"" T0 " + _
                                                 "INNER JOIN OCRD T1 ON T0.""U_CardCode"" = T1.""CardCode"" " + _
                                                 "WHERE T0.""Code"" = '" + _
                                                 Replace(grDoc.DataTable.GetValue("Dossier", iLigneTemp).ToString, "'", "''") + "'"
@@ -388,8 +388,8 @@ Partial Public Class frmAssistantActivites
                                     StrLieux = "SELECT CASE WHEN COALESCE(T0.""U_Type"", -10) = -10 " + _
                                                 "THEN T1.""U_TypeAct"" ELSE T0.""U_Type"" END AS ""U_Type"", " + _
                                                 "T2.""Name"", " + _
-                                                "T0.""U_DebDate"" FROM ""@MG2S_SUIVITACHE"" T0 " + _
-                                                "INNER JOIN ""@MG2S_TACHE"" T1 ON T0.""U_Tache"" = T1.""Code"" " + _
+                                                "T0.""U_DebDate"" FROM ""@IXVINOR_SUIVITACHE"" T0 " + _
+                                                "INNER JOIN ""@IXVINOR_TACHE"" T1 ON T0.""U_Tache"" = T1.""Code"" " + _
                                                 "LEFT JOIN OCLS T2 ON CASE WHEN COALESCE(T0.""U_Sujet"", -10) = -10 " + _
                                                 "THEN T1.""U_Sujet"" ELSE T0.""U_Sujet"" END = T2.""Code"" " + _
                                                 "WHERE T0.""U_Dossier"" = '" + _

@@ -1,5 +1,5 @@
 Imports SD_One_Tools
-Imports MG2S_SBOClass
+Imports IXVINOR_SBOClass
 Partial Public Class frmAssistantActivites
 
     Private Shared Sub MAJLibelleDossier(ByVal pFormUID As String, ByVal indexRow As Integer)
@@ -9,7 +9,7 @@ Partial Public Class frmAssistantActivites
             Dim oRs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Dim strSQL As String
             ' The inner join returns no row when the case's partner code is missing from OCRD.
-            strSQL = "SELECT T0.""U_Libelle"", T0.""U_CardCode"", T1.""CardName"", T0.""U_Contact"" FROM ""@MG2S_DOSSIER"" T0 " & _
+            strSQL = "SELECT T0.""U_Libelle"", T0.""U_CardCode"", T1.""CardName"", T0.""U_Contact"" FROM ""@IXVINOR_DOSSIER"" T0 " & _
                      "INNER JOIN OCRD T1 ON T0.""U_CardCode"" = T1.""CardCode"" " & _
                      "WHERE T0.""Code"" = '" & Replace(CStr(GridActivite.DataTable.GetValue("Dossier", indexRow)), "'", "''") & "'"
             oRs.DoQuery(strSQL)
@@ -228,7 +228,7 @@ Partial Public Class frmAssistantActivites
         Dim GridActivite As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("GR_3").Specific
         Dim oRS As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         ' The time parameters for the case type decide which hour kinds are billed.
-        oRS.DoQuery("SELECT * FROM ""@MG2S_PARAMTEMPS"" WHERE ""U_TypeDossier"" = (SELECT ""U_TypeDossier"" FROM ""@MG2S_DOSSIER"" WHERE ""Code"" = '" & Replace(CStr(GridActivite.DataTable.GetValue("Dossier", GridActivite.GetDataTableRowIndex(Row))), "'", "''") & "')")
+        oRS.DoQuery("SELECT * FROM ""@IXVINOR_PARAMTEMPS"" WHERE ""U_TypeDossier"" = (SELECT ""U_TypeDossier"" FROM ""@IXVINOR_DOSSIER"" WHERE ""Code"" = '" & Replace(CStr(GridActivite.DataTable.GetValue("Dossier", GridActivite.GetDataTableRowIndex(Row))), "'", "''") & "')")
         Dim NbHrDurant As Double
         If Not oRS.EoF Then
             NbHrDurant = 0

@@ -8,7 +8,7 @@ Imports SD_One_Tools
 Imports SD_One_Tools.clsParamGeneraux
 Imports System.Xml
 Imports IXVINOR_ClassLib
-Public Class frmAssistantValidationCommande
+Partial Public Class frmAssistantValidationCommande
 
     Private Shared IXVINOR_AssComVal As Integer = 0
     Private Shared LastLoaded As New Hashtable

@@ -1,12 +1,12 @@
 Imports System.Xml
 Imports SAPbouiCOM
-Imports MG2S_SBOClass
-Imports MG2S_Waiter
-Imports MG2S_ClassLib
-Imports MG2S_ClassLib.Statics
-Imports MG2S_ClassLib.clsParams
-Imports MG2S_ClassLib.Enumerations
-Imports MG2S_ClassLib.Objets
+Imports IXVINOR_SBOClass
+Imports IXVINOR_Waiter
+Imports IXVINOR_ClassLib
+Imports IXVINOR_ClassLib.Statics
+Imports IXVINOR_ClassLib.clsParams
+Imports IXVINOR_ClassLib.Enumerations
+Imports IXVINOR_ClassLib.Objets
 Partial Public Class frmDossier
     ''' <summary>
     ''' Builds and opens one case-file form: the SRF is loaded, its field sizes are adjusted, the
@@ -23,11 +23,11 @@ Partial Public Class frmDossier
 
         Try
             ' The id takes the counter before it is incremented, so every call gets a distinct id:
-            ' with a counter of 3 the form is "MG2S_Dos3" and the counter becomes 4. The menus
-            ' below strip the "MG2S_Dos" prefix to get that number, so the prefix must stay the
+            ' with a counter of 3 the form is "IXVINOR_Dos3" and the counter becomes 4. The menus
+            ' below strip the "IXVINOR_Dos" prefix to get that number, so the prefix must stay the
             ' same in both places.
-            FormUid = "MG2S_Dos" & MG2S_Dossiers.ToString
-            MG2S_Dossiers = MG2S_Dossiers + 1
+            FormUid = "IXVINOR_Dos" & IXVINOR_Dossiers.ToString
+            IXVINOR_Dossiers = IXVINOR_Dossiers + 1
 
             SourceXml = SBOtools.LoadAndCleanSRF(AppPath & "FicheDossier.srf")
             Dim rcff As String
@@ -333,23 +333,23 @@ Partial Public Class frmDossier
                 .Item("DocStock").ValueEx = LocalGetSetting("SD-One", "frmDossier.SavedData", "DocStock", .Item("DocStock").ValueEx)
             End With
 
-            ' One form menu for each row of @MG2S_PARAMTAB with U_Visible = 'Y'. If there are no
+            ' One form menu for each row of @IXVINOR_PARAMTAB with U_Visible = 'Y'. If there are no
             ' rows, only the activity details menu is added.
-            Dim strSql As String = "Select ""Code"", ""U_Name"" as ""Table"", ""U_DisplayName"" from ""@MG2S_PARAMTAB"" where ""U_Visible""='Y'"
+            Dim strSql As String = "Select ""Code"", ""U_Name"" as ""Table"", ""U_DisplayName"" from ""@IXVINOR_PARAMTAB"" where ""U_Visible""='Y'"
             Dim oRst As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             oRst.DoQuery(strSql)
 
             Do Until oRst.EoF
 
-                ' The id carries the form number and the row Code: form "MG2S_Dos3" with Code "T1"
-                ' gives "MG2S_TB-3-T1". This keeps menus of several open case forms apart.
-                SBOtools.UI.Menus.Add(SboForm.Menu, "MG2S_TB-" + FormUid.Replace("MG2S_Dos", "") + "-" + oRst.Fields.Item("Code").Value, oRst.Fields.Item("U_DisplayName").Value, BoMenuType.mt_STRING, 0, True, False, "")
+                ' The id carries the form number and the row Code: form "IXVINOR_Dos3" with Code "T1"
+                ' gives "IXVINOR_TB-3-T1". This keeps menus of several open case forms apart.
+                SBOtools.UI.Menus.Add(SboForm.Menu, "IXVINOR_TB-" + FormUid.Replace("IXVINOR_Dos", "") + "-" + oRst.Fields.Item("Code").Value, oRst.Fields.Item("U_DisplayName").Value, BoMenuType.mt_STRING, 0, True, False, "")
                 oRst.MoveNext()
             Loop
 
-            ' Same numbering, with an empty code part: "MG2S_DetAct-3-".
-            SBOtools.UI.Menus.Add(SboForm.Menu, "MG2S_DetAct-" & SboForm.UniqueID.Replace("MG2S_Dos", "") & "-", "Détails activités", BoMenuType.mt_STRING, 0, True, False, "")
+            ' Same numbering, with an empty code part: "IXVINOR_DetAct-3-".
+            SBOtools.UI.Menus.Add(SboForm.Menu, "IXVINOR_DetAct-" & SboForm.UniqueID.Replace("IXVINOR_Dos", "") & "-", "Détails activités", BoMenuType.mt_STRING, 0, True, False, "")
 
             ' With no case code the form stays in Find mode.
             If CodeDossier IsNot Nothing Then

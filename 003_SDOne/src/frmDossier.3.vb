@@ -1,6 +1,6 @@
-Imports MG2S_SBOClass
-Imports MG2S_Waiter
-Imports MG2S_ClassLib
+Imports IXVINOR_SBOClass
+Imports IXVINOR_Waiter
+Imports IXVINOR_ClassLib
 
 Partial Public Class frmDossier
 
@@ -81,7 +81,7 @@ Partial Public Class frmDossier
 
                                 Recherche_Dossier_Is_Loading = True
                                 Recherche_Dossier_ReqSql = Nothing
-                                SBOtools.ExecuteUserQuery("MG2S_Dossiers", "Recherche_Dossiers")
+                                SBOtools.ExecuteUserQuery("IXVINOR_Dossiers", "Recherche_Dossiers")
                                 ' Polls every 20 ms until Recherche_Dossier_ReqSql is filled. It
                                 ' is cleared just before the query runs so that a value left from
                                 ' an earlier search cannot end the wait.
@@ -99,7 +99,7 @@ Partial Public Class frmDossier
                                 ' event goes on to the standard picker.
                                 If RsTemp.RecordCount > 1 Then
                                     pBubbleEvent = False
-                                    FrmSelect = New MG2S_SBOClass.frmSelect(Me.FormUid, True, "")
+                                    FrmSelect = New IXVINOR_SBOClass.frmSelect(Me.FormUid, True, "")
                                     FrmSelect.title = "Rechercher dossier"
                                     FrmSelect.KeyColumn = "Code"
                                     FrmSelect.SQL_Select(False, Nothing) = ZeSQL
@@ -134,12 +134,12 @@ Partial Public Class frmDossier
                                 CType(Me.SboFormItems.Item("bDocMgEnt").Specific, SAPbouiCOM.Button).ChooseFromListUID = "CFL_DEV"
                             End If
 
-                            ' Limits the list to documents whose U_MG2S_Dossier equals the current
+                            ' Limits the list to documents whose U_IXVINOR_Dossier equals the current
                             ' case-file code.
                             oConds = SBOapp.CreateObject(SAPbouiCOM.BoCreatableObjectType.cot_Conditions)
                             oCond = oConds.Add
 
-                            oCond.Alias = "U_MG2S_Dossier"
+                            oCond.Alias = "U_IXVINOR_Dossier"
                             oCond.Operation = SAPbouiCOM.BoConditionOperation.co_EQUAL
                             oCond.CondVal = Me.SboUserDataSources.Item("CodeDos").ValueEx
 
@@ -213,8 +213,8 @@ Partial Public Class frmDossier
                     If Not Me.SboForm.Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE And Not Me.SboForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE Then
                         ' The detail menu entry is enabled only for clicks on ZeGridMarg, and only
                         ' outside add and find modes. Its ID is built from the form UID with
-                        ' "MG2S_Dos" removed.
-                        SBOtools.UI.Menus.Enable(Me.SboForm.Menu, "MG2S_DetAct-" & Me.SboForm.UniqueID.Replace("MG2S_Dos", "") & "-", pevent.ItemUID = "ZeGridMarg", False)
+                        ' "IXVINOR_Dos" removed.
+                        SBOtools.UI.Menus.Enable(Me.SboForm.Menu, "IXVINOR_DetAct-" & Me.SboForm.UniqueID.Replace("IXVINOR_Dos", "") & "-", pevent.ItemUID = "ZeGridMarg", False)
                     End If
                     Exit Sub
 

@@ -1,11 +1,11 @@
 Imports System.Collections.Generic
 Imports SAPbobsCOM
 Imports SAPbouiCOM
-Imports MG2S_ClassLib.MG2S_Tools
-Imports MG2S_ClassLib
-Imports MG2S_SBOClass
-Imports MG2S_ClassLib.ModelItem
-Imports MG2S_ClassLib.XMLItem
+Imports IXVINOR_ClassLib.IXVINOR_Tools
+Imports IXVINOR_ClassLib
+Imports IXVINOR_SBOClass
+Imports IXVINOR_ClassLib.ModelItem
+Imports IXVINOR_ClassLib.XMLItem
 Imports SD_One.modSDOne
 
 Partial Public Class frmDossier
@@ -29,21 +29,21 @@ Partial Public Class frmDossier
             Select Case pMenuUID
                 Case "1291"
                     'premier
-                    SboRecordset.DoQuery("select max(""Code"")  from ""@MG2S_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & SBOcomp.UserName.Replace("'", "''") & "' where (OUSR.""Department""=""@MG2S_DOSSIER"".""U_Service"" or OUSR.""U_MG2S_AllDossier""='Y')")
+                    SboRecordset.DoQuery("select max(""Code"")  from ""@IXVINOR_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & SBOcomp.UserName.Replace("'", "''") & "' where (OUSR.""Department""=""@IXVINOR_DOSSIER"".""U_Service"" or OUSR.""U_IXVINOR_AllDossier""='Y')")
 
                 Case "1289"
                     'next
                     SboRecordset.DoQuery(
-                        "select Max(""Code"")  from ""@MG2S_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & SBOcomp.UserName.Replace("'", "''") &
-                        "' where (OUSR.""Department""=""@MG2S_DOSSIER"".""U_Service"" or OUSR.""U_MG2S_AllDossier""='Y')and (""Code""<'" & SboUserDataSources.Item("CodeDos").ValueEx.Replace("'", "''") & "' or " &
+                        "select Max(""Code"")  from ""@IXVINOR_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & SBOcomp.UserName.Replace("'", "''") &
+                        "' where (OUSR.""Department""=""@IXVINOR_DOSSIER"".""U_Service"" or OUSR.""U_IXVINOR_AllDossier""='Y')and (""Code""<'" & SboUserDataSources.Item("CodeDos").ValueEx.Replace("'", "''") & "' or " &
                         IIf(SBOTools.IsB1HVersion, "LENGTH", "LEN") & "('" & SboUserDataSources.Item("CodeDos").ValueEx.Replace("'", "''") & "')=0)")
 
                 Case "1288"
                     'previous
 
                     SboRecordset.DoQuery(
-                        "select min(""Code"")  from ""@MG2S_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & SBOcomp.UserName.Replace("'", "''") &
-                        "' where (OUSR.""Department""=""@MG2S_DOSSIER"".""U_Service"" or OUSR.""U_MG2S_AllDossier""='Y') and (""Code"">'" &
+                        "select min(""Code"")  from ""@IXVINOR_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & SBOcomp.UserName.Replace("'", "''") &
+                        "' where (OUSR.""Department""=""@IXVINOR_DOSSIER"".""U_Service"" or OUSR.""U_IXVINOR_AllDossier""='Y') and (""Code"">'" &
                         SboUserDataSources.Item("CodeDos").ValueEx.Replace("'", "''") & "' or " & IIf(SBOTools.IsB1HVersion, "LENGTH", "LEN") & "('" & SboUserDataSources.Item("CodeDos").ValueEx.Replace("'", "''") &
                         "')=0)")
 
@@ -51,8 +51,8 @@ Partial Public Class frmDossier
                 Case "1290"
                     'last
                     SboRecordset.DoQuery(
-                        "select min(""Code"")  from ""@MG2S_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & SBOcomp.UserName.Replace("'", "''") &
-                        "' where (OUSR.""Department""=""@MG2S_DOSSIER"".""U_Service"" or OUSR.""U_MG2S_AllDossier""='Y')")
+                        "select min(""Code"")  from ""@IXVINOR_DOSSIER"" inner join OUSR on OUSR.""USER_CODE""='" & SBOcomp.UserName.Replace("'", "''") &
+                        "' where (OUSR.""Department""=""@IXVINOR_DOSSIER"".""U_Service"" or OUSR.""U_IXVINOR_AllDossier""='Y')")
             End Select
             If SboRecordset.EoF = False Then
                 ' An empty result gives a blank value, and a code equal to the one shown is not
@@ -122,7 +122,7 @@ Partial Public Class frmDossier
                 Dim Res As SAPbobsCOM.Recordset
                 Res = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
-                Res.DoQuery("SELECT T1.""Name"",  T0.""CntctPrsn"", T1.""CntctCode"" FROM OCRD T0  INNER JOIN OCPR T1 ON T0.""CardCode"" = T1.""CardCode"" where T0.""CardCode""='" & MG2S_ClassLib.Objets.StrClean(SBOUserDS.Item("CodeCli").ValueEx, False) & "' ")
+                Res.DoQuery("SELECT T1.""Name"",  T0.""CntctPrsn"", T1.""CntctCode"" FROM OCRD T0  INNER JOIN OCPR T1 ON T0.""CardCode"" = T1.""CardCode"" where T0.""CardCode""='" & IXVINOR_ClassLib.Objets.StrClean(SBOUserDS.Item("CodeCli").ValueEx, False) & "' ")
                 While Res.EoF = False
                     .Add(Res.Fields(2).Value.ToString, Res.Fields(0).Value.ToString)
                     SelectCntA_F.Add(Res.Fields(2).Value.ToString, Res.Fields(0).Value.ToString)

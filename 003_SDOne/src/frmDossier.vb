@@ -2,11 +2,11 @@ Imports System.Threading
 Imports SAPbouiCOM
 Imports SAPbobsCOM
 
-Imports MG2S_SBOClass.frmSelect
-Imports MG2S_ClassLib
-Imports MG2S_CrystalInterface.SAPOEM.CrystalView
-Imports MG2S_Waiter.MessageWaiter
-Imports MG2S_SBOClass
+Imports IXVINOR_SBOClass.frmSelect
+Imports IXVINOR_ClassLib
+Imports IXVINOR_CrystalInterface.SAPOEM.CrystalView
+Imports IXVINOR_Waiter.MessageWaiter
+Imports IXVINOR_SBOClass
 
 Partial Public Class frmDossier
     Dim CodeDossier As String = Nothing
@@ -25,8 +25,8 @@ Partial Public Class frmDossier
     Dim ZeGridTemp As SAPbouiCOM.Grid
     Dim ZeGridTache As SAPbouiCOM.Grid
 
-    Shared MG2S_Dossiers As Integer = 0
-    Shared MG2S_Sel As Integer = 0
+    Shared IXVINOR_Dossiers As Integer = 0
+    Shared IXVINOR_Sel As Integer = 0
     ''' <summary>
     ''' Each entry is "item UID:label".
     ''' </summary>
@@ -46,14 +46,14 @@ Partial Public Class frmDossier
 
     Private Shared ReadOnly Property DefaultFolder() As String
         Get
-            Dim FolderCode As String = SBOTools.GetSelect("Select OUDP.""U_MG2S_DefFolder"" from OUDP inner join OUSR on OUDP.""Code"" = OUSR.""Department"" where OUSR.""USER_CODE"" = '" & Objets.StrClean(SBOcomp.UserName, False) & "'")
+            Dim FolderCode As String = SBOTools.GetSelect("Select OUDP.""U_IXVINOR_DefFolder"" from OUDP inner join OUSR on OUDP.""Code"" = OUSR.""Department"" where OUSR.""USER_CODE"" = '" & Objets.StrClean(SBOcomp.UserName, False) & "'")
             ' A result of "-1" counts as no department default and falls back to file type "1".
             If Not FolderCode = "-1" Then Return FolderCode
             Return "1"
         End Get
     End Property
 
-    Private Shared WithEvents FrmSelect As MG2S_SBOClass.frmSelect
+    Private Shared WithEvents FrmSelect As IXVINOR_SBOClass.frmSelect
 
     Private Shared Sub FrmSelect_SelectComplete_Continue(ByVal ParentFormUid As String, Colselected As Collection) Handles FrmSelect.SelectComplete_Continue
         ' Only a single selected code opens a new file. Zero or several selections do nothing.

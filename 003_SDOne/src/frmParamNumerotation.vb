@@ -1,12 +1,12 @@
 Imports System.Xml
-Imports MG2S_SBOClass
+Imports IXVINOR_SBOClass
 
 Public Class frmParamNumerotation
     ''' <summary>
     ''' Incremented on every Load, so each opening gets a distinct form UID and several copies of
     ''' the screen can be open at once.
     ''' </summary>
-    Private Shared MG2S_Numerotation As Integer = 0
+    Private Shared IXVINOR_Numerotation As Integer = 0
 
     Public Shared Sub Load()
         Dim FormUID As String
@@ -15,8 +15,8 @@ Public Class frmParamNumerotation
 
         Try
             'Ouverture du form
-            FormUID = "MG2S_NUM" & MG2S_Numerotation.ToString
-            MG2S_Numerotation += 1
+            FormUID = "IXVINOR_NUM" & IXVINOR_Numerotation.ToString
+            IXVINOR_Numerotation += 1
 
             xmlDoc = SBOTools.LoadAndCleanSRF(AppPath & "frmNumDossiers.srf")
             ' The form UID inside the SRF is overwritten so the batch load registers the form
@@ -54,7 +54,7 @@ Public Class frmParamNumerotation
 
             ' UpdateParams reads grid columns by these aliases, so renaming an alias breaks the
             ' save.
-            sql = "SELECT ""Name"" as ""Service"", ""Remarks"" as ""Description"", ""U_MG2S_Next"" as ""Prochain dossier"", ""U_MG2S_Cpt"" as ""Increment du compteur sur x caractères"" from OUDP"
+            sql = "SELECT ""Name"" as ""Service"", ""Remarks"" as ""Description"", ""U_IXVINOR_Next"" as ""Prochain dossier"", ""U_IXVINOR_Cpt"" as ""Increment du compteur sur x caractères"" from OUDP"
             SBOforms.Item(pformUid).Freeze(True)
             oGrid = SBOforms.Item(pformUid).Items.Item("ZeGrid").Specific
             oGrid.DataTable.ExecuteQuery(sql)
@@ -116,7 +116,7 @@ Public Class frmParamNumerotation
                 End If
                 ' Single quotes are doubled in the text values. Every OUDP row with this Name is
                 ' updated.
-                oRs.DoQuery("Update OUDP set ""U_MG2S_Next""='" & NewNum.Replace("'", "''") & "' , ""U_MG2S_Cpt""=" & Cpt.ToString & " where ""Name""='" & NumCode.Replace("'", "''") & "'")
+                oRs.DoQuery("Update OUDP set ""U_IXVINOR_Next""='" & NewNum.Replace("'", "''") & "' , ""U_IXVINOR_Cpt""=" & Cpt.ToString & " where ""Name""='" & NumCode.Replace("'", "''") & "'")
             Next
             SBOapp.SetStatusBarMessage("Sauvegarde de la numérotation effectuée.", SAPbouiCOM.BoMessageTime.bmt_Short, False)
         Catch ex As Exception

@@ -1,9 +1,9 @@
-Imports IXVINOR.CrystalInterface
-Imports IXVINOR.ZIP
-Imports IXVINOR.Waiter
+Imports IXVINOR_CrystalInterface
+Imports IXVINOR_ZIP
+Imports IXVINOR_Waiter
 Imports SD_One.My
-Imports SD.Tools
-Imports IXVINOR.CrystalInterface.FoxitTools
+Imports SD_One_Tools
+Imports IXVINOR_CrystalInterface.FoxitTools
 
 Partial Module modSDOne
 

@@ -3,10 +3,10 @@ Option Explicit On
 
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
-Imports SD_Tools.LanguageTools
-Imports SD_Tools.VBTools
-Imports SD_Tools.BOTools
-Imports MG2S_SBOClass.SBOTools
+Imports SD_One_Tools.LanguageTools
+Imports SD_One_Tools.VBTools
+Imports SD_One_Tools.BOTools
+Imports IXVINOR_SBOClass.SBOTools
 
 Partial Module modSDOne
 
@@ -22,11 +22,11 @@ Partial Module modSDOne
         Dim oUDF As SAPbobsCOM.UserFieldsMD
 
         '// Taux horaire
-        If UDFExists("OHEM", "MG2S_Taux") = False Then
+        If UDFExists("OHEM", "IXVINOR_Taux") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
             oUDF.TableName = "OHEM"
-            oUDF.Name = "MG2S_Taux"
+            oUDF.Name = "IXVINOR_Taux"
             oUDF.Description = "SD-One : Taux horaire"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUDF.SubType = SAPbobsCOM.BoFldSubTypes.st_Price
@@ -34,7 +34,7 @@ Partial Module modSDOne
             If iRet <> 0 Then
                 ' GetLastErrorDescription is read straight after the failing Add, before any other
                 ' DI call can replace the last error.
-                Fatal("Impossible de créer le champ 'MG2S_Taux' pour la table 'OHEM' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'IXVINOR_Taux' pour la table 'OHEM' : " & SBOcomp.GetLastErrorDescription)
             End If
             ' Each metadata object is released before the next GetBusinessObject. The DI API
             ' allows only one open user-field metadata object at a time, and a second one would
@@ -43,19 +43,19 @@ Partial Module modSDOne
             ' modif is only ever set to True here, never reset, so the caller's flag collects
             ' changes across all CheckInstall routines.
             modif = True
-        ElseIf GetUDFDescription("OHEM", "MG2S_Taux") <> "SD-One : Taux horaire" Then
-            iRet = RenameUDF("OHEM", "MG2S_Taux", "SD-One : Taux horaire")
+        ElseIf GetUDFDescription("OHEM", "IXVINOR_Taux") <> "SD-One : Taux horaire" Then
+            iRet = RenameUDF("OHEM", "IXVINOR_Taux", "SD-One : Taux horaire")
             If iRet <> 0 Then
-                Fatal("Impossible de renommer le champ 'MG2S_Taux' de la table 'OHEM' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de renommer le champ 'IXVINOR_Taux' de la table 'OHEM' : " & SBOcomp.GetLastErrorDescription)
             End If
             modif = True
         End If
 
-        If UDFExists("OHEM", "MG2S_ForTemps") = False Then
+        If UDFExists("OHEM", "IXVINOR_ForTemps") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
             oUDF.TableName = "OHEM"
-            oUDF.Name = "MG2S_ForTemps"
+            oUDF.Name = "IXVINOR_ForTemps"
             oUDF.Description = "SD-One : Saisie de temps"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 1
@@ -72,14 +72,14 @@ Partial Module modSDOne
             oUDF.DefaultValue = "Y"
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'MG2S_ForTemps' pour la table 'OHEM' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'IXVINOR_ForTemps' pour la table 'OHEM' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
-        ElseIf GetUDFDescription("OHEM", "MG2S_ForTemps") <> "SD-One : Saisie de temps" Then
-            iRet = RenameUDF("OHEM", "MG2S_ForTemps", "SD-One : Saisie de temps")
+        ElseIf GetUDFDescription("OHEM", "IXVINOR_ForTemps") <> "SD-One : Saisie de temps" Then
+            iRet = RenameUDF("OHEM", "IXVINOR_ForTemps", "SD-One : Saisie de temps")
             If iRet <> 0 Then
-                Fatal("Impossible de renommer le champ 'MG2S_ForTemps' de la table 'OHEM' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de renommer le champ 'IXVINOR_ForTemps' de la table 'OHEM' : " & SBOcomp.GetLastErrorDescription)
             End If
             modif = True
         End If
@@ -94,11 +94,11 @@ Partial Module modSDOne
         Dim iRet As Integer
         Dim oUDF As SAPbobsCOM.UserFieldsMD
 
-        If UDFExists("OINV", "MG2S_Dossier") = False Then
+        If UDFExists("OINV", "IXVINOR_Dossier") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
             oUDF.TableName = "OINV"
-            oUDF.Name = "MG2S_Dossier"
+            oUDF.Name = "IXVINOR_Dossier"
             oUDF.Description = "SD-One : Dossier"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             ' Dossier codes are 8 characters wide on the invoice header, invoice lines, payments
@@ -106,45 +106,45 @@ Partial Module modSDOne
             oUDF.Size = 8
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'MG2S_Dossier' pour la table 'OINV' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'IXVINOR_Dossier' pour la table 'OINV' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
-        ElseIf GetUDFDescription("OINV", "MG2S_Dossier") <> "SD-One : Dossier" Then
-            iRet = RenameUDF("OINV", "MG2S_Dossier", "SD-One : Dossier")
+        ElseIf GetUDFDescription("OINV", "IXVINOR_Dossier") <> "SD-One : Dossier" Then
+            iRet = RenameUDF("OINV", "IXVINOR_Dossier", "SD-One : Dossier")
             If iRet <> 0 Then
-                Fatal("Impossible de renommer le champ 'MG2S_Dossier' de la table 'OINV' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de renommer le champ 'IXVINOR_Dossier' de la table 'OINV' : " & SBOcomp.GetLastErrorDescription)
             End If
             modif = True
         End If
 
-        ' The index is built on MG2S_Dossier, so it must come after the block that creates that
+        ' The index is built on IXVINOR_Dossier, so it must come after the block that creates that
         ' field. Creating the index does not set modif.
         If IndexExists("OINV", "IDossier") = False Then
-            iRet = CreateIndex("OINV", "IDossier", "MG2S_Dossier", False)
+            iRet = CreateIndex("OINV", "IDossier", "IXVINOR_Dossier", False)
             If iRet <> 0 Then
                 Fatal("Impossible de créer l'index 'IDossier' pour la table 'OINV' : " & SBOcomp.GetLastErrorDescription)
             End If
         End If
 
-        If UDFExists("OINV", "MG2S_TypeDossier") = False Then
+        If UDFExists("OINV", "IXVINOR_TypeDossier") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
             oUDF.TableName = "OINV"
-            oUDF.Name = "MG2S_TypeDossier"
+            oUDF.Name = "IXVINOR_TypeDossier"
             oUDF.Description = "SD-One : Type de dossier"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 8
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'MG2S_TypeDossier' pour la table 'OINV' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'IXVINOR_TypeDossier' pour la table 'OINV' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
-        ElseIf GetUDFDescription("OINV", "MG2S_TypeDossier") <> "SD-One : Type de dossier" Then
-            iRet = RenameUDF("OINV", "MG2S_TypeDossier", "SD-One : Type de dossier")
+        ElseIf GetUDFDescription("OINV", "IXVINOR_TypeDossier") <> "SD-One : Type de dossier" Then
+            iRet = RenameUDF("OINV", "IXVINOR_TypeDossier", "SD-One : Type de dossier")
             If iRet <> 0 Then
-                Fatal("Impossible de renommer le champ 'MG2S_TypeDossier' de la table 'OINV' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de renommer le champ 'IXVINOR_TypeDossier' de la table 'OINV' : " & SBOcomp.GetLastErrorDescription)
             End If
             modif = True
         End If
@@ -159,174 +159,174 @@ Partial Module modSDOne
         Dim iRet As Integer
         Dim oUDF As SAPbobsCOM.UserFieldsMD
 
-        If UDFExists("INV1", "MG2S_Dossier") = False Then
+        If UDFExists("INV1", "IXVINOR_Dossier") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
             oUDF.TableName = "INV1"
-            oUDF.Name = "MG2S_Dossier"
+            oUDF.Name = "IXVINOR_Dossier"
             oUDF.Description = "SD-One : Code dossier"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 8
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'MG2S_Dossier' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'IXVINOR_Dossier' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
-        ElseIf GetUDFDescription("INV1", "MG2S_Dossier") <> "SD-One : Code dossier" Then
-            iRet = RenameUDF("INV1", "MG2S_Dossier", "SD-One : Code dossier")
+        ElseIf GetUDFDescription("INV1", "IXVINOR_Dossier") <> "SD-One : Code dossier" Then
+            iRet = RenameUDF("INV1", "IXVINOR_Dossier", "SD-One : Code dossier")
             If iRet <> 0 Then
-                Fatal("Impossible de modifier le champ 'MG2S_Dossier' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de modifier le champ 'IXVINOR_Dossier' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
             modif = True
         End If
 
-        ' The old MG2S_BasePrice field is removed only when both it and MG2S_BaseAchat exist. On a
+        ' The old IXVINOR_BasePrice field is removed only when both it and IXVINOR_BaseAchat exist. On a
         ' database that has only the old field, this block is skipped on the start that creates
-        ' MG2S_BaseAchat below, and runs on the following start.
-        If UDFExists("INV1", "MG2S_BasePrice") AndAlso UDFExists("INV1", "MG2S_BaseAchat") Then
+        ' IXVINOR_BaseAchat below, and runs on the following start.
+        If UDFExists("INV1", "IXVINOR_BasePrice") AndAlso UDFExists("INV1", "IXVINOR_BaseAchat") Then
             Dim rs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            rs.DoQuery("UPDATE IGE1 SET ""U_MG2S_BaseAchat"" = ""U_MG2S_BasePrice""")
+            rs.DoQuery("UPDATE IGE1 SET ""U_IXVINOR_BaseAchat"" = ""U_IXVINOR_BasePrice""")
             System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
-            ' Once MG2S_BasePrice is gone, UDFExists fails for it, so this block runs at most once
+            ' Once IXVINOR_BasePrice is gone, UDFExists fails for it, so this block runs at most once
             ' per database.
-            iRet = RemoveUDF("INV1", "MG2S_BasePrice")
+            iRet = RemoveUDF("INV1", "IXVINOR_BasePrice")
             If iRet <> 0 Then
-                Fatal("Impossible de supprimer le champ 'MG2S_BasePrice' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de supprimer le champ 'IXVINOR_BasePrice' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
             modif = True
         End If
 
-        ' MG2S_BaseAchat and MG2S_BaseTime have no rename branch. Once created, their descriptions
+        ' IXVINOR_BaseAchat and IXVINOR_BaseTime have no rename branch. Once created, their descriptions
         ' are left as they stand.
-        If UDFExists("INV1", "MG2S_BaseAchat") = False Then
+        If UDFExists("INV1", "IXVINOR_BaseAchat") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
             oUDF.TableName = "INV1"
-            oUDF.Name = "MG2S_BaseAchat"
+            oUDF.Name = "IXVINOR_BaseAchat"
             oUDF.Description = "SD-One : Px Base Achat (DI)"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUDF.SubType = SAPbobsCOM.BoFldSubTypes.st_Price
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'MG2S_BaseAchat' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'IXVINOR_BaseAchat' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
 
-        If UDFExists("INV1", "MG2S_BaseTime") = False Then
+        If UDFExists("INV1", "IXVINOR_BaseTime") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
             oUDF.TableName = "INV1"
-            oUDF.Name = "MG2S_BaseTime"
+            oUDF.Name = "IXVINOR_BaseTime"
             oUDF.Description = "SD-One : Px Base Temps (DI)"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUDF.SubType = SAPbobsCOM.BoFldSubTypes.st_Price
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'MG2S_BaseTime' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'IXVINOR_BaseTime' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
 
         If IndexExists("INV1", "IDossier") = False Then
-            iRet = CreateIndex("INV1", "IDossier", "MG2S_Dossier", False)
+            iRet = CreateIndex("INV1", "IDossier", "IXVINOR_Dossier", False)
             If iRet <> 0 Then
                 Fatal("Impossible de créer l'index 'IDossier' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
         End If
 
-        ' MG2S_Four and MG2S_FourName carry their own description prefix. The rename check
+        ' IXVINOR_Four and IXVINOR_FourName carry their own description prefix. The rename check
         ' compares against exactly this text, so the prefix must match or the field is renamed on
         ' every start.
-        If UDFExists("INV1", "MG2S_Four") = False Then
+        If UDFExists("INV1", "IXVINOR_Four") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
             oUDF.TableName = "INV1"
-            oUDF.Name = "MG2S_Four"
+            oUDF.Name = "IXVINOR_Four"
             oUDF.Description = "DalvaBex : Fournisseur"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 100
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'MG2S_Four' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'IXVINOR_Four' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
-        ElseIf GetUDFDescription("INV1", "MG2S_Four") <> "DalvaBex : Fournisseur" Then
-            iRet = RenameUDF("INV1", "MG2S_Four", "DalvaBex : Fournisseur")
+        ElseIf GetUDFDescription("INV1", "IXVINOR_Four") <> "DalvaBex : Fournisseur" Then
+            iRet = RenameUDF("INV1", "IXVINOR_Four", "DalvaBex : Fournisseur")
             If iRet <> 0 Then
-                Fatal("Impossible de modifier le champ 'MG2S_Four' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de modifier le champ 'IXVINOR_Four' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
             modif = True
         End If
 
-        If UDFExists("INV1", "MG2S_FourName") = False Then
+        If UDFExists("INV1", "IXVINOR_FourName") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
             oUDF.TableName = "INV1"
-            oUDF.Name = "MG2S_FourName"
+            oUDF.Name = "IXVINOR_FourName"
             oUDF.Description = "DalvaBex : Nom fournisseur"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 100
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'MG2S_FourName' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'IXVINOR_FourName' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
-        ElseIf GetUDFDescription("INV1", "MG2S_FourName") <> "DalvaBex : Nom fournisseur" Then
-            iRet = RenameUDF("INV1", "MG2S_FourName", "DalvaBex : Nom fournisseur")
+        ElseIf GetUDFDescription("INV1", "IXVINOR_FourName") <> "DalvaBex : Nom fournisseur" Then
+            iRet = RenameUDF("INV1", "IXVINOR_FourName", "DalvaBex : Nom fournisseur")
             If iRet <> 0 Then
-                Fatal("Impossible de modifier le champ 'MG2S_FourName' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de modifier le champ 'IXVINOR_FourName' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
             modif = True
         End If
 
-        If UDFExists("INV1", "MG2S_LinkAct") = False Then
+        If UDFExists("INV1", "IXVINOR_LinkAct") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
             oUDF.TableName = "INV1"
-            oUDF.Name = "MG2S_LinkAct"
+            oUDF.Name = "IXVINOR_LinkAct"
             oUDF.Description = "SD-One : Activité(s) liée(s)"
             ' A memo field has no size, so this field can hold a list of linked activities of any
             ' length.
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'MG2S_LinkAct' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'IXVINOR_LinkAct' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
-        ElseIf GetUDFDescription("INV1", "MG2S_LinkAct") <> "SD-One : Activité(s) liée(s)" Then
-            iRet = RenameUDF("INV1", "MG2S_LinkAct", "SD-One : Activité(s) liée(s)")
+        ElseIf GetUDFDescription("INV1", "IXVINOR_LinkAct") <> "SD-One : Activité(s) liée(s)" Then
+            iRet = RenameUDF("INV1", "IXVINOR_LinkAct", "SD-One : Activité(s) liée(s)")
             If iRet <> 0 Then
-                Fatal("Impossible de modifier le champ 'MG2S_LinkAct' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de modifier le champ 'IXVINOR_LinkAct' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
             modif = True
         End If
 
-        If UDFExists("INV1", "MG2S_TacheDossier") = False Then
+        If UDFExists("INV1", "IXVINOR_TacheDossier") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
             oUDF.TableName = "INV1"
-            oUDF.Name = "MG2S_TacheDossier"
+            oUDF.Name = "IXVINOR_TacheDossier"
             oUDF.Description = "SD-One : Tâche liée"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             ' The linked task code allows 20 characters, wider than the 8 used for dossier codes.
             oUDF.Size = 20
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'MG2S_TacheDossier' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'IXVINOR_TacheDossier' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
-        ElseIf GetUDFDescription("INV1", "MG2S_TacheDossier") <> "SD-One : Tâche liée" Then
-            iRet = RenameUDF("INV1", "MG2S_TacheDossier", "SD-One : Tâche liée")
+        ElseIf GetUDFDescription("INV1", "IXVINOR_TacheDossier") <> "SD-One : Tâche liée" Then
+            iRet = RenameUDF("INV1", "IXVINOR_TacheDossier", "SD-One : Tâche liée")
             If iRet <> 0 Then
-                Fatal("Impossible de modifier le champ 'MG2S_TacheDossier' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de modifier le champ 'IXVINOR_TacheDossier' pour la table 'INV1' : " & SBOcomp.GetLastErrorDescription)
             End If
             modif = True
         End If
@@ -341,30 +341,30 @@ Partial Module modSDOne
         Dim iRet As Integer
         Dim oUDF As SAPbobsCOM.UserFieldsMD
 
-        If UDFExists("ORCT", "MG2S_Dossier") = False Then
+        If UDFExists("ORCT", "IXVINOR_Dossier") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
             oUDF.TableName = "ORCT"
-            oUDF.Name = "MG2S_Dossier"
+            oUDF.Name = "IXVINOR_Dossier"
             oUDF.Description = "SD-One : Dossier"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 8
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'MG2S_Dossier' pour la table 'ORCT' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'IXVINOR_Dossier' pour la table 'ORCT' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
-        ElseIf GetUDFDescription("ORCT", "MG2S_Dossier") <> "SD-One : Dossier" Then
-            iRet = RenameUDF("ORCT", "MG2S_Dossier", "SD-One : Dossier")
+        ElseIf GetUDFDescription("ORCT", "IXVINOR_Dossier") <> "SD-One : Dossier" Then
+            iRet = RenameUDF("ORCT", "IXVINOR_Dossier", "SD-One : Dossier")
             If iRet <> 0 Then
-                Fatal("Impossible de modifier le champ 'MG2S_Dossier' pour la table 'ORCT' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de modifier le champ 'IXVINOR_Dossier' pour la table 'ORCT' : " & SBOcomp.GetLastErrorDescription)
             End If
             modif = True
         End If
 
         If IndexExists("ORCT", "IDossier") = False Then
-            iRet = CreateIndex("ORCT", "IDossier", "MG2S_Dossier", False)
+            iRet = CreateIndex("ORCT", "IDossier", "IXVINOR_Dossier", False)
             If iRet <> 0 Then
                 Fatal("Impossible de créer l'index 'IDossier' pour la table 'ORCT' : " & SBOcomp.GetLastErrorDescription)
             End If
@@ -382,24 +382,24 @@ Partial Module modSDOne
 
         ' The table must exist before its fields are added below. An existing table is never
         ' renamed or re-described.
-        If UDTExists("MG2S_DOSSIER_PJ") = False Then
+        If UDTExists("IXVINOR_DOSSIER_PJ") = False Then
             oUDT = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
-            oUDT.TableName = "MG2S_DOSSIER_PJ"
+            oUDT.TableName = "IXVINOR_DOSSIER_PJ"
             oUDT.TableDescription = "Pièces Jointes dossier"
             ' A no-object table holds plain rows with no registered business object around them.
             oUDT.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             iRet = oUDT.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer la table MG2S_DOSSIER_PJ : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer la table IXVINOR_DOSSIER_PJ : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
             modif = True
         End If
 
-        If UDFExists("MG2S_DOSSIER_PJ", "Dossier") = False Then
+        If UDFExists("IXVINOR_DOSSIER_PJ", "Dossier") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
-            oUDF.TableName = "MG2S_DOSSIER_PJ"
+            oUDF.TableName = "IXVINOR_DOSSIER_PJ"
             oUDF.Name = "Dossier"
             oUDF.Description = "Dossier"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
@@ -408,48 +408,48 @@ Partial Module modSDOne
             oUDF.EditSize = 8
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'Dossier' pour la table 'MG2S_DOSSIER_PJ' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'Dossier' pour la table 'IXVINOR_DOSSIER_PJ' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
 
-        If UDFExists("MG2S_DOSSIER_PJ", "FileName") = False Then
+        If UDFExists("IXVINOR_DOSSIER_PJ", "FileName") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
-            oUDF.TableName = "MG2S_DOSSIER_PJ"
+            oUDF.TableName = "IXVINOR_DOSSIER_PJ"
             oUDF.Name = "FileName"
             oUDF.Description = "Nom du ficher"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.EditSize = 250
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'FileName' pour la table 'MG2S_DOSSIER_PJ' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'FileName' pour la table 'IXVINOR_DOSSIER_PJ' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
 
-        If UDFExists("MG2S_DOSSIER_PJ", "FileExt") = False Then
+        If UDFExists("IXVINOR_DOSSIER_PJ", "FileExt") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
-            oUDF.TableName = "MG2S_DOSSIER_PJ"
+            oUDF.TableName = "IXVINOR_DOSSIER_PJ"
             oUDF.Name = "FileExt"
             oUDF.Description = "Extension"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.EditSize = 15
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'FileExt' pour la table 'MG2S_DOSSIER_PJ' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'FileExt' pour la table 'IXVINOR_DOSSIER_PJ' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
 
-        If UDFExists("MG2S_DOSSIER_PJ", "FileAccess") = False Then
+        If UDFExists("IXVINOR_DOSSIER_PJ", "FileAccess") = False Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
-            oUDF.TableName = "MG2S_DOSSIER_PJ"
+            oUDF.TableName = "IXVINOR_DOSSIER_PJ"
             oUDF.Name = "FileAccess"
             oUDF.Description = "Lien vers le fichier"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Memo
@@ -457,7 +457,7 @@ Partial Module modSDOne
             oUDF.SubType = SAPbobsCOM.BoFldSubTypes.st_Link
             iRet = oUDF.Add()
             If iRet <> 0 Then
-                Fatal("Impossible de créer le champ 'FileAccess' pour la table 'MG2S_DOSSIER_PJ' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer le champ 'FileAccess' pour la table 'IXVINOR_DOSSIER_PJ' : " & SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
@@ -467,10 +467,10 @@ Partial Module modSDOne
         ' tables, while CreateIndex is passed the table name as registered. The index is unique on
         ' Dossier and FileName together, so the same file name can be attached once per dossier
         ' and a second row with that pair is refused.
-        If IndexExists("@MG2S_DOSSIER_PJ", "MG2S_PJKey") = False Then
-            iRet = CreateIndex("MG2S_DOSSIER_PJ", "MG2S_PJKey", "Dossier,FileName", True)
+        If IndexExists("@IXVINOR_DOSSIER_PJ", "IXVINOR_PJKey") = False Then
+            iRet = CreateIndex("IXVINOR_DOSSIER_PJ", "IXVINOR_PJKey", "Dossier,FileName", True)
             If iRet <> 0 Then
-                Fatal("Impossible de créer l'index 'MG2S_PJKey' pour la table '@MG2S_DOSSIER_PJ' : " & SBOcomp.GetLastErrorDescription)
+                Fatal("Impossible de créer l'index 'IXVINOR_PJKey' pour la table '@IXVINOR_DOSSIER_PJ' : " & SBOcomp.GetLastErrorDescription)
             End If
         End If
     End Sub

@@ -1,7 +1,7 @@
 Imports IXVINOR_SBOClass.SBOTools
-Imports SDOneTools.SDOneTools
+Imports SD_One_Tools.SDOneTools
 Imports SAPbobsCOM
-Imports ZIP
+Imports IXVINOR_ZIP
 Imports SAPbouiCOM.FormModeEnum
 Imports SAPbouiCOM.BoFormItemTypes
 Imports SAPbouiCOM

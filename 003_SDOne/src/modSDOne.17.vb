@@ -18,11 +18,11 @@ Partial Module modSDOne
 
 
         ' The table must exist before any of its fields can be added, so this check comes first.
-        If Not MG2S_SBOClass.SBOTools.UDTExists("MG2S_SD_IMPR") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDTExists("IXVINOR_SD_IMPR") Then
             oUDT = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
-            ' The DI API stores this table as @MG2S_SD_IMPR and prefixes each field with U_, so
+            ' The DI API stores this table as @IXVINOR_SD_IMPR and prefixes each field with U_, so
             ' MenuName becomes U_MenuName in queries.
-            oUDT.TableName = "MG2S_SD_IMPR"
+            oUDT.TableName = "IXVINOR_SD_IMPR"
             oUDT.TableDescription = "Impressions SD-ONE"
             ' bott_NoObject gives a plain table keyed by Code and Name, not tied to a user-defined
             ' object.
@@ -30,7 +30,7 @@ Partial Module modSDOne
             ret = oUDT.Add
             If ret <> 0 Then
                 ' Read the error text right after Add, before any other DI call replaces it.
-                modSDOne.Fatal("Impossible de créer la table MG2S_SD_IMPR : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer la table IXVINOR_SD_IMPR : " + SBOcomp.GetLastErrorDescription)
             End If
             ' Release each metadata object before the next GetBusinessObject call. The DI API
             ' refuses a new metadata object while an earlier one is still referenced.
@@ -39,65 +39,65 @@ Partial Module modSDOne
         End If
         ' A field is only created when it is missing. An existing field keeps its size, valid
         ' values and default, even if they differ from the ones below.
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_SD_IMPR", "MenuName") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_SD_IMPR", "MenuName") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_SD_IMPR"
+            oUDF.TableName = "IXVINOR_SD_IMPR"
             oUDF.Name = "MenuName"
             oUDF.Description = "Nom du menu"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.EditSize = 100
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'MenuName' pour la table 'MG2S_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'MenuName' pour la table 'IXVINOR_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_SD_IMPR", "RptFile") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_SD_IMPR", "RptFile") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_SD_IMPR"
+            oUDF.TableName = "IXVINOR_SD_IMPR"
             oUDF.Name = "RptFile"
             oUDF.Description = "Nom du fichier rpt"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 250
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'RptFile' pour la table 'MG2S_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'RptFile' pour la table 'IXVINOR_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_SD_IMPR", "ParamFile") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_SD_IMPR", "ParamFile") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_SD_IMPR"
+            oUDF.TableName = "IXVINOR_SD_IMPR"
             oUDF.Name = "ParamFile"
             oUDF.Description = "Nom du fichier param"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 250
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'ParamFile' pour la table 'MG2S_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'ParamFile' pour la table 'IXVINOR_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_SD_IMPR", "FormType") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_SD_IMPR", "FormType") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_SD_IMPR"
+            oUDF.TableName = "IXVINOR_SD_IMPR"
             oUDF.Name = "FormType"
             oUDF.Description = "Type de formulaire"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = H
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'FormType' pour la table 'MG2S_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'FormType' pour la table 'IXVINOR_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_SD_IMPR", "Active") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_SD_IMPR", "Active") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_SD_IMPR"
+            oUDF.TableName = "IXVINOR_SD_IMPR"
             oUDF.Name = "Active"
             oUDF.Description = "Actif"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
@@ -117,14 +117,14 @@ Partial Module modSDOne
             oUDF.DefaultValue = "N"
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'Active' pour la table 'MG2S_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'Active' pour la table 'IXVINOR_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_SD_IMPR", "IsMenu") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_SD_IMPR", "IsMenu") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_SD_IMPR"
+            oUDF.TableName = "IXVINOR_SD_IMPR"
             oUDF.Name = "IsMenu"
             oUDF.Description = "IsMenu"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
@@ -139,28 +139,28 @@ Partial Module modSDOne
             oUDF.DefaultValue = "Y"
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'IsMenu' pour la table 'MG2S_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'IsMenu' pour la table 'IXVINOR_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_SD_IMPR", "Ordre") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_SD_IMPR", "Ordre") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_SD_IMPR"
+            oUDF.TableName = "IXVINOR_SD_IMPR"
             oUDF.Name = "Ordre"
             oUDF.Description = "Ordre"
             ' No size is set, so the DI API default numeric size applies.
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'Ordre' pour la table 'MG2S_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'Ordre' pour la table 'IXVINOR_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_SD_IMPR", "UseActiveX") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_SD_IMPR", "UseActiveX") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_SD_IMPR"
+            oUDF.TableName = "IXVINOR_SD_IMPR"
             oUDF.Name = "UseActiveX"
             oUDF.Description = "Mode de paramétrage Crystal"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
@@ -174,7 +174,7 @@ Partial Module modSDOne
             oUDF.DefaultValue = "N"
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'UseActiveX' pour la table 'MG2S_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'UseActiveX' pour la table 'IXVINOR_SD_IMPR' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
@@ -191,49 +191,49 @@ Partial Module modSDOne
         Dim oUDF As SAPbobsCOM.UserFieldsMD
 
 
-        If Not MG2S_SBOClass.SBOTools.UDTExists("MG2S_PARAMTAB") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDTExists("IXVINOR_PARAMTAB") Then
             oUDT = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
-            oUDT.TableName = "MG2S_PARAMTAB"
+            oUDT.TableName = "IXVINOR_PARAMTAB"
             oUDT.TableDescription = "Tables supplémentaires SD-ONE"
             oUDT.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             ret = oUDT.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer la table MG2S_PARAMTAB : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer la table IXVINOR_PARAMTAB : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
             modif = True
         End If
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_PARAMTAB", "Name") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_PARAMTAB", "Name") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_PARAMTAB"
+            oUDF.TableName = "IXVINOR_PARAMTAB"
             oUDF.Name = "Name"
             oUDF.Description = "Nom de la table"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = H
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'Name' pour la table 'MG2S_PARAMTAB' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'Name' pour la table 'IXVINOR_PARAMTAB' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_PARAMTAB", "DisplayName") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_PARAMTAB", "DisplayName") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_PARAMTAB"
+            oUDF.TableName = "IXVINOR_PARAMTAB"
             oUDF.Name = "DisplayName"
             oUDF.Description = "Nom du menu d'acces"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 250
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'DisplayName' pour la table 'MG2S_PARAMTAB' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'DisplayName' pour la table 'IXVINOR_PARAMTAB' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_PARAMTAB", "Visible") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_PARAMTAB", "Visible") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_PARAMTAB"
+            oUDF.TableName = "IXVINOR_PARAMTAB"
             oUDF.Name = "Visible"
             oUDF.Description = "Visible"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
@@ -248,7 +248,7 @@ Partial Module modSDOne
             oUDF.DefaultValue = "Y"
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'Visible' pour la table 'MG2S_PARAMTAB' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'Visible' pour la table 'IXVINOR_PARAMTAB' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
@@ -263,68 +263,68 @@ Partial Module modSDOne
         Dim oUDF As SAPbobsCOM.UserFieldsMD
 
 
-        If Not MG2S_SBOClass.SBOTools.UDTExists("MG2S_DOSSIERZU") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDTExists("IXVINOR_DOSSIERZU") Then
             oUDT = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
-            oUDT.TableName = "MG2S_DOSSIERZU"
+            oUDT.TableName = "IXVINOR_DOSSIERZU"
             oUDT.TableDescription = "Zones utilisateurs dossier"
             oUDT.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             ret = oUDT.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer la table MG2S_DOSSIERZU : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer la table IXVINOR_DOSSIERZU : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
             modif = True
         End If
 
         'Champ ZU GENERALITE
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_DOSSIERZU", "FieldID") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_DOSSIERZU", "FieldID") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_DOSSIERZU"
+            oUDF.TableName = "IXVINOR_DOSSIERZU"
             oUDF.Name = "FieldID"
             oUDF.Description = "Nom ZU"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = H
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'FieldID' pour la table 'MG2S_DOSSIERZU' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'FieldID' pour la table 'IXVINOR_DOSSIERZU' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
 
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_DOSSIERZU", "Description") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_DOSSIERZU", "Description") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_DOSSIERZU"
+            oUDF.TableName = "IXVINOR_DOSSIERZU"
             oUDF.Name = "Description"
             oUDF.Description = "Description ZU"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = H
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'Description' pour la table 'MG2S_DOSSIERZU' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'Description' pour la table 'IXVINOR_DOSSIERZU' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
 
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_DOSSIERZU", "PosX") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_DOSSIERZU", "PosX") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_DOSSIERZU"
+            oUDF.TableName = "IXVINOR_DOSSIERZU"
             oUDF.Name = "PosX"
             oUDF.Description = "Position colonne"
             ' No size is set, so the DI API default numeric size applies.
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'PosX' pour la table 'MG2S_DOSSIERZU' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'PosX' pour la table 'IXVINOR_DOSSIERZU' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
 
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_DOSSIERZU", "IsDisplayed") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_DOSSIERZU", "IsDisplayed") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_DOSSIERZU"
+            oUDF.TableName = "IXVINOR_DOSSIERZU"
             oUDF.Name = "IsDisplayed"
             oUDF.Description = "Affichée dans le dossier"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
@@ -338,14 +338,14 @@ Partial Module modSDOne
             oUDF.DefaultValue = "N"
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'IsDisplayed' pour la table 'MG2S_DOSSIERZU' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'IsDisplayed' pour la table 'IXVINOR_DOSSIERZU' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_DOSSIERZU", "IsReadOnly") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_DOSSIERZU", "IsReadOnly") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_DOSSIERZU"
+            oUDF.TableName = "IXVINOR_DOSSIERZU"
             oUDF.Name = "IsReadOnly"
             oUDF.Description = "Lecture Seule"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
@@ -359,15 +359,15 @@ Partial Module modSDOne
             oUDF.DefaultValue = "N"
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'IsReadOnly' pour la table 'MG2S_DOSSIERZU' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'IsReadOnly' pour la table 'IXVINOR_DOSSIERZU' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True
         End If
 
-        If Not MG2S_SBOClass.SBOTools.UDFExists("MG2S_DOSSIERZU", "DisplayType") Then
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_DOSSIERZU", "DisplayType") Then
             oUDF = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oUDF.TableName = "MG2S_DOSSIERZU"
+            oUDF.TableName = "IXVINOR_DOSSIERZU"
             oUDF.Name = "DisplayType"
             oUDF.Description = "Onglet d'affichage"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
@@ -384,7 +384,7 @@ Partial Module modSDOne
             oUDF.DefaultValue = "ZU"
             ret = oUDF.Add
             If ret <> 0 Then
-                modSDOne.Fatal("Impossible de créer le champ 'DisplayType' pour la table 'MG2S_DOSSIERZU' : " + SBOcomp.GetLastErrorDescription)
+                modSDOne.Fatal("Impossible de créer le champ 'DisplayType' pour la table 'IXVINOR_DOSSIERZU' : " + SBOcomp.GetLastErrorDescription)
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
             modif = True

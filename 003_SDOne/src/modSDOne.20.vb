@@ -1,6 +1,6 @@
-Imports MG2S_SBOClass
+Imports IXVINOR_SBOClass
 Imports System.Threading
-Imports MG2S_Waiter
+Imports IXVINOR_Waiter
 Imports SD_One_Tools
 
 Partial Module modSDOne
@@ -190,6 +190,7 @@ Partial Module modSDOne
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             End
         End Try
+        Application.Run()
     End Sub
 
     Private Sub LoadAuthorisations()
@@ -204,8 +205,8 @@ Partial Module modSDOne
         ListObjAccess &= "'-2','-3'"
 
         ' Purchase document types, and the '-1' marker, are checked only when HasAuth returns "F"
-        ' for MG2S_Achat_Valo.
-        If SBOTools.HasAuth("MG2S_Achat_Valo") = "F" Then
+        ' for IXVINOR_Achat_Valo.
+        If SBOTools.HasAuth("IXVINOR_Achat_Valo") = "F" Then
             If SBOcomp.Version >= "881000" Then
                 listAuth.Add("939", "540000006")
             End If
@@ -253,7 +254,7 @@ Partial Module modSDOne
         Next
         If ListObjAccess = "" Then ListObjAccess = "0"
 
-        If SBOTools.HasAuth("MG2S_Tache") = "F" Then
+        If SBOTools.HasAuth("IXVINOR_Tache") = "F" Then
             accesTache = True
         End If
 
@@ -276,7 +277,7 @@ Partial Module modSDOne
     End Sub
 
     ''' <summary>
-    ''' Creates or updates the saved searches that fill U_MG2S_Dossier on the document header and,
+    ''' Creates or updates the saved searches that fill U_IXVINOR_Dossier on the document header and,
     ''' when HasLine is true, on its lines. Purchase, sales and stock each use a different query.
     ''' </summary>
     Private Sub loadRecherches(ByRef tbtmp As SAPbobsCOM.Recordset, ByVal QueryCategorieID As String, ByVal FormUID As String, ByVal Table As String, ByVal type As String, Optional ByVal IsAchat As Boolean = False, Optional ByVal isStock As Boolean = False, Optional ByVal HasLine As Boolean = True, Optional ByVal pOverWrite As Boolean = False)
@@ -295,7 +296,7 @@ Partial Module modSDOne
         Else
             If Not isStock Then
                 ' #4323 et #4548 : filtre sur le client uniquement si le contrôle sur les vente est à NON
-                Dim filtreClient As String = " AND (""U_CardCode"" = $[{{TABLE}}.CardCode] OR EXISTS(SELECT 1 FROM ""@MG2S_PARAMGENERAUX"" WHERE ""U_CtrVente"" = 'N')) "
+                Dim filtreClient As String = " AND (""U_CardCode"" = $[{{TABLE}}.CardCode] OR EXISTS(SELECT 1 FROM ""@IXVINOR_PARAMGENERAUX"" WHERE ""U_CtrVente"" = 'N')) "
                 ' The client condition is appended to both branches of the UNION ALL. Rows are
                 ' restricted to the document's CardCode unless the general parameter U_CtrVente is
                 ' 'N'.
@@ -310,28 +311,28 @@ Partial Module modSDOne
 
         ' Any non-zero result from creating or updating the saved search stops the add-on through
         ' Fatal.
-        If MG2S_SBOClass.SBOTools.CheckFormatedSearch(QueryCategorieID, QueryName, SQl, FormUID, "U_MG2S_Dossier", "-1", Nothing, pOverWrite) <> 0 Then
+        If IXVINOR_SBOClass.SBOTools.CheckFormatedSearch(QueryCategorieID, QueryName, SQl, FormUID, "U_IXVINOR_Dossier", "-1", Nothing, pOverWrite) <> 0 Then
             Fatal("Impossible de créer ou modifier la requête '" & QueryName & "'")
         End If
 
         If HasLine Then
             SQl = TransformReqForCompatibiliy(My.Resources.resSQL_HANA.FMS_LoadRecherche_DossierLigne.Replace("{{TABLE}}", Table), False, False, True)
             If Not isStock Then
-                If MG2S_SBOClass.SBOTools.CheckFormatedSearch(QueryCategorieID, QueryName & "Ligne", SQl, FormUID, "38", "U_MG2S_Dossier", "1", pOverWrite) <> 0 Then
+                If IXVINOR_SBOClass.SBOTools.CheckFormatedSearch(QueryCategorieID, QueryName & "Ligne", SQl, FormUID, "38", "U_IXVINOR_Dossier", "1", pOverWrite) <> 0 Then
                     Fatal("Impossible de créer ou modifier la requête '" & QueryName & "Ligne'")
                 End If
-                If MG2S_SBOClass.SBOTools.CheckFormatedSearch(QueryCategorieID, QueryName & "Ligne", SQl, FormUID, "39", "U_MG2S_Dossier", "2", pOverWrite) <> 0 Then
+                If IXVINOR_SBOClass.SBOTools.CheckFormatedSearch(QueryCategorieID, QueryName & "Ligne", SQl, FormUID, "39", "U_IXVINOR_Dossier", "2", pOverWrite) <> 0 Then
                     Fatal("Impossible de créer ou modifier la requête '" & QueryName & "Ligne'")
                 End If
             Else
                 ' FormUID must be numeric here, because CDbl throws otherwise. Form 940 links the
                 ' line search to item "23"; other stock forms use "13".
                 If CDbl(FormUID) <> 940 Then
-                    If MG2S_SBOClass.SBOTools.CheckFormatedSearch(QueryCategorieID, QueryName & "Ligne", SQl, FormUID, "13", "U_MG2S_Dossier", "1", pOverWrite) <> 0 Then
+                    If IXVINOR_SBOClass.SBOTools.CheckFormatedSearch(QueryCategorieID, QueryName & "Ligne", SQl, FormUID, "13", "U_IXVINOR_Dossier", "1", pOverWrite) <> 0 Then
                         Fatal("Impossible de créer ou modifier la requête '" & QueryName & "Ligne'")
                     End If
                 Else
-                    If MG2S_SBOClass.SBOTools.CheckFormatedSearch(QueryCategorieID, QueryName & "Ligne", SQl, FormUID, "23", "U_MG2S_Dossier", "1", pOverWrite) <> 0 Then
+                    If IXVINOR_SBOClass.SBOTools.CheckFormatedSearch(QueryCategorieID, QueryName & "Ligne", SQl, FormUID, "23", "U_IXVINOR_Dossier", "1", pOverWrite) <> 0 Then
                         Fatal("Impossible de créer ou modifier la requête '" & QueryName & "Ligne'")
                     End If
                 End If
@@ -388,7 +389,7 @@ Partial Module modSDOne
 
         Dim LsttableType As New Collection
         For Each kk As String In SD_One_Tools.clsParamTab.TablesName(True)
-            tmp = "MG2S_Tab" & kk
+            tmp = "IXVINOR_Tab" & kk
             LsttableType.Add(tmp, tmp)
         Next
 
@@ -415,7 +416,7 @@ Partial Module modSDOne
                                 Filtre.AddEx(target.Trim)
                             End If
                         Next
-                        FormType_Recherche_Dossier = GetInternalKeyQuery("MG2S_Dossiers", "Recherche_Dossiers")
+                        FormType_Recherche_Dossier = GetInternalKeyQuery("IXVINOR_Dossiers", "Recherche_Dossiers")
                         If FormType_Recherche_Dossier <> "" Then
                             ' The internal key of the saved query gets "-U-R" appended to build
                             ' the form type. When the key is empty, nothing is filtered for it.
@@ -495,11 +496,11 @@ Partial Module modSDOne
             End If
 
             'Effectif
-            frmPere.Items.Item("U_MG2S_Effectif").Specific.String = sboBob.Format_MoneyToString(FrmSaisieTempsRapide.getValue("Effectif", dateD, hd, dateF, hf), SAPbobsCOM.BoMoneyPrecisionTypes.mpt_Quantity).Fields.Item(0).Value
+            frmPere.Items.Item("U_IXVINOR_Effectif").Specific.String = sboBob.Format_MoneyToString(FrmSaisieTempsRapide.getValue("Effectif", dateD, hd, dateF, hf), SAPbobsCOM.BoMoneyPrecisionTypes.mpt_Quantity).Fields.Item(0).Value
             'Trajet
-            frmPere.Items.Item("U_MG2S_Trajet").Specific.String = sboBob.Format_MoneyToString(FrmSaisieTempsRapide.getValue("Trajet", dateD, hd, dateF, hf), SAPbobsCOM.BoMoneyPrecisionTypes.mpt_Quantity).Fields.Item(0).Value
+            frmPere.Items.Item("U_IXVINOR_Trajet").Specific.String = sboBob.Format_MoneyToString(FrmSaisieTempsRapide.getValue("Trajet", dateD, hd, dateF, hf), SAPbobsCOM.BoMoneyPrecisionTypes.mpt_Quantity).Fields.Item(0).Value
             'Pause
-            frmPere.Items.Item("U_MG2S_Pause").Specific.String = sboBob.Format_MoneyToString(FrmSaisieTempsRapide.getValue("Pause", dateD, hd, dateF, hf), SAPbobsCOM.BoMoneyPrecisionTypes.mpt_Quantity).Fields.Item(0).Value
+            frmPere.Items.Item("U_IXVINOR_Pause").Specific.String = sboBob.Format_MoneyToString(FrmSaisieTempsRapide.getValue("Pause", dateD, hd, dateF, hf), SAPbobsCOM.BoMoneyPrecisionTypes.mpt_Quantity).Fields.Item(0).Value
 
         Catch ex As Exception
 

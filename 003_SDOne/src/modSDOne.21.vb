@@ -1,9 +1,9 @@
 Option Explicit On
 
 Imports SAPbouiCOM, SAPbobsCOM, ADODB
-Imports MG2S_ClassLib
-Imports MG2S_ClassLib.Objets, MG2S_ClassLib.ADOTools
-Imports MG2S_SBOClass.SBOTools, MG2S_CrystalTools.CrystalTools
+Imports IXVINOR_ClassLib
+Imports IXVINOR_ClassLib.Objets, IXVINOR_ClassLib.ADOTools
+Imports IXVINOR_SBOClass.SBOTools, IXVINOR_CrystalTools.CrystalTools
 Imports DataTable = System.Data.DataTable
 
 Partial Module modSDOne
@@ -15,14 +15,14 @@ Partial Module modSDOne
         DtNow = Now
         Dim oRecordSet As SAPbobsCOM.Recordset
         oRecordSet = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        oRecordSet.DoQuery("select ""U_MG2S_AllDossier"", ""Department"" from OUSR where ""USER_CODE""='" & StrClean(SBOcomp.UserName) & "'")
+        oRecordSet.DoQuery("select ""U_IXVINOR_AllDossier"", ""Department"" from OUSR where ""USER_CODE""='" & StrClean(SBOcomp.UserName) & "'")
 
         ' If the current user is not found, no department query runs and the recordset is already
         ' at its end, so the service combo gets no values.
         If Not oRecordSet.EoF Then
             ' Only "N" limits the list to the user's own department. Any other value, including
             ' empty, lists every department.
-            If oRecordSet.Fields.Item("U_MG2S_AllDossier").Value.ToString = "N" Then
+            If oRecordSet.Fields.Item("U_IXVINOR_AllDossier").Value.ToString = "N" Then
                 oRecordSet.DoQuery("select ""Code"", ""Name"" from OUDP where ""Code""='" & StrClean(oRecordSet.Fields.Item("Department").Value.ToString) & "'")
             Else
                 oRecordSet.DoQuery("select ""Code"", ""Name"" from OUDP")
@@ -68,7 +68,7 @@ Partial Module modSDOne
 
     End Sub
 
-    Private Sub SBOapp_FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean)
+    Private Sub SBOapp_FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles SBOapp.FormDataEvent
 
         ' After-action events go only to the billing assistant and stop here. Only before-action
         ' events reach the load handling and the activities assistant below.
@@ -142,9 +142,9 @@ Partial Module modSDOne
         lParamsType.Add(0)
         If SBOTools.IsB1HVersion Then
             ' HANA calls the procedure with CALL and parentheses, SQL Server with EXEC.
-            ADOTools.Statement.Add("PrepareListeDoc", "CALL ""MG2S_SD1_spPrepareListeDocDossier""(?)", ADOcnSBO, lParamsType, 60).Prepare()
+            ADOTools.Statement.Add("PrepareListeDoc", "CALL ""IXVINOR_SD1_spPrepareListeDocDossier""(?)", ADOcnSBO, lParamsType, 60).Prepare()
         Else
-            ADOTools.Statement.Add("PrepareListeDoc", "EXEC ""MG2S_SD1_spPrepareListeDocDossier"" ?", ADOcnSBO, lParamsType, 60).Prepare()
+            ADOTools.Statement.Add("PrepareListeDoc", "EXEC ""IXVINOR_SD1_spPrepareListeDocDossier"" ?", ADOcnSBO, lParamsType, 60).Prepare()
         End If
     End Sub
 
@@ -157,7 +157,7 @@ Partial Module modSDOne
             lStatement.SetParams(0, pDossier)
             lStatement.ExecuteNonQuery()
         Else
-            ADOcnSBO.Execute("EXEC ""MG2S_SD1_spPrepareListeDocDossier"" '" & StrClean(pDossier) & "'")
+            ADOcnSBO.Execute("EXEC ""IXVINOR_SD1_spPrepareListeDocDossier"" '" & StrClean(pDossier) & "'")
         End If
     End Sub
 
@@ -231,7 +231,7 @@ Partial Module modSDOne
             ' userID is cast to text so the keys are strings. Employees without a linked user are
             ' left out.
             Dim lSelect As String = "SELECT CAST(""userID"" AS VARCHAR(4)) AS ""userID"", ""lastName"", ""firstName"" FROM OHEM WHERE COALESCE(""userId"", -1) <> -1"
-            If pForTempsOnly Then lSelect &= " AND ""U_MG2S_ForTemps"" = 'Y'"
+            If pForTempsOnly Then lSelect &= " AND ""U_IXVINOR_ForTemps"" = 'Y'"
             Dim lDT As DataTable = QueryToDataTable(ADOcnSBO, lSelect, "")
 
             UsersID = New Dictionary(Of String, clsPerson)
@@ -250,7 +250,7 @@ Partial Module modSDOne
         End Function
 
         Public Shared Function GetTaux(pUserID As Integer) As Double
-            Dim lValue As String = SBOTools.GetSelect("SELECT ""U_MG2S_Taux"" FROM OHEM WHERE ""userId"" = " & pUserID.ToString)
+            Dim lValue As String = SBOTools.GetSelect("SELECT ""U_IXVINOR_Taux"" FROM OHEM WHERE ""userId"" = " & pUserID.ToString)
             ' An unknown user or an empty rate gives 0.
             If lValue = "" Then lValue = "0"
             Return xVal(lValue)
@@ -311,7 +311,7 @@ Partial Module modSDOne
         Public Shared Function GetLinesDocEntryDossierStatus(pTableName As String, pDocNum As Integer, pSeries As Integer) As DataTable
             ' Lines go in table pTableName & "1". GROUP BY returns one row per distinct DocEntry,
             ' dossier and line status, not one per line.
-            Return QueryToDataTable(ADOcnSBO, "SELECT T1.""DocEntry"", T1.""U_MG2S_Dossier"", T1.""LineStatus"" FROM " & pTableName & "1 AS T1 INNER JOIN O" & pTableName & " T0 ON T1.""DocEntry"" = T0.""DocEntry"" WHERE ""DocNum"" = " & pDocNum.ToString & " AND ""Series"" = " & pSeries.ToString & " GROUP BY T1.""DocEntry"", T1.""U_MG2S_Dossier"", T1.""LineStatus""", "")
+            Return QueryToDataTable(ADOcnSBO, "SELECT T1.""DocEntry"", T1.""U_IXVINOR_Dossier"", T1.""LineStatus"" FROM " & pTableName & "1 AS T1 INNER JOIN O" & pTableName & " T0 ON T1.""DocEntry"" = T0.""DocEntry"" WHERE ""DocNum"" = " & pDocNum.ToString & " AND ""Series"" = " & pSeries.ToString & " GROUP BY T1.""DocEntry"", T1.""U_IXVINOR_Dossier"", T1.""LineStatus""", "")
         End Function
 
     End Class
@@ -325,8 +325,8 @@ Partial Module modSDOne
     Public Class clsOUDP
 
         Public Name As String
-        Public MG2S_Next As String
-        Public MG2S_Cpt As Integer
+        Public IXVINOR_Next As String
+        Public IXVINOR_Cpt As Integer
 
         Public Sub New(ByVal pCode As String)
             Dim lDT As DataTable = QueryToDataTable(ADOcnSBO, "SELECT * FROM OUDP WHERE ""Code"" = '" & StrClean(pCode) & "'", "")
@@ -334,13 +334,13 @@ Partial Module modSDOne
             ' changes are not reflected in the instance.
             If lDT.Rows.Count = 0 Then Throw New Exception("Le département SAP (OUDP) avec le code " & pCode & " n'a pas été trouvé")
             Name = lDT.Rows(0)("Name")
-            MG2S_Next = lDT.Rows(0)("U_MG2S_Next")
-            MG2S_Cpt = lDT.Rows(0)("U_MG2S_Cpt")
+            IXVINOR_Next = lDT.Rows(0)("U_IXVINOR_Next")
+            IXVINOR_Cpt = lDT.Rows(0)("U_IXVINOR_Cpt")
         End Sub
 
-        Public Shared Sub UpdateMG2SNextInDB(pCode As String, pNewMG2S_Next As String)
-            ' Writes straight through ADO; instances already built keep their old MG2S_Next.
-            ADOcnSBO.Execute("UPDATE OUDP SET ""U_MG2S_Next"" = '" & StrClean(pNewMG2S_Next) & "' WHERE ""Code"" = '" & StrClean(pCode) & "'")
+        Public Shared Sub UpdateIXVINORNextInDB(pCode As String, pNewIXVINOR_Next As String)
+            ' Writes straight through ADO; instances already built keep their old IXVINOR_Next.
+            ADOcnSBO.Execute("UPDATE OUDP SET ""U_IXVINOR_Next"" = '" & StrClean(pNewIXVINOR_Next) & "' WHERE ""Code"" = '" & StrClean(pCode) & "'")
         End Sub
 
     End Class
@@ -349,7 +349,7 @@ Partial Module modSDOne
 
         Public Shared Function ProjectsActiveOrInDossier() As Dictionary(Of String, String)
             ' Inactive projects still referenced by a dossier stay in the list.
-            Dim lDT As DataTable = QueryToDataTable(ADOcnSBO, "SELECT ""PrjCode"", ""PrjName"" FROM OPRJ WHERE ""Active"" = 'Y' OR ""PrjCode"" IN (SELECT ""U_CodeProjet"" FROM ""@MG2S_DOSSIER"")", "")
+            Dim lDT As DataTable = QueryToDataTable(ADOcnSBO, "SELECT ""PrjCode"", ""PrjName"" FROM OPRJ WHERE ""Active"" = 'Y' OR ""PrjCode"" IN (SELECT ""U_CodeProjet"" FROM ""@IXVINOR_DOSSIER"")", "")
             ProjectsActiveOrInDossier = New Dictionary(Of String, String)
             For Each lDR As DataRow In lDT.Rows
                 ProjectsActiveOrInDossier.Add(lDR("PrjCode"), lDR("PrjName"))

@@ -17,7 +17,7 @@ Partial Module modSDOne
 	'   Function   : SBOApp_ItemEvent(ByVal FormUID As String,ByVal pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean) 
 	'   Descriptif : Traitement des evenements
 	' ******************************************************************************
-	Private Sub SBOapp_ItemEvent(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean)
+	Private Sub SBOapp_ItemEvent(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean) Handles SBOapp.ItemEvent
 
 		' Runs first for every form and every event, outside the outer Try, so an exception here
 		' is not caught by the status bar handler below.

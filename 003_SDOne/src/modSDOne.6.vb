@@ -1,6 +1,6 @@
-Imports MG2S_ClassLib.Objets
-Imports MG2S_SBOClass
-Imports MG2S_SBOClass.SBOTools
+Imports IXVINOR_ClassLib.Objets
+Imports IXVINOR_SBOClass
+Imports IXVINOR_SBOClass.SBOTools
 Imports SD_One_Tools
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
@@ -48,8 +48,8 @@ Partial Module modSDOne
             ' both branches of the NeedInitDB test further down.
             SBOapp.MetadataAutoRefresh = False
 
-            ' This notice is shown only when MG2S_ArtRef is missing.
-            If Not UDTExists("MG2S_ArtRef") Then
+            ' This notice is shown only when IXVINOR_ArtRef is missing.
+            If Not UDTExists("IXVINOR_ArtRef") Then
                 SBOTools.StatusBarSetText("SD-One : Préparation à la première utilisation... Merci de bien vouloir patienter.", CType(5, SAPbouiCOM.BoMessageTime), CType(-1, SAPbouiCOM.BoStatusBarMessageType))
             End If
 
@@ -57,9 +57,9 @@ Partial Module modSDOne
             LicenseLib.CheckInstall(NeedInitDB)
 
             'Vérification de la table système de stockage SQL 
-            If Not UDTExists("MG2S_SBOTSQL") Then
+            If Not UDTExists("IXVINOR_SBOTSQL") Then
                 If Not InitMG2S_SBOTSQL() Then
-                    Fatal("Impossible d'initialiser la table  'MG2S_SBOTSQL' : " & SBOcomp.GetLastErrorDescription())
+                    Fatal("Impossible d'initialiser la table  'IXVINOR_SBOTSQL' : " & SBOcomp.GetLastErrorDescription())
                 End If
                 ' Creating the SQL storage table alone is enough to require the database refresh
                 ' at the end.
@@ -76,9 +76,9 @@ Partial Module modSDOne
             End If
 
 
-            ' The creation prompt appears only when MG2S_Dossier is missing. If the user declines,
+            ' The creation prompt appears only when IXVINOR_Dossier is missing. If the user declines,
             ' TableDos stays False and Fatal is called below.
-            Dim TableDos As Boolean = UDTExists("MG2S_Dossier")
+            Dim TableDos As Boolean = UDTExists("IXVINOR_Dossier")
             If Not TableDos Then
                 If MsgBox("L'installation de SD-One necéssite la création de tables et zones utilisateur. Continuer?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                     Dim pL As Integer
@@ -86,7 +86,7 @@ Partial Module modSDOne
 
                     '--- Création de la table Dossier ---
                     oUserTablesMD = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables), SAPbobsCOM.UserTablesMD)
-                    oUserTablesMD.TableName = "MG2S_Dossier"
+                    oUserTablesMD.TableName = "IXVINOR_Dossier"
                     oUserTablesMD.TableDescription = "Listes des dossiers"
                     oUserTablesMD.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
                     pL = oUserTablesMD.Add
@@ -94,7 +94,7 @@ Partial Module modSDOne
                     ' Add returns 0 on success. Any other value is reported with the company's
                     ' last error text.
                     If pL <> 0 Then
-                        Fatal("Impossible de créer la table MG2S_Dossier : " & SBOcomp.GetLastErrorDescription())
+                        Fatal("Impossible de créer la table IXVINOR_Dossier : " & SBOcomp.GetLastErrorDescription())
                     End If
                     Marshal.ReleaseComObject(oUserTablesMD)
 
@@ -112,42 +112,42 @@ Partial Module modSDOne
             LoadFieldSize()
 
             Dim TailleChampsUDF As New System.Collections.Generic.Dictionary(Of String, Integer)
-            'MG2S_Dossier
-            TailleChampsUDF.Add("MG2S_DOSSIER|CardCode", SizeOfCardCode)
+            'IXVINOR_Dossier
+            TailleChampsUDF.Add("IXVINOR_DOSSIER|CardCode", SizeOfCardCode)
             ' Status is sized two characters above the code size. For example, a SizeOfCodeTU of
             ' 30 gives 32.
-            TailleChampsUDF.Add("MG2S_DOSSIER|Status", SizeOfCodeTU + 2)
-            TailleChampsUDF.Add("MG2S_DOSSIER|CodeProjet", SizeOfProject)
-            TailleChampsUDF.Add("MG2S_DOSSIER|CodeAdresse", SizeOfAdresse)
-            TailleChampsUDF.Add("MG2S_DOSSIER|TypeDossier", SizeOfCodeTU)
-            TailleChampsUDF.Add("MG2S_DOSSIER|Contact", SizeOfContacts)
-            TailleChampsUDF.Add("MG2S_DOSSIER_PJ|Dossier", SizeOfCodeTU)
-            TailleChampsUDF.Add("MG2S_FRAIS|Dossier", SizeOfCodeTU)
-            TailleChampsUDF.Add("MG2S_MARGES_PARAMS|Dossier", SizeOfCodeTU)
-            TailleChampsUDF.Add("MG2S_SUIVITACHE|Dossier", SizeOfCodeTU)
-            TailleChampsUDF.Add("MG2S_SUIVITACHE|CardCode", SizeOfCardCode)
-            TailleChampsUDF.Add("MG2S_SUIVITACHE|Contact", SizeOfContacts)
-            TailleChampsUDF.Add("MG2S_TACHE|TacheSup", SizeOfCodeTU)
-            TailleChampsUDF.Add("MG2S_TACHE|Partenaire", SizeOfCardCode)
-            TailleChampsUDF.Add("MG2S_TACHESDOSSIERS|TypeDossier", SizeOfCodeTU)
-            TailleChampsUDF.Add("MG2S_TACHESDOSSIERS|IdTache", SizeOfCodeTU)
-            TailleChampsUDF.Add("OCLG|MG2S_Dossier", SizeOfCodeTU)
-            TailleChampsUDF.Add("OCRD|MG2S_SD1_PRPCODE", SizeOfCardCode)
-            TailleChampsUDF.Add("OQUT|MG2S_Dossier", SizeOfCodeTU)
-            TailleChampsUDF.Add("OQUT|MG2S_TypeDossier", SizeOfCodeTU)
-            TailleChampsUDF.Add("ORCT|MG2S_Dossier", SizeOfCodeTU)
-            TailleChampsUDF.Add("QUT1|MG2S_Dossier", SizeOfCodeTU)
-            TailleChampsUDF.Add("QUT1|MG2S_TacheDossier", SizeOfCodeTU)
+            TailleChampsUDF.Add("IXVINOR_DOSSIER|Status", SizeOfCodeTU + 2)
+            TailleChampsUDF.Add("IXVINOR_DOSSIER|CodeProjet", SizeOfProject)
+            TailleChampsUDF.Add("IXVINOR_DOSSIER|CodeAdresse", SizeOfAdresse)
+            TailleChampsUDF.Add("IXVINOR_DOSSIER|TypeDossier", SizeOfCodeTU)
+            TailleChampsUDF.Add("IXVINOR_DOSSIER|Contact", SizeOfContacts)
+            TailleChampsUDF.Add("IXVINOR_DOSSIER_PJ|Dossier", SizeOfCodeTU)
+            TailleChampsUDF.Add("IXVINOR_FRAIS|Dossier", SizeOfCodeTU)
+            TailleChampsUDF.Add("IXVINOR_MARGES_PARAMS|Dossier", SizeOfCodeTU)
+            TailleChampsUDF.Add("IXVINOR_SUIVITACHE|Dossier", SizeOfCodeTU)
+            TailleChampsUDF.Add("IXVINOR_SUIVITACHE|CardCode", SizeOfCardCode)
+            TailleChampsUDF.Add("IXVINOR_SUIVITACHE|Contact", SizeOfContacts)
+            TailleChampsUDF.Add("IXVINOR_TACHE|TacheSup", SizeOfCodeTU)
+            TailleChampsUDF.Add("IXVINOR_TACHE|Partenaire", SizeOfCardCode)
+            TailleChampsUDF.Add("IXVINOR_TACHESDOSSIERS|TypeDossier", SizeOfCodeTU)
+            TailleChampsUDF.Add("IXVINOR_TACHESDOSSIERS|IdTache", SizeOfCodeTU)
+            TailleChampsUDF.Add("OCLG|IXVINOR_Dossier", SizeOfCodeTU)
+            TailleChampsUDF.Add("OCRD|IXVINOR_SD1_PRPCODE", SizeOfCardCode)
+            TailleChampsUDF.Add("OQUT|IXVINOR_Dossier", SizeOfCodeTU)
+            TailleChampsUDF.Add("OQUT|IXVINOR_TypeDossier", SizeOfCodeTU)
+            TailleChampsUDF.Add("ORCT|IXVINOR_Dossier", SizeOfCodeTU)
+            TailleChampsUDF.Add("QUT1|IXVINOR_Dossier", SizeOfCodeTU)
+            TailleChampsUDF.Add("QUT1|IXVINOR_TacheDossier", SizeOfCodeTU)
 
-            Dim NewFMSCreate As New MG2S_SBOClass.SBOTools.DI.UserMetaDataDefinitionsManager
+            Dim NewFMSCreate As New IXVINOR_SBOClass.SBOTools.DI.UserMetaDataDefinitionsManager
             ' The definitions file is read from the folder the application started from.
             NewFMSCreate.LoadDefs(System.Windows.Forms.Application.StartupPath & "\SD-One.o1umd")
 
             Dim NbZUFound As Integer = 0
             For Each ligne As DataRow In NewFMSCreate.ds.Tables("CUFD").Rows
                 ' The key is built from the upper-cased table name without "@", plus "|", plus the
-                ' alias in its original case. For example, "@MG2S_Dossier" and "CardCode" give
-                ' "MG2S_DOSSIER|CardCode". The dictionary compares keys case-sensitively, so its
+                ' alias in its original case. For example, "@IXVINOR_Dossier" and "CardCode" give
+                ' "IXVINOR_DOSSIER|CardCode". The dictionary compares keys case-sensitively, so its
                 ' entries must follow this exact casing.
                 Dim PK As String = ligne.Item("TableID").ToString.ToUpper.Replace("@", "") + "|" + ligne.Item("AliasID")
                 If TailleChampsUDF.ContainsKey(PK) Then
@@ -193,74 +193,74 @@ Partial Module modSDOne
             Next
 
             clsSuiviTache.InitLineNumAfterCreateField()
-            NeedInitDB = NeedInitDB Or ResizeUDF("MG2S_DOSSIER", "Libelle", 200)
-            NeedInitDB = NeedInitDB Or RemoveUDT("MG2S_Marges")
-            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "MG2S_Taux", "SD-One : Taux horaire")
-            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "MG2S_Dossier", "SD-One : Dossier")
-            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "MG2S_Trajet", "SD-One : Trajet (H)")
-            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "MG2S_Effectif", "SD-One : Travail effectif (H)")
-            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "MG2S_Pause", "SD-One : Pause déjeuner (H)")
-            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "MG2S_LinkedOrder", "SD-One : Document lié")
-            ' This adds "-" only while MG2S_LinkedObj still has exactly two valid values.
-            NeedInitDB = NeedInitDB Or AddValidValueInUDF("OCLG", "MG2S_LinkedObj", "-", "Aucun", 2, True)
-            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "MG2S_LinkedObj", "SD-One : Type de document")
-            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "MG2S_LinkOrdrL", "SD-One : Ligne de document")
-            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "MG2S_LinkedTache", "SD-One : Tâche liée")
-            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "MG2S_Facturabl", "SD-One : Facturable")
-            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "MG2S_FactuHT", "SD-One : Facturation HT")
-            NeedInitDB = NeedInitDB Or ResizeUDF("MG2S_TACHE", "Description", 60)
-            NeedInitDB = NeedInitDB Or RenameUDF("OHEM", "MG2S_Taux", "SD-One : Taux horaire")
-            NeedInitDB = NeedInitDB Or RenameUDF("OHEM", "MG2S_ForTemps", "SD-One : Saisie de temps")
-            NeedInitDB = NeedInitDB Or RenameUDF("OINV", "MG2S_Dossier", "SD-One : Dossier")
-            NeedInitDB = NeedInitDB Or RenameUDF("OINV", "MG2S_TypeDossier", "SD-One : Type de dossier")
-            NeedInitDB = NeedInitDB Or RenameUDF("INV1", "MG2S_Dossier", "SD-One : Code dossier")
-            ' This moves MG2S_BasePrice values into MG2S_BaseAchat in IGE1, then drops
-            ' MG2S_BasePrice from INV1.
-            NeedInitDB = NeedInitDB Or FusionUDFs("INV1", "MG2S_BasePrice", "MG2S_BaseAchat", "IGE1")
-            NeedInitDB = NeedInitDB Or RenameUDF("INV1", "MG2S_Four", "DalvaBex : Fournisseur")
-            NeedInitDB = NeedInitDB Or RenameUDF("INV1", "MG2S_FourName", "DalvaBex : Nom fournisseur")
-            NeedInitDB = NeedInitDB Or RenameUDF("INV1", "MG2S_LinkAct", "SD-One : Activité(s) liée(s)")
-            NeedInitDB = NeedInitDB Or RenameUDF("INV1", "MG2S_TacheDossier", "SD-One : Tâche liée")
-            NeedInitDB = NeedInitDB Or RenameUDF("ORCT", "MG2S_Dossier", "SD-One : Dossier")
-            NeedInitDB = NeedInitDB Or RenameUDF("OUSR", "MG2S_AllDossier", "SD-One : Accés total")
-            NeedInitDB = NeedInitDB Or RenameUDF("OITB", "MG2S_Temps", "SD-One : Groupe M.O.")
+            NeedInitDB = NeedInitDB Or ResizeUDF("IXVINOR_DOSSIER", "Libelle", 200)
+            NeedInitDB = NeedInitDB Or RemoveUDT("IXVINOR_Marges")
+            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "IXVINOR_Taux", "SD-One : Taux horaire")
+            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "IXVINOR_Dossier", "SD-One : Dossier")
+            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "IXVINOR_Trajet", "SD-One : Trajet (H)")
+            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "IXVINOR_Effectif", "SD-One : Travail effectif (H)")
+            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "IXVINOR_Pause", "SD-One : Pause déjeuner (H)")
+            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "IXVINOR_LinkedOrder", "SD-One : Document lié")
+            ' This adds "-" only while IXVINOR_LinkedObj still has exactly two valid values.
+            NeedInitDB = NeedInitDB Or AddValidValueInUDF("OCLG", "IXVINOR_LinkedObj", "-", "Aucun", 2, True)
+            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "IXVINOR_LinkedObj", "SD-One : Type de document")
+            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "IXVINOR_LinkOrdrL", "SD-One : Ligne de document")
+            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "IXVINOR_LinkedTache", "SD-One : Tâche liée")
+            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "IXVINOR_Facturabl", "SD-One : Facturable")
+            NeedInitDB = NeedInitDB Or RenameUDF("OCLG", "IXVINOR_FactuHT", "SD-One : Facturation HT")
+            NeedInitDB = NeedInitDB Or ResizeUDF("IXVINOR_TACHE", "Description", 60)
+            NeedInitDB = NeedInitDB Or RenameUDF("OHEM", "IXVINOR_Taux", "SD-One : Taux horaire")
+            NeedInitDB = NeedInitDB Or RenameUDF("OHEM", "IXVINOR_ForTemps", "SD-One : Saisie de temps")
+            NeedInitDB = NeedInitDB Or RenameUDF("OINV", "IXVINOR_Dossier", "SD-One : Dossier")
+            NeedInitDB = NeedInitDB Or RenameUDF("OINV", "IXVINOR_TypeDossier", "SD-One : Type de dossier")
+            NeedInitDB = NeedInitDB Or RenameUDF("INV1", "IXVINOR_Dossier", "SD-One : Code dossier")
+            ' This moves IXVINOR_BasePrice values into IXVINOR_BaseAchat in IGE1, then drops
+            ' IXVINOR_BasePrice from INV1.
+            NeedInitDB = NeedInitDB Or FusionUDFs("INV1", "IXVINOR_BasePrice", "IXVINOR_BaseAchat", "IGE1")
+            NeedInitDB = NeedInitDB Or RenameUDF("INV1", "IXVINOR_Four", "DalvaBex : Fournisseur")
+            NeedInitDB = NeedInitDB Or RenameUDF("INV1", "IXVINOR_FourName", "DalvaBex : Nom fournisseur")
+            NeedInitDB = NeedInitDB Or RenameUDF("INV1", "IXVINOR_LinkAct", "SD-One : Activité(s) liée(s)")
+            NeedInitDB = NeedInitDB Or RenameUDF("INV1", "IXVINOR_TacheDossier", "SD-One : Tâche liée")
+            NeedInitDB = NeedInitDB Or RenameUDF("ORCT", "IXVINOR_Dossier", "SD-One : Dossier")
+            NeedInitDB = NeedInitDB Or RenameUDF("OUSR", "IXVINOR_AllDossier", "SD-One : Accés total")
+            NeedInitDB = NeedInitDB Or RenameUDF("OITB", "IXVINOR_Temps", "SD-One : Groupe M.O.")
 
-            ' Only the tables in clsParamTab.TablesName that already exist get the MG2S_Dossier
+            ' Only the tables in clsParamTab.TablesName that already exist get the IXVINOR_Dossier
             ' field and the IDossier index.
             For Each TableTrace As String In clsParamTab.TablesName
                 If UDTExists(TableTrace) Then
                     Dim pL As Integer
                     ' Existence checks take the SQL table name with "@". The UserFieldsMD object
                     ' and CreateIndex below get the bare name.
-                    If Not UDFExists("@" & TableTrace, "MG2S_Dossier") Then
+                    If Not UDFExists("@" & TableTrace, "IXVINOR_Dossier") Then
                         Dim oUserFieldsMD As SAPbobsCOM.UserFieldsMD
 
                         oUserFieldsMD = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
                         oUserFieldsMD.TableName = TableTrace
-                        oUserFieldsMD.Name = "MG2S_Dossier"
+                        oUserFieldsMD.Name = "IXVINOR_Dossier"
                         oUserFieldsMD.Description = "Dossier"
                         oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
                         oUserFieldsMD.Size = SizeOfCodeTU
                         pL = oUserFieldsMD.Add
                         If pL <> 0 Then
-                            Fatal("Impossible de créer le champ 'MG2S_Dossier' pour la table '" & TableTrace & "' : " & SBOcomp.GetLastErrorDescription())
+                            Fatal("Impossible de créer le champ 'IXVINOR_Dossier' pour la table '" & TableTrace & "' : " & SBOcomp.GetLastErrorDescription())
                         End If
                         Marshal.ReleaseComObject(oUserFieldsMD)
 
                         NeedInitDB = True
                     End If
 
-                    ' The index is on MG2S_Dossier, so it must be created after the field above.
+                    ' The index is on IXVINOR_Dossier, so it must be created after the field above.
                     ' Creating it does not set NeedInitDB.
                     If Not IndexExists("@" & TableTrace, "IDossier") Then
-                        pL = SBOTools.CreateIndex(TableTrace, "IDossier", "MG2S_Dossier", False)
+                        pL = SBOTools.CreateIndex(TableTrace, "IDossier", "IXVINOR_Dossier", False)
                         If pL <> 0 Then
                             Fatal("Impossible de créer l'index 'IDossier' pour la table '" & TableTrace & "' : " & SBOcomp.GetLastErrorDescription())
                         End If
                     End If
                     ' A field just created already has SizeOfCodeTU. This step grows existing
                     ' fields that are smaller than the current code size.
-                    NeedInitDB = NeedInitDB Or ResizeUDF("@" & TableTrace, "MG2S_Dossier", SizeOfCodeTU)
+                    NeedInitDB = NeedInitDB Or ResizeUDF("@" & TableTrace, "IXVINOR_Dossier", SizeOfCodeTU)
                 End If
             Next
 
@@ -297,60 +297,60 @@ Partial Module modSDOne
             End If
 
             'AUTORISATIONS
-            CheckAuth("MG2S_SD-One", AppName, SAPbobsCOM.BoUPTOptions.bou_FullNone, Nothing, Nothing, False)
+            CheckAuth("IXVINOR_SD-One", AppName, SAPbobsCOM.BoUPTOptions.bou_FullNone, Nothing, Nothing, False)
 
-            ' Each entry names as parent an ID registered above it, with "MG2S_SD-One" first. Keep
+            ' Each entry names as parent an ID registered above it, with "IXVINOR_SD-One" first. Keep
             ' parents before their children.
-            CheckAuth("MG2S_Dossier", "Accés au dossier", SAPbobsCOM.BoUPTOptions.bou_FullReadNone, "MG2S_SD-One", "MG2S_Dossier", False)
-            CheckAuth("MG2S_DossierMan", "Numérotation manuelle des dossier", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One", Nothing, False)
-            CheckAuth("MG2S_Achat_Valo", "Achats valorisés", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One", Nothing, False)
-            CheckAuth("MG2S_Tache", "Accès au Tâches", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One", Nothing, False)
-            CheckAuth("MG2S_CloseDos", "Clôture de dossiers", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One", Nothing, False)
-            CheckAuth("MG2S_CancelDos", "Annulation de dossiers", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One", Nothing, False)
-            CheckAuth("MG2S_UClosedDos", "Modification dossiers cloturés", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One", Nothing, False)
-            CheckAuth("MG2S_UCanceledDos", "Modification dossiers annulés", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One", Nothing, False)
+            CheckAuth("IXVINOR_Dossier", "Accés au dossier", SAPbobsCOM.BoUPTOptions.bou_FullReadNone, "IXVINOR_SD-One", "IXVINOR_Dossier", False)
+            CheckAuth("IXVINOR_DossierMan", "Numérotation manuelle des dossier", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One", Nothing, False)
+            CheckAuth("IXVINOR_Achat_Valo", "Achats valorisés", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One", Nothing, False)
+            CheckAuth("IXVINOR_Tache", "Accès au Tâches", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One", Nothing, False)
+            CheckAuth("IXVINOR_CloseDos", "Clôture de dossiers", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One", Nothing, False)
+            CheckAuth("IXVINOR_CancelDos", "Annulation de dossiers", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One", Nothing, False)
+            CheckAuth("IXVINOR_UClosedDos", "Modification dossiers cloturés", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One", Nothing, False)
+            CheckAuth("IXVINOR_UCanceledDos", "Modification dossiers annulés", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One", Nothing, False)
 
             'Outils
-            CheckAuth("MG2S_SD-One_Outils", "Outils", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One", Nothing, False)
-            CheckAuth("MG2S_SaisieTemps", "Saisie rapide des temps", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One_Outils", "MG2S_TempsRapide", False)
-            CheckAuth("MG2S_AssValidCom", "Assistant de validation de commande", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One_Outils", "MG2S_AsValCom", False)
-            CheckAuth("MG2S_AssCreaActivite", "Assistant de création d'activités", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One_Outils", "MG2S_ACA", False)
-            CheckAuth("MG2S_AssFacturation", "Assistant de facturation de prestations", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One_Outils", "MG2S_AF", False)
-            CheckAuth("MG2S_ChangAffActDoc", "Changement d'affectation pour les activités", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One_Outils", "MG2S_CAAD", False)
-            CheckAuth("MG2S_MajLigne", "Mise à jour des lignes de documents", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One_Outils", Nothing, False)
-            CheckAuth("MG2S_AssAchPJ", "Facturation d'achat avec pièce jointe", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One_Outils", Nothing, False)
+            CheckAuth("IXVINOR_SD-One_Outils", "Outils", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One", Nothing, False)
+            CheckAuth("IXVINOR_SaisieTemps", "Saisie rapide des temps", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One_Outils", "IXVINOR_TempsRapide", False)
+            CheckAuth("IXVINOR_AssValidCom", "Assistant de validation de commande", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One_Outils", "IXVINOR_AsValCom", False)
+            CheckAuth("IXVINOR_AssCreaActivite", "Assistant de création d'activités", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One_Outils", "IXVINOR_ACA", False)
+            CheckAuth("IXVINOR_AssFacturation", "Assistant de facturation de prestations", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One_Outils", "IXVINOR_AF", False)
+            CheckAuth("IXVINOR_ChangAffActDoc", "Changement d'affectation pour les activités", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One_Outils", "IXVINOR_CAAD", False)
+            CheckAuth("IXVINOR_MajLigne", "Mise à jour des lignes de documents", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One_Outils", Nothing, False)
+            CheckAuth("IXVINOR_AssAchPJ", "Facturation d'achat avec pièce jointe", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One_Outils", Nothing, False)
 
             'Impression
-            CheckAuth("MG2S_Impression", "Impression de documents", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One", Nothing, False)
+            CheckAuth("IXVINOR_Impression", "Impression de documents", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One", Nothing, False)
 
             'Paramètres
-            CheckAuth("MG2S_SD-One_Param", "Paramètres", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One", Nothing, False)
-            CheckAuth("MG2S_ParamGen", "Paramètres généraux", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One_Param", "MG2S_Param", False)
-            CheckAuth("MG2S_TacheList", "Liste des tâches", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One_Param", "MG2S_Taches", False)
-            CheckAuth("MG2S_LnkTache", "Affectation par type de dossier", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One_Param", "MG2S_LnkTaches", False)
-            CheckAuth("MG2S_OptSaisie", "Options de saisie rapide", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One_Param", "MG2S_OptSaisie", False)
-            CheckAuth("MG2S_NumDossier", "Numérotation des dossiers", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One_Param", "MG2S_PNumDos", False)
-            CheckAuth("MG2S_ParamZU", "Définition des ZU dossiers", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One_Param", "MG2S_DossierZU", False)
+            CheckAuth("IXVINOR_SD-One_Param", "Paramètres", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One", Nothing, False)
+            CheckAuth("IXVINOR_ParamGen", "Paramètres généraux", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One_Param", "IXVINOR_Param", False)
+            CheckAuth("IXVINOR_TacheList", "Liste des tâches", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One_Param", "IXVINOR_Taches", False)
+            CheckAuth("IXVINOR_LnkTache", "Affectation par type de dossier", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One_Param", "IXVINOR_LnkTaches", False)
+            CheckAuth("IXVINOR_OptSaisie", "Options de saisie rapide", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One_Param", "IXVINOR_OptSaisie", False)
+            CheckAuth("IXVINOR_NumDossier", "Numérotation des dossiers", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One_Param", "IXVINOR_PNumDos", False)
+            CheckAuth("IXVINOR_ParamZU", "Définition des ZU dossiers", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One_Param", "IXVINOR_DossierZU", False)
 
             'Objets Utilisateur
-            CheckAuth("MG2S_SD-One_UDT", "Tables utilisateur", SAPbobsCOM.BoUPTOptions.bou_FullNone, "MG2S_SD-One", Nothing, False)
-            CheckAuth("MG2S_Dossier", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_Dossier_PJ", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_DossiersType", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_Frais", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_FraisType", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_ParamGeneraux", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_ParamHoraires", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_ParamTemps", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_SD_Impr", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_OptSaisie", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_SuiviTache", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_Tache", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_TachesDossiers", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_TacheStatus", "MG2S_SD-One_UDT")
+            CheckAuth("IXVINOR_SD-One_UDT", "Tables utilisateur", SAPbobsCOM.BoUPTOptions.bou_FullNone, "IXVINOR_SD-One", Nothing, False)
+            CheckAuth("IXVINOR_Dossier", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_Dossier_PJ", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_DossiersType", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_Frais", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_FraisType", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_ParamGeneraux", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_ParamHoraires", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_ParamTemps", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_SD_Impr", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_OptSaisie", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_SuiviTache", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_Tache", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_TachesDossiers", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_TacheStatus", "IXVINOR_SD-One_UDT")
             'Lien avec le dossier
-            CheckAuth("MG2S_DossierStatus", "MG2S_SD-One_UDT")
-            CheckAuth("MG2S_DossierZU", "MG2S_SD-One_UDT")
+            CheckAuth("IXVINOR_DossierStatus", "IXVINOR_SD-One_UDT")
+            CheckAuth("IXVINOR_DossierZU", "IXVINOR_SD-One_UDT")
 
             'Création des paramètres de bases s'ils ne sont pas présent (non consultable ou modifiable dans le client SAP)
             PreParamBase()

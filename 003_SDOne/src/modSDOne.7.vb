@@ -190,9 +190,9 @@ Partial Module modSDOne
         ' FROM DUMMY is kept here. The same query and name are then attached to both the start and
         ' end date columns.
         SBO_f = TransformReqForCompatibiliy("SELECT CAST('1980-01-01' AS DATETIME) AS ""Date"" FROM DUMMY",
-                                            pRemoveFROMDummy:=False,
-                                            pRemoveLeadingUnion:=False,
-                                            pIsPaver:=True)
+                                            pReplaceFROMDUMMYToNothing:=False,
+                                            pReplaceNCLOBToNTEXT:=False,
+                                            pReplaceDoublePipeToPlus:=True)
         If SBOTools.CheckFormatedSearch(qCatName, "Recherche_DateNonPlannification", CStr(SBO_f), "IXVINOR_ACA", "GR_3", "Date de début", Nothing, pforce) <> 0 Then
             Fatal("Impossible de créer ou modifier la requête 'Recherche_DateNonPlannification'")
         End If

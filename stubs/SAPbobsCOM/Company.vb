@@ -155,21 +155,23 @@ Public Class Company
     End Function
 
     Friend Function Exec(sql As String, ParamArray args() As Object) As Integer
-        Using cmd = Command(sql, args)
-            Return cmd.ExecuteNonQuery()
-        End Using
+        SyncLock Me
+            Using cmd = Command(sql, args)
+                Return cmd.ExecuteNonQuery()
+            End Using
+        End SyncLock
     End Function
 
     Friend Function Scalar(sql As String, ParamArray args() As Object) As Object
-        Using cmd = Command(sql, args)
-            Dim v = cmd.ExecuteScalar()
-            Return If(v Is DBNull.Value, Nothing, v)
-        End Using
+        Dim r = Query(sql, args)
+        If r.Rows.Count = 0 OrElse r.Rows(0)(0) Is DBNull.Value Then Return Nothing
+        Return r.Rows(0)(0)
     End Function
 
     ' Runs sql and keeps the first result that has columns (a procedure may answer several).
     Friend Function Query(sql As String, ParamArray args() As Object) As RowSet
         Dim r As New RowSet
+        SyncLock Me
         Using cmd = Command(sql, args), rd = cmd.ExecuteReader()
             Do
                 If rd.FieldCount > 0 Then
@@ -185,6 +187,7 @@ Public Class Company
                 End If
             Loop While rd.NextResult()
         End Using
+        End SyncLock
         Return r
     End Function
 End Class

@@ -222,6 +222,15 @@ Public Class Contacts
         End Get
     End Property
 
+    ' Duration in minutes from start date and time to end date and time.
+    Private Sub SetDuration()
+        If Not {"Recontact", "endDate", "BeginTime", "ENDTime"}.Any(Function(k) _r.Changed.Contains(k)) Then Return
+        Dim t0 = CInt(_r.Get("BeginTime")), t1 = CInt(_r.Get("ENDTime"))
+        Dim a = CDate(_r.Get("Recontact")).Date.AddHours(t0 \ 100).AddMinutes(t0 Mod 100)
+        Dim b = CDate(_r.Get("endDate")).Date.AddHours(t1 \ 100).AddMinutes(t1 Mod 100)
+        _r.Set("Duration", Math.Max(0, (b - a).TotalMinutes)) : _r.Set("DurType", "M")
+    End Sub
+
     Public Function GetByKey(ActivityCode As Integer) As Boolean
         _key = Nothing
         If Not _r.Load("ClgCode=@p0", ActivityCode) Then Return False
@@ -240,6 +249,7 @@ Public Class Contacts
             Next
             If Not _r.Changed.Contains("Recontact") Then _r.Set("Recontact", Date.Today)
             If Not _r.Changed.Contains("endDate") Then _r.Set("endDate", _r.Vals("Recontact"))
+            SetDuration()
             _r.Insert()
             _key = key : _c.SetNewKey(key)
             Return _c.SetError(0, "")
@@ -251,6 +261,7 @@ Public Class Contacts
     Public Function Update() As Integer
         Try
             If _key Is Nothing Then Return _c.SetError(-2028, "No matching records found")
+            SetDuration()
             _r.Update("ClgCode=@p0", _key)
             Return _c.SetError(0, "")
         Catch ex As Exception

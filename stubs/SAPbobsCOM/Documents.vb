@@ -37,6 +37,12 @@ Public Class Documents
         Throw New NotSupportedException("Document type " & t)
     End Function
 
+    Friend ReadOnly Property IsDraft As Boolean
+        Get
+            Return _type = BoObjectTypes.oDrafts
+        End Get
+    End Property
+
     Friend ReadOnly Property Prefix As String
         Get
             Return PrefixOf(CInt(_type))
@@ -262,7 +268,7 @@ Public Class Documents
             If own Then _c.Exec("START TRANSACTION")
             Dim entry = CInt(_c.Scalar("SELECT COALESCE(MAX(DocEntry),0)+1 FROM [O" & Prefix & "]"))
             Dim objType = CStr(H("ObjType"))
-            If Not _h.Changed.Contains("Series") Then H("Series") = If(_c.Scalar("SELECT DfltSeries FROM ONNM WHERE ObjectCode=@p0", objType), -1)
+            If Not _h.Changed.Contains("Series") Then H("Series") = If(_c.Scalar("SELECT DfltSeries FROM ONNM WHERE ObjectCode=@p0", If(IsDraft, "112", objType)), -1)
             Dim num = _c.Scalar("SELECT NextNumber FROM NNM1 WHERE Series=@p0", H("Series"))
             If num Is Nothing Then num = _c.Scalar("SELECT COALESCE(MAX(DocNum),0)+1 FROM [O" & Prefix & "]")
             _c.Exec("UPDATE NNM1 SET NextNumber=NextNumber+1 WHERE Series=@p0", H("Series"))
@@ -357,15 +363,21 @@ Friend Class DocLine
             Dim bp = Documents.PrefixOf(bt)
             Dim b = New Rec(c, bp & "1")
             If b.Load("DocEntry=@p0 AND LineNum=@p1", R.Get("BaseEntry"), R.Get("BaseLine")) Then
-                For Each col In {"ItemCode", "Dscription", "Price", "VatGroup", "DiscPrcnt", "Project", "Quantity"}
+                For Each col In {"ItemCode", "Dscription", "Price", "VatGroup", "DiscPrcnt", "Project"}
                     If Not R.Changed.Contains(col) Then R.Set(col, b.Vals(col))
                 Next
+                If Not R.Changed.Contains("Quantity") Then R.Set("Quantity", b.Vals("OpenQty"))
+                If d.IsDraft Then Return PrepareTotals(c)
                 Dim open = CDbl(b.Get("OpenQty")) - CDbl(R.Get("Quantity"))
                 c.Exec("UPDATE [" & bp & "1] SET OpenQty=@p2, LineStatus=@p3, TrgetEntry=@p4 WHERE DocEntry=@p0 AND LineNum=@p1",
                        R.Get("BaseEntry"), R.Get("BaseLine"), Math.Max(0, open), If(open <= 0, "C", "O"), R.Get("DocEntry"))
                 c.Exec("UPDATE [O" & bp & "] SET DocStatus='C' WHERE DocEntry=@p0 AND NOT EXISTS (SELECT 1 FROM [" & bp & "1] WHERE DocEntry=@p0 AND LineStatus='O')", R.Get("BaseEntry"))
             End If
         End If
+        Return PrepareTotals(c)
+    End Function
+
+    Private Function PrepareTotals(c As Company) As Double
         If CStr(R.Get("Dscription")) = "" AndAlso CStr(R.Get("ItemCode")) <> "" Then R.Set("Dscription", If(c.Scalar("SELECT ItemName FROM OITM WHERE ItemCode=@p0", R.Get("ItemCode")), ""))
         If Not R.Changed.Contains("Quantity") Then R.Set("Quantity", 1)
         Dim q = CDbl(R.Get("Quantity")), disc = CDbl(R.Get("DiscPrcnt"))
@@ -735,10 +747,10 @@ Public Class Document_SpecialLines
 
     Public Property LineType As BoDocSpecialLineType
         Get
-            Return If(CStr(R.Get("LineType")) = "S", BoDocSpecialLineType.dslt_Subtotal, BoDocSpecialLineType.dslt_Text)
+            Return CType(If(CStr(R.Get("LineType")) = "S", 1, 0), BoDocSpecialLineType)
         End Get
         Set(value As BoDocSpecialLineType)
-            R.Set("LineType", If(value = BoDocSpecialLineType.dslt_Subtotal, "S", "T"))
+            R.Set("LineType", If(CInt(value) = 1, "S", "T"))
         End Set
     End Property
 

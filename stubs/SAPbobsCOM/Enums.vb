@@ -20,7 +20,6 @@ Public Enum BoObjectTypes
     BoBridge = 305
 End Enum
 Public Enum BoDataServerTypes
-    dst_MSSQL = 1
     dst_MSSQL2005 = 4
     dst_MSSQL2008 = 6
     dst_HANADB = 9
@@ -34,8 +33,6 @@ Public Enum BoFieldTypes
 End Enum
 Public Enum BoFldSubTypes
     st_None = 0
-    st_Address = 63
-    st_Phone = 35
     st_Time = 84
     st_Rate = 82
     st_Sum = 83
@@ -44,15 +41,9 @@ Public Enum BoFldSubTypes
     st_Percentage = 37
     st_Measurement = 77
     st_Link = 66
-    st_Image = 73
 End Enum
 Public Enum BoUTBTableType
     bott_NoObject = 0
-    bott_MasterData = 1
-    bott_MasterDataLines = 2
-    bott_Document = 3
-    bott_DocumentLines = 4
-    bott_NoObjectAutoIncrement = 5
 End Enum
 Public Enum BoYesNoEnum
     tNO = 0
@@ -61,7 +52,6 @@ End Enum
 Public Enum BoUPTOptions
     bou_FullNone = 0
     bou_FullReadNone = 1
-    bou_FullReadOnly = 2
 End Enum
 Public Enum BoWfTransOpt
     wf_Commit = 0
@@ -84,12 +74,10 @@ Public Enum BoStatus
 End Enum
 Public Enum BoDocSpecialLineType
     dslt_Text = 0
-    dslt_Subtotal = 1
 End Enum
 Public Enum BoFormattedSearchActionEnum
     bofsa_None = 0
     bofsa_Query = 1
-    bofsa_Validation = 2
 End Enum
 Public Enum BoMoneyPrecisionTypes
     mpt_Sum = 0
@@ -100,9 +88,6 @@ Public Enum BoMoneyPrecisionTypes
     mpt_Measure = 5
 End Enum
 Public Enum BoXmlExportTypes
-    xet_AllNodes = 0
-    xet_ValidNodesOnly = 1
-    xet_NodesAsProperties = 2
     xet_ExportImportMode = 3
 End Enum
 Public Enum ServiceTypes

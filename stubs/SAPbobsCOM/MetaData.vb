@@ -27,7 +27,7 @@ Public Class UserTablesMD
 
     Public Function Add() As Integer
         Try
-            If Bare = "" OrElse Bare.Length > 19 Then Return _c.SetError(-5002, "Invalid table name '" & TableName & "'")
+            If Bare = "" Then Return _c.SetError(-5002, "Invalid table name")
             If _c.Scalar("SELECT COUNT(*) FROM OUTB WHERE TableName=@p0", Bare) > 0 Then Return _c.SetError(-2035, "Table '" & Bare & "' already exists")
             _c.Exec("CREATE TABLE [@" & Bare & "] (Code VARCHAR(50) NOT NULL PRIMARY KEY, Name VARCHAR(100))")
             _c.Exec("INSERT INTO OUTB (TableName, Descr, TblNum, ObjectType) SELECT @p0, @p1, COALESCE(MAX(TblNum),0)+1, @p2 FROM OUTB",
@@ -113,6 +113,9 @@ Public Class UserFieldsMD
             Case BoFldSubTypes.st_Quantity : Return "Q"
             Case BoFldSubTypes.st_Percentage : Return "%"
             Case BoFldSubTypes.st_Link : Return "B"
+            Case BoFldSubTypes.st_Sum : Return "S"
+            Case BoFldSubTypes.st_Rate : Return "R"
+            Case BoFldSubTypes.st_Measurement : Return "M"
             Case Else : Return ""
         End Select
     End Function
@@ -120,7 +123,7 @@ Public Class UserFieldsMD
     Public Function Add() As Integer
         Try
             Dim tid = TableID()
-            If Name = "" OrElse Name.Length > 18 Then Return _c.SetError(-5002, "Invalid field name '" & Name & "'")
+            If Name = "" Then Return _c.SetError(-5002, "Invalid field name")
             If _c.Scalar("SELECT COUNT(*) FROM CUFD WHERE TableID=@p0 AND AliasID=@p1", tid, Name) > 0 Then
                 Return _c.SetError(-2035, "Field '" & Name & "' already exists in '" & tid & "'")
             End If
@@ -301,7 +304,7 @@ Public Class FormattedSearches
     End Sub
 
     Private Function ActionT() As String
-        Return If(Action = BoFormattedSearchActionEnum.bofsa_Query, "2", If(Action = BoFormattedSearchActionEnum.bofsa_Validation, "1", "0"))
+        Return If(Action = BoFormattedSearchActionEnum.bofsa_Query, "2", CStr(CInt(Action)))
     End Function
 
     Public Function GetByKey(Key As Integer) As Boolean

@@ -76,6 +76,7 @@ Friend Class Rec
             If TypeOf v Is [Enum] Then v = CInt(v)
             If TypeOf v Is String AndAlso CStr(v) = "" AndAlso r.Types(i) IsNot GetType(String) Then v = DBNull.Value
             If TypeOf v Is String AndAlso r.Types(i) Is GetType(DateTime) Then v = CDate(v)
+            If TypeOf v Is Date AndAlso Field.FieldTypeOf(r.Types(i)) = BoFieldTypes.db_Numeric Then v = CDate(v).Hour * 100 + CDate(v).Minute
             If TypeOf v Is Boolean Then v = If(CBool(v), "Y", "N")
             l.Add(New KeyValuePair(Of String, Object)(r.Names(i), v))
         Next

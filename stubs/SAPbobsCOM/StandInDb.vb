@@ -19,15 +19,16 @@ Public Module StandInDb
         End Set
     End Property
 
-    ' Opens a new connection in MSSQL mode ([name] and "name" quote identifiers).
+    ' Opens a new connection in MSSQL mode ([name] and "name" quote identifiers; a backslash is a plain character).
     Public Function Open() As MySqlConnection
         Dim b As New MySqlConnectionStringBuilder(ConnectionString)
         b.AllowUserVariables = True
         b.AllowZeroDateTime = False
         b.ConvertZeroDateTime = True
+        b.NoBackslashEscapes = True
         Dim cn As New MySqlConnection(b.ConnectionString)
         cn.Open()
-        Using cmd As New MySqlCommand("SET sql_mode='MSSQL'", cn)
+        Using cmd As New MySqlCommand("SET sql_mode='MSSQL,NO_BACKSLASH_ESCAPES'", cn)
             cmd.ExecuteNonQuery()
         End Using
         Return cn
@@ -51,15 +52,12 @@ Public Module StandInDb
         s = Regex.Replace(s, "\bisnull\s*\(", "IFNULL(", O)
         s = Regex.Replace(s, "\blen\s*\(", "CHAR_LENGTH(", O)
         s = Regex.Replace(s, "\bstuff\s*\(", "INSERT(", O)
-        s = Regex.Replace(s, "\bcharindex\s*\(", "LOCATE(", O)
-        s = Regex.Replace(s, "\bgetdate\s*\(\s*\)", "NOW()", O)
-        s = Regex.Replace(s, "\b(DATEADD|DATEDIFF)\s*\(\s*(\w+)\s*,", Function(m) If(m.Groups(1).Value.ToUpper() = "DATEADD", "TIMESTAMPADD(", "TIMESTAMPDIFF(") & DatePart(m.Groups(2).Value) & ",", O)
+        s = Regex.Replace(s, "\bDATEADD\s*\(\s*(\w+)\s*,", Function(m) "TIMESTAMPADD(" & DatePart(m.Groups(1).Value) & ",", O)
         s = Regex.Replace(s, "\bCONVERT\s*\(\s*N?VARCHAR\s*(\(\s*\d+\s*\))?\s*,([^,()]+(\([^()]*\))?),\s*112\s*\)", "DATE_FORMAT($2, '%Y%m%d')", O)
         s = Regex.Replace(s, "\bAS\s+N?VARCHAR\s*\(\s*(\d+)\s*\)", "AS CHAR($1)", O)
-        s = Regex.Replace(s, "\bAS\s+(N?VARCHAR(\s*\(\s*max\s*\))?|NTEXT|TEXT|NCLOB)\b", "AS CHAR", O)
+        s = Regex.Replace(s, "\bAS\s+(N?VARCHAR|NTEXT)\b", "AS CHAR", O)
         s = Regex.Replace(s, "\bAS\s+NUMERIC\s*\(", "AS DECIMAL(", O)
         s = Regex.Replace(s, "\bCOLLATE\s+\w+_CS_AS\b", "COLLATE utf8mb4_bin", O)
-        s = Regex.Replace(s, "\bCOLLATE\s+\w+_CI_A[SI]\b", "COLLATE utf8mb4_general_ci", O)
         ' isnumeric(x)  ->  x matches a number
         Dim m2 = Regex.Match(s, "\bisnumeric\s*\(", O)
         While m2.Success
@@ -67,16 +65,11 @@ Public Module StandInDb
             s = s.Substring(0, m2.Index) & "((" & s.Substring(m2.Index + m2.Length, e - m2.Index - m2.Length) & ") REGEXP '^[[:space:]]*[-+]?([0-9]+[.]?[0-9]*|[.][0-9]+)[[:space:]]*$')" & s.Substring(e + 1)
             m2 = Regex.Match(s, "\bisnumeric\s*\(", O)
         End While
-        ' SELECT TOP n ...  ->  SELECT ... LIMIT n (at the end of its statement or sub-query)
-        m2 = Regex.Match(s, "\bSELECT\s+(DISTINCT\s+)?TOP\s*\(?\s*(\d+)\s*\)?\s", O)
-        While m2.Success
-            Dim e = CloseOf(s, m2.Index + m2.Length)
-            s = s.Substring(0, m2.Index) & "SELECT " & m2.Groups(1).Value & s.Substring(m2.Index + m2.Length, e - m2.Index - m2.Length).TrimEnd(" "c, ";"c) & " LIMIT " & m2.Groups(2).Value & s.Substring(e)
-            m2 = Regex.Match(s, "\bSELECT\s+(DISTINCT\s+)?TOP\s*\(?\s*(\d+)\s*\)?\s", O)
-        End While
         ' string + string  ->  string || string (a literal or a CAST to text on one side)
         s = Regex.Replace(s, "(\u0002|\bAS\s+CHAR(\(\d+\))?\s*\))\s*\+", "$1 ||", O)
         s = Regex.Replace(s, "\+\s*(N?\u0001)", "|| $1", O)
+        ' SELECT cols FROM "fn"(args), a table function (a procedure here)  ->  CALL "fn"(args)
+        s = Regex.Replace(s, "^\s*SELECT\s.*?\sFROM\s+(""[^""]+""|\w+)\s*\(([^()]*)\)\s*;?\s*$", "CALL $1($2)", O)
         ' UPDATE a SET ... FROM t a JOIN ... WHERE ...  ->  UPDATE t a JOIN ... SET ... WHERE ...
         Dim u = Regex.Match(s, "^\s*UPDATE\s+\S+\s+SET\s", O)
         If u.Success Then
@@ -95,10 +88,6 @@ Public Module StandInDb
             Case "d", "dd", "day" : Return "DAY"
             Case "m", "mm", "month" : Return "MONTH"
             Case "yy", "yyyy", "year" : Return "YEAR"
-            Case "hh", "hour" : Return "HOUR"
-            Case "mi", "n", "minute" : Return "MINUTE"
-            Case "s", "ss", "second" : Return "SECOND"
-            Case "wk", "ww", "week" : Return "WEEK"
         End Select
         Return p
     End Function

@@ -1,0 +1,2 @@
+CREATE OR REPLACE PROCEDURE "IXVINOR_SDOne_ReqTimeLine"(IN pDossier VARCHAR(50))
+SELECT 'T' AS "Type", T0."U_Tache" AS "Code", T0."U_ShortDesc" AS "Libelle", T0."U_DebDate" AS "Debut", COALESCE(T0."U_FinDate", T0."U_FinDatePrev") AS "Fin" FROM "@IXVINOR_SUIVITACHE" T0 WHERE T0."U_Dossier" = pDossier UNION ALL SELECT 'A', CAST(T1."ClgCode" AS VARCHAR(20)), T1."Details", T1."Recontact", T1."endDate" FROM OCLG T1 WHERE T1."U_IXVINOR_Dossier" = pDossier

@@ -1,0 +1,2 @@
+CREATE FUNCTION "IXVINOR_SDOne_ValConso"(pItemCode VARCHAR(50), pBasePrice DECIMAL(21,6), pValoConso INT) RETURNS DECIMAL(21,6)
+RETURN COALESCE(CASE WHEN pValoConso = -3 THEN pBasePrice WHEN pValoConso = -2 THEN (SELECT "LstEvlPric" FROM OITM WHERE "ItemCode" = pItemCode) WHEN pValoConso = -1 THEN (SELECT "LastPurPrc" FROM OITM WHERE "ItemCode" = pItemCode) ELSE (SELECT MAX("Price") FROM ITM1 WHERE "ItemCode" = pItemCode AND "PriceList" = pValoConso) END, 0)

@@ -1,0 +1,78 @@
+Option Strict On
+Option Explicit On
+
+Namespace My.Resources
+
+    '''<summary>Strongly typed access to the strings of res_AssistantFacturation.resx.</summary>
+    <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()> _
+    Friend Module res_AssistantFacturation
+
+        Private resourceMan As Global.System.Resources.ResourceManager
+
+        Private resourceCulture As Global.System.Globalization.CultureInfo
+
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
+        Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    resourceMan = New Global.System.Resources.ResourceManager("SD_One.res_AssistantFacturation", GetType(res_AssistantFacturation).Assembly)
+                End If
+                Return resourceMan
+            End Get
+        End Property
+
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
+        Friend Property Culture() As Global.System.Globalization.CultureInfo
+            Get
+                Return resourceCulture
+            End Get
+            Set(ByVal value As Global.System.Globalization.CultureInfo)
+                resourceCulture = value
+            End Set
+        End Property
+
+        Friend ReadOnly Property Req_ActivitesExistantes() As String
+            Get
+                Return ResourceManager.GetString("Req_ActivitesExistantes", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Req_GLineModel() As String
+            Get
+                Return ResourceManager.GetString("Req_GLineModel", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Req_GText() As String
+            Get
+                Return ResourceManager.GetString("Req_GText", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Req_LoadActivites() As String
+            Get
+                Return ResourceManager.GetString("Req_LoadActivites", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property StrRemplace_Select() As String
+            Get
+                Return ResourceManager.GetString("StrRemplace_Select", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property StrSelect_LoadChampFiltre() As String
+            Get
+                Return ResourceManager.GetString("StrSelect_LoadChampFiltre", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property StrSelect_LoadGRActivites() As String
+            Get
+                Return ResourceManager.GetString("StrSelect_LoadGRActivites", resourceCulture)
+            End Get
+        End Property
+    End Module
+End Namespace

@@ -1,0 +1,155 @@
+' Stand-in for the ERP client's own (system) forms: forms/<type>.srf, loaded on a record of their object's table.
+Friend Module HostForms
+    ' object type: table, key field, ObjectKey element names, form type
+    Private ReadOnly Objects As String() = {
+        "2 OCRD CardCode BusinessPartnerParams CardCode 134", "4 OITM ItemCode ItemParams ItemCode 150",
+        "11 OCPR CntctCode ContactEmployeeParams CntctCode -", "12 OUSR USERID UserParams USERID -",
+        "13 OINV DocEntry DocumentParams DocEntry 133", "14 ORIN DocEntry DocumentParams DocEntry 179",
+        "15 ODLN DocEntry DocumentParams DocEntry 140", "16 ORDN DocEntry DocumentParams DocEntry 180",
+        "17 ORDR DocEntry DocumentParams DocEntry 139", "18 OPCH DocEntry DocumentParams DocEntry 141",
+        "19 ORPC DocEntry DocumentParams DocEntry 181", "20 OPDN DocEntry DocumentParams DocEntry 143",
+        "21 ORPD DocEntry DocumentParams DocEntry 182", "22 OPOR DocEntry DocumentParams DocEntry 142",
+        "23 OQUT DocEntry DocumentParams DocEntry 149", "33 OCLG ClgCode ContactParams ContactCode 651",
+        "63 OPRJ PrjCode ProjectParams PrjCode -", "112 ODRF DocEntry DocumentParams DocEntry -",
+        "171 OHEM empID EmployeeParams empID -", "203 ODPI DocEntry DocumentParams DocEntry 65300",
+        "204 ODPO DocEntry DocumentParams DocEntry 65301"}
+
+    Friend Function TableOf(objType As String) As String()
+        For Each s As String In Objects
+            Dim p As String() = s.Split(" "c)
+            If p(0) = objType Then Return p.Skip(1).ToArray
+        Next
+        Dim t As System.Data.DataTable = Db.Query("SELECT TableName FROM OUDO WHERE Code = @c0", New List(Of Object) From {objType})
+        If t.Rows.Count = 0 Then Throw New Exception("No object of type " & objType & " in the stand-in")
+        Return {"@" & CStr(t.Rows(0)(0)), "Code", "UserObjectParams", "Code", "-"}
+    End Function
+
+    Friend Function OpenObject(objType As String, key As String) As Form
+        Dim ft As String = TableOf(objType)(4)
+        If ft = "-" Then Throw New Exception("No form of object " & objType & " in the stand-in")
+        Return Open(ft, key)
+    End Function
+
+    Friend Function Open(type As String, key As String) As Form
+        Dim path As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(HostForms).Assembly.Location), "forms", type & ".srf")
+        If Not IO.File.Exists(path) Then Throw New Exception("Form type " & type & " is not available in the stand-in")
+        Dim f As Form = BatchXml.LoadForms(IO.File.ReadAllText(path), Nothing, Nothing, True)
+        Load(f, key)
+        If Not String.IsNullOrEmpty(key) AndAlso Main(f).Size = 0 Then
+            f.Closed = True : Host.App.Forms.All.Remove(f) : Host.App.Forms.All.RemoveAll(Function(x) x.UniqueID = f.UDFFormUID)
+            Throw New Exception("No record " & key & " in " & Main(f).TableName)
+        End If
+        f.Visible = True
+        Return f
+    End Function
+
+    ' A saved query (OUQR) run from its menu "UQ<key>": its result window, type "<key>-U-R".
+    Friend Sub UserQuery(key As String)
+        Dim f As New Form(BatchXml.NextUid, key & "-U-R") With {.IsHost = True}
+        Dim d As DBDataSource = f.DataSources.DBDataSources.Add("OUQR")
+        Dim c As New Conditions
+        Dim x As Condition = c.Add
+        x.Alias = "IntrnalKey" : x.CondVal = key
+        d.Query(c)
+        If d.Size = 0 Then Throw New Exception("No saved query " & key)
+        f.Title = d.GetValue("QName", 0)
+        Dim g As Grid = CType(f.Items.Add("3", BoFormItemTypes.it_GRID).Specific, Grid)
+        g.DataTable = f.DataSources.DataTables.Add("DT")
+        Try
+            g.DataTable.ExecuteQuery(d.GetValue("QString", 0))
+        Catch ex As Exception
+            Host.App.StatusBar.SetText(ex.Message, BoMessageTime.bmt_Short, BoStatusBarMessageType.smt_Error)
+        End Try
+        Host.App.Forms.Register(f)
+        f.Visible = True
+        Host.Both(f, BoEventTypes.et_FORM_LOAD)
+    End Sub
+
+    Private Sub Load(f As Form, key As String)
+        Dim tk As String() = TableOf(f.ObjectType)
+        f.KeyField = tk(1)
+        For Each d As DBDataSource In f.DataSources.DBDataSources.L
+            Try
+                Dim c As New Conditions
+                Dim x As Condition = c.Add
+                x.Alias = tk(1) : x.CondVal = If(key, "")
+                d.Query(c)
+            Catch ex As Exception
+                Console.Error.WriteLine("stand-in: " & d.TableName & ": " & ex.Message)
+            End Try
+        Next
+        f.Mode = If(String.IsNullOrEmpty(key), BoFormMode.fm_ADD_MODE, BoFormMode.fm_OK_MODE)
+        If String.IsNullOrEmpty(key) Then Return
+        Dim ok As String = "<?xml version=""1.0"" encoding=""UTF-16"" ?><" & tk(2) & "><" & tk(3) & ">" & Security.SecurityElement.Escape(key) & "</" & tk(3) & "></" & tk(2) & ">"
+        Host.Post(Sub() If Not f.Closed Then DataEvent(f, BoEventTypes.et_FORM_DATA_LOAD, ok, Nothing))
+    End Sub
+
+    Friend Function DataEvent(f As Form, t As BoEventTypes, key As String, act As Action) As Boolean
+        Dim e As New BusinessObjectInfo With {.FormUID = f.UniqueID, .FormTypeEx = f.TypeEx, .Type = f.ObjectType, .ObjectKey = key, .EventType = t, .BeforeAction = True}
+        If Not Host.App.RaiseData(e) Then Return False
+        If act IsNot Nothing Then act()
+        Host.App.RaiseData(New BusinessObjectInfo With {.FormUID = f.UniqueID, .FormTypeEx = f.TypeEx, .Type = f.ObjectType, .ObjectKey = key, .EventType = t})
+        Return True
+    End Function
+
+    Private Function Main(f As Form) As DBDataSource
+        Return f.DataSources.DBDataSources.Find(TableOf(f.ObjectType)(0))
+    End Function
+
+    ' Record navigation (1288 next, 1289 previous, 1290 first, 1291 last) by the key field.
+    Friend Sub Browse(f As Form, uid As String)
+        Dim d As DBDataSource = Main(f)
+        Dim cur As String = d.GetValue(f.KeyField, 0)
+        Dim k As String = "[" & f.KeyField & "]"
+        Dim w As String = Microsoft.VisualBasic.Interaction.Choose(CInt(uid) - 1287, If(cur = "", "", " WHERE " & k & " > @c0") & " ORDER BY " & k, If(cur = "", "", " WHERE " & k & " < @c0") & " ORDER BY " & k & " DESC", " ORDER BY " & k, " ORDER BY " & k & " DESC").ToString
+        Dim t As System.Data.DataTable = Db.Query("SELECT " & k & " FROM [" & d.TableName & "]" & w & " LIMIT 1", New List(Of Object) From {cur})
+        If t.Rows.Count = 0 Then Host.App.StatusBar.SetText("No more records", BoMessageTime.bmt_Short, BoStatusBarMessageType.smt_Warning) : Return
+        Load(f, Conv.ToText(t.Rows(0)(0)))
+    End Sub
+
+    ' Button "1" in add or update mode: the form's records go to their tables (new key: the next number).
+    Friend Sub Save(f As Form, add As Boolean)
+        Dim m As DBDataSource = Main(f)
+        If m Is Nothing OrElse m.Orig Is Nothing Then Return
+        If m.Size = 0 Then m.InsertRecord(0)
+        Dim key As String = m.GetValue(f.KeyField, 0)
+        Dim nx As Func(Of String, String) = Function(c) Conv.ToText(Db.Query("SELECT IFNULL(MAX([" & c & "]), 0) + 1 FROM [" & m.TableName & "]").Rows(0)(0))
+        If add AndAlso key = "" AndAlso m.T.Columns(f.KeyField).DataType IsNot GetType(String) Then key = nx(f.KeyField) : m.SetValue(f.KeyField, 0, key)
+        If add AndAlso m.T.Columns.Contains("DocNum") AndAlso m.GetValue("DocNum", 0) = "" Then m.SetValue("DocNum", 0, nx("DocNum"))
+        If add AndAlso m.T.Columns.Contains("ObjType") Then m.SetValue("ObjType", 0, f.ObjectType)
+        Dim tk As String() = TableOf(f.ObjectType)
+        Dim ok As String = "<?xml version=""1.0"" encoding=""UTF-16"" ?><" & tk(2) & "><" & tk(3) & ">" & Security.SecurityElement.Escape(key) & "</" & tk(3) & "></" & tk(2) & ">"
+        DataEvent(f, If(add, BoEventTypes.et_FORM_DATA_ADD, BoEventTypes.et_FORM_DATA_UPDATE), ok, Sub()
+            For Each d As DBDataSource In f.DataSources.DBDataSources.L
+                If d.Orig Is Nothing Then Continue For
+                Dim keys As New List(Of String) From {f.KeyField}
+                If d IsNot m AndAlso d.Orig.Columns.Contains("LineNum") Then keys.Add("LineNum")
+                For r As Integer = 0 To d.Size - 1
+                    If d IsNot m Then
+                        d.SetValue(f.KeyField, r, key)
+                        If keys.Count > 1 AndAlso d.GetValue("LineNum", r) = "" Then d.SetValue("LineNum", r, r.ToString)
+                    End If
+                    Dim ps As New List(Of Object), cols As New List(Of String)
+                    Dim isNew As Boolean = r >= d.Orig.Rows.Count
+                    For Each c As System.Data.DataColumn In d.Orig.Columns
+                        Dim v As Object = d.T.Rows(r)(c.ColumnName)
+                        If isNew AndAlso Not IsDBNull(v) Then cols.Add("[" & c.ColumnName & "]") : ps.Add(v)
+                        If Not isNew AndAlso Not keys.Contains(c.ColumnName) AndAlso Not Equals(v, d.Orig.Rows(r)(c.ColumnName)) Then cols.Add("[" & c.ColumnName & "] = @c" & ps.Count) : ps.Add(v)
+                    Next
+                    If isNew Then
+                        DbExec.Exec("INSERT INTO [" & d.TableName & "] (" & String.Join(", ", cols) & ") VALUES (" & String.Join(", ", ps.Select(Function(x, j) "@c" & j)) & ")", ps)
+                    ElseIf cols.Count > 0 Then
+                        Dim w As New List(Of String)
+                        For Each k As String In keys
+                            w.Add("[" & k & "] = @c" & ps.Count) : ps.Add(d.Orig.Rows(r)(k))
+                        Next
+                        DbExec.Exec("UPDATE [" & d.TableName & "] SET " & String.Join(", ", cols) & " WHERE " & String.Join(" AND ", w), ps)
+                    End If
+                Next
+                d.Orig = d.T.Copy
+                If add Then d.Clear() : d.Orig.Rows.Clear()
+            Next
+            f.Mode = If(add, BoFormMode.fm_ADD_MODE, BoFormMode.fm_OK_MODE)
+        End Sub)
+    End Sub
+End Module
