@@ -37,19 +37,19 @@ Partial Public Class frmDossier
             ' is two longer than the code: with a SizeOfCodeTU of 20, Status gets 22. A child node
             ' without a "uid" attribute raises here, and the load ends in the Catch.
             For Each node As XmlNode In SourceXml.SelectSingleNode("/Application/forms/action/form/datasources/userdatasources/action").ChildNodes
-                rcff = node.Attributes.Item("uid").Value
+                rcff = node.Attributes("uid").Value
                 If rcff = "CodeDos" Then
-                    node.Attributes.Item("size").Value = SizeOfCodeTU
+                    node.Attributes("size").Value = SizeOfCodeTU
                 ElseIf rcff = "TypeDoss" Then
-                    node.Attributes.Item("size").Value = SizeOfCodeTU
+                    node.Attributes("size").Value = SizeOfCodeTU
                 ElseIf rcff = "CodeCli" Then
-                    node.Attributes.Item("size").Value = SizeOfCardCode
+                    node.Attributes("size").Value = SizeOfCardCode
                 ElseIf rcff = "CodeAdr" Then
-                    node.Attributes.Item("size").Value = SizeOfAdresse
+                    node.Attributes("size").Value = SizeOfAdresse
                 ElseIf rcff = "Projet" Then
-                    node.Attributes.Item("size").Value = SizeOfProject
+                    node.Attributes("size").Value = SizeOfProject
                 ElseIf rcff = "Status" Then
-                    node.Attributes.Item("size").Value = SizeOfCodeTU + 2
+                    node.Attributes("size").Value = SizeOfCodeTU + 2
                 End If
             Next
 

@@ -54,8 +54,8 @@ Public Class frmDossierZU
             ' CUFD still has the same name and description. Unsaved fields default to order 0, not
             ' displayed, not read-only, tab ZU.
             sSQL = "select T1.""AliasID"" as ""Nom ZU"",T1.""Descr"" as ""Description ZU"", COALESCE(T2.""U_PosX"",0) ""Ordre"", COALESCE(T2.""U_IsDisplayed"",'N') as ""Affichée dans dossier"",COALESCE(T2.""U_IsReadOnly"",'N') as ""Lecture Seule"", COALESCE(T2.""U_DisplayType"",'ZU') as ""Onglet d'affichage"" from " & _
-            "(select ""AliasID"",""Descr"" from CUFD where ""TableID""='@IXVINOR_DOSSIER' and left(""AliasID"",5)<>'IXVINOR_' and Upper(""AliasID"") not in(" & clsDossier.FieldNameList.ToUpper & ") " & _
-            "union select ""U_FieldID"",""U_Description"" from ""@IXVINOR_DOSSIERZU"" WHERE left(""U_FieldID"",5)<>'IXVINOR_' and Upper(""U_FieldID"") not in(" & clsDossier.FieldNameList.ToUpper & ") " & _
+            "(select ""AliasID"",""Descr"" from CUFD where ""TableID""='@IXVINOR_DOSSIER' and left(""AliasID"",8)<>'IXVINOR_' and Upper(""AliasID"") not in(" & clsDossier.FieldNameList.ToUpper & ") " & _
+            "union select ""U_FieldID"",""U_Description"" from ""@IXVINOR_DOSSIERZU"" WHERE left(""U_FieldID"",8)<>'IXVINOR_' and Upper(""U_FieldID"") not in(" & clsDossier.FieldNameList.ToUpper & ") " & _
             ")v " & _
             "INNER join CUFD T1 on T1.""AliasID""=v.""AliasID"" and T1.""Descr""=v.""Descr""" & _
             "left join ""@IXVINOR_DOSSIERZU"" T2 on T1.""AliasID""=T2.""U_FieldID"" and T1.""Descr""=T2.""U_Description"" group by T1.""AliasID"",T1.""Descr"" ,COALESCE(T2.""U_PosX"",0) , COALESCE(T2.""U_IsDisplayed"",'N') , COALESCE(T2.""U_IsReadOnly"",'N') , COALESCE(T2.""U_DisplayType"",'ZU') "

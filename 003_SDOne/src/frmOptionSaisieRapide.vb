@@ -52,7 +52,7 @@ Public Class frmOptionSaisieRapide
                                  "COALESCE(T2.""U_IsDisplayed"", " & "'N'" & ") AS ""Visible"" " & _
                                  "FROM (" & _
                                  "SELECT ""AliasID"", ""Descr"" " & _
-                                 "FROM CUFD WHERE ""TableID"" = " & "'OCLG'" & " AND LEFT(""AliasID"", 5) <> " & "'IXVINOR_'" & _
+                                 "FROM CUFD WHERE ""TableID"" = " & "'OCLG'" & " AND LEFT(""AliasID"", 8) <> " & "'IXVINOR_'" & _
                                  " UNION SELECT ""U_FieldID"", ""U_Description"" FROM ""@IXVINOR_OPTSAISIE""" & _
                                  ") ""v"" INNER JOIN CUFD T1 ON T1.""AliasID""= ""v"".""AliasID"" AND T1.""Descr"" = ""v"".""Descr"" AND ""TableID"" = " & "'OCLG'" & _
                                  " LEFT JOIN ""@IXVINOR_OPTSAISIE"" T2 ON T1.""AliasID"" = T2.""U_FieldID""" & _

@@ -504,15 +504,15 @@ Partial Module modSDOne
 
 
             If SearchLevel >= 2 Then
-                SBOTools.CheckAuth("IXVINOR_Familles2", "IXVINOR_SD-One_UDT")
+                SBOTools.CheckAuth("IXVINOR_Famille2", "IXVINOR_SD-One_UDT")
             End If
 
             If SearchLevel >= 3 Then
-                SBOTools.CheckAuth("IXVINOR_Familles3", "IXVINOR_SD-One_UDT")
+                SBOTools.CheckAuth("IXVINOR_Famille3", "IXVINOR_SD-One_UDT")
             End If
 
             If SearchLevel >= 4 Then
-                SBOTools.CheckAuth("IXVINOR_Familles4", "IXVINOR_SD-One_UDT")
+                SBOTools.CheckAuth("IXVINOR_Famille4", "IXVINOR_SD-One_UDT")
             End If
 
         Catch ex As Exception

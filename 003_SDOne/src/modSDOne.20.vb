@@ -112,7 +112,7 @@ Partial Module modSDOne
 
             ' Nothing is accepted here; the event filter of the extension is loaded only when it
             ' is not Nothing.
-            UpdateZU_Tools = SBOTools.LoadExtension("OPT1_EXT_UpdateDocLines", "clsUpdateLinesDocs", AppName)
+            UpdateZU_Tools = SBOTools.LoadExtension("BrivaBex", "clsUpdateZUDocs", AppName)
 
             fSplash.SetMessage(state & "Connexion ADO en cours...")
             ADOcnSBO = SBOTools.GetADOcnx()

@@ -253,7 +253,7 @@ Partial Module modSDOne
                     ' Menus whose UID starts with "TB" are enabled only in OK, update or view
                     ' mode, so they are disabled in add and find modes.
                     For i = 0 To oMenus.Count - 1
-                        If oMenus.Item(i).UID.StartsWith("TB") Then
+                        If oMenus.Item(i).UID.StartsWith("IXVINOR_TB") Then
                             CType(oMenus.Item(i), SAPbouiCOM.MenuItem).Enabled = (oform.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE OrElse oform.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE OrElse oform.Mode = SAPbouiCOM.BoFormMode.fm_VIEW_MODE)
                         End If
                     Next

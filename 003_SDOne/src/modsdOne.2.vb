@@ -129,7 +129,7 @@ Partial Module modSDOne
                     ' when no lines match.
                     nbr = CInt(ordVenteRs.Fields.Item("nb").Value)
                     If nbr >= 0 Then
-                        Pmenu = SBOTools.UI.Menus().Add(oForm.Menu(), "IXVINOR_GOTO_ACA" & "-" & oForm.TypeEx & "-" & oForm.UniqueID, "Création des activités", BoMenuType.mt_POPUP, 0, True, False, "")
+                        Pmenu = SBOTools.UI.Menus().Add(oForm.Menu(), "IXVINOR_GOTO_ACA" & "-" & oForm.UniqueID & "-", "Création des activités", BoMenuType.mt_POPUP, 0, True, False, "")
                         Pmenu = SBOTools.UI.Menus.Add(Pmenu.SubMenus, "IXVINOR_GACADoc" & "-" & oForm.UniqueID & "-", "Création des activités", BoMenuType.mt_STRING, 0, True, False, "")
                         Pmenu.Image = AppPath & "petitLogoO.jpg"
                     End If

@@ -138,19 +138,20 @@ Partial Public Class SBOTools
     Public Shared Sub FormLoadSettings(ByVal pApp As String, ByVal pFormUID As String, ByVal pSizeAndPosition As Boolean, Optional ByVal pReset As Boolean = False, Optional ByVal pSuffix As String = "")
         Dim f As SAPbouiCOM.Form = SBOapp.Forms.Item(pFormUID)
         If pReset Then
-            LocalSettings.SetValue(pApp, "Form", LayoutKey(f, pSuffix), Nothing)
+            IXVINOR_ClassLib.Objets.LocalSaveSetting(pApp, "Form", LayoutKey(f, pSuffix), "")
             Exit Sub
         End If
         If Not pSizeAndPosition Then Exit Sub
-        Dim v() As String = LocalSettings.GetValue(pApp, "Form", LayoutKey(f, pSuffix), "").Split(";"c)
+        Dim v() As String = IXVINOR_ClassLib.Objets.LocalGetSetting(pApp, "Form", LayoutKey(f, pSuffix), "").Split(";"c)
         If v.Length <> 4 Then Exit Sub
         f.Left = CInt(v(0)) : f.Top = CInt(v(1)) : f.Width = CInt(v(2)) : f.Height = CInt(v(3))
     End Sub
 
+    ''' <summary>Keeps the size and position of the form for the user (pReset: forgets them).</summary>
     Public Shared Sub FormSaveSettings(ByVal pApp As String, ByVal pFormUID As String, ByVal pSizeAndPosition As Boolean, Optional ByVal pReset As Boolean = False, Optional ByVal pSuffix As String = "")
         If Not pSizeAndPosition OrElse Not FormExists(pFormUID) Then Exit Sub
         Dim f As SAPbouiCOM.Form = SBOapp.Forms.Item(pFormUID)
-        LocalSettings.SetValue(pApp, "Form", LayoutKey(f, pSuffix), f.Left & ";" & f.Top & ";" & f.Width & ";" & f.Height)
+        IXVINOR_ClassLib.Objets.LocalSaveSetting(pApp, "Form", LayoutKey(f, pSuffix), If(pReset, "", f.Left & ";" & f.Top & ";" & f.Width & ";" & f.Height))
     End Sub
 
     ''' <summary>Runs the saved query pQuery of category pCategory through its menu entry "UQ" + internal key: the client opens

@@ -76,16 +76,16 @@ Partial Public Class SBOTools
     ''' <summary>A new ADO connection on the company database.</summary>
     Public Shared Function GetADOcnx() As ADODB.Connection
         Dim cn As New ADODB.Connection
-        cn.Open(If(IsB1HVersion, "Provider=SAPNewDBMDXProvider;", "Provider=SQLOLEDB;") & "Data Source=" & _comp.Server & ";Initial Catalog=" & _comp.CompanyDB & ";User ID=" & _comp.DbUserName & ";Password=" & _comp.DbPassword)
+        cn.Open("Provider=SQLOLEDB;Data Source=" & _comp.Server & ";Initial Catalog=" & _comp.CompanyDB & ";User ID=" & _comp.DbUserName & ";Password=" & _comp.DbPassword)
         Return cn
     End Function
 
     ''' <summary>Keeps the connection of the session in the user's local settings.</summary>
     Public Shared Sub SaveSettings(ByVal pApp As String)
         If pApp = "" Then pApp = "IXVINOR"
-        LocalSettings.SetValue(pApp, "Connexion", "Server", _comp.Server)
-        LocalSettings.SetValue(pApp, "Connexion", "CompanyDB", _comp.CompanyDB)
-        LocalSettings.SetValue(pApp, "Connexion", "UserName", _comp.UserName)
+        IXVINOR_ClassLib.Objets.LocalSaveSetting(pApp, "Connexion", "Server", _comp.Server)
+        IXVINOR_ClassLib.Objets.LocalSaveSetting(pApp, "Connexion", "CompanyDB", _comp.CompanyDB)
+        IXVINOR_ClassLib.Objets.LocalSaveSetting(pApp, "Connexion", "UserName", _comp.UserName)
     End Sub
 
     ''' <summary>Loads an extension (class inheriting clsExtensionBase) from pAssembly.dll beside the program; Nothing when absent.</summary>

@@ -1,12 +1,11 @@
 Imports System.IO
 
 ''' <summary>
-''' Pick list (form type IXVINOR_frmSelect): shows the rows of SQL_Select in a grid; "bOK" or a double-click raises
+''' Pick list (form type IXVINOR_Select): shows the rows of SQL_Select in a grid; "bOK" or a double-click raises
 ''' SelectCompleted, "bCont" SelectComplete_Continue, each with the KeyColumn values of the selected rows.
 ''' The add-on routes every item event to the Shared ItemEvents.
 ''' </summary>
 Public Class frmSelect
-    Public Const FormTypeSelect As String = "IXVINOR_frmSelect"
     Private Shared ReadOnly Opened As New Dictionary(Of String, frmSelect)
     Private Shared Counter As Integer = 0
 

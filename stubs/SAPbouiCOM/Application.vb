@@ -45,6 +45,7 @@ Public Class Application
                 For Each f As Form In Forms.All.ToArray
                     f.Close()
                 Next
+                Host.UdtMenus()
             End If
             _autoRefresh = value
         End Set

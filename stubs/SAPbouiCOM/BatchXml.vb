@@ -77,9 +77,9 @@ Friend Module BatchXml
             Host.App.Forms.Register(f)
             If side Then first.UDFFormUID = id
             If first Is Nothing Then first = f
-            If v = "1" AndAlso Not side Then f.Visible = True
             Dim ff As Form = f
             Host.Post(Sub() Host.FormLoaded(ff))
+            If v = "1" AndAlso Not side Then f.Visible = True
         Next
         Return first
     End Function

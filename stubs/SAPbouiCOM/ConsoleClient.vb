@@ -9,11 +9,13 @@ Friend Module ConsoleClient
     Private _eof As Boolean
     Private _ready As Boolean
     Private _ui As Thread
+    Private _on As Boolean          ' no console (tests): message boxes take their default button
 
     Friend Sub Start()
         Dim e As Reflection.Assembly = Reflection.Assembly.GetEntryAssembly
-        If Environment.GetEnvironmentVariable("SDONE_CONSOLE") = "0" OrElse e Is Nothing OrElse e.GetName.Name.ToLower.StartsWith("testhost") Then Return
+        If Environment.GetEnvironmentVariable("SDONE_CONSOLE") = "0" OrElse e Is Nothing OrElse e.GetName.Name.ToLower.StartsWith("testhost") OrElse AppDomain.CurrentDomain.GetAssemblies.Any(Function(a) a.GetName.Name.StartsWith("xunit")) Then Return
         _ui = Thread.CurrentThread
+        _on = True
         AddHandler System.Windows.Forms.Application.Idle, AddressOf OnIdle
         AddHandler System.Windows.Forms.Application.Idle, AddressOf OnBox
         Dim t As New Thread(AddressOf Reader) With {.IsBackground = True, .Name = "stand-in console"}
@@ -57,7 +59,7 @@ Friend Module ConsoleClient
     Friend Function Answer() As String
         Host.FlushOpens()
         SyncLock Lk
-            If _eof Then Return ""
+            If _eof OrElse Not _on Then Return ""
             _answer = Nothing : _waiting = True
             Monitor.PulseAll(Lk)
             While _answer Is Nothing AndAlso Not _eof
@@ -227,11 +229,12 @@ Friend Module ConsoleClient
                 Dim g As Grid = CType(o, Grid)
                 Dim cols As List(Of GridColumn) = If(g.DataTable Is Nothing, New List(Of GridColumn), g.Columns.L.Where(Function(c) c.Visible).ToList)
                 Host.Print(h & "grid " & g.Rows.Count & " rows: " & String.Join(" | ", cols.Select(Function(c) c.TitleObject.Caption)))
-                For r As Integer = 0 To g.Rows.Count - 1
+                Dim map As List(Of GRow) = g.Map
+                For r As Integer = 0 To map.Count - 1
                     Dim rr As Integer = r
                     Dim sel As String = If(g.Rows.SelectedRows.IsSelected(r), "*", "")
-                    If g.GetDataTableRowIndex(r) < 0 Then
-                        Host.Print("    [" & r & "]" & sel & " + " & cols.First.Cell(r + 1))
+                    If map(r).Dt < 0 Then
+                        Host.Print("    [" & r & "]" & sel & " " & New String("+"c, map(r).Level + 1) & " " & g.DataTable.Text(map(r).Level, map(r).First))
                     Else
                         Host.Print("    [" & r & "]" & sel & " " & String.Join(" | ", cols.Select(Function(c) Host.OneLine(c.Cell(rr)))))
                     End If

@@ -100,7 +100,14 @@ Public Class Form
         Get
             Return _mode
         End Get
+        ' The client's own forms start blank in find and add mode.
         Set(value As BoFormMode)
+            If IsHost AndAlso value <> _mode AndAlso (value = BoFormMode.fm_FIND_MODE OrElse value = BoFormMode.fm_ADD_MODE) Then
+                For Each d As DBDataSource In DataSources.DBDataSources.L
+                    d.Clear()
+                    If d.Orig IsNot Nothing Then d.Orig.Rows.Clear()
+                Next
+            End If
             _mode = value
         End Set
     End Property
@@ -117,8 +124,9 @@ Public Class Form
             Return _visible
         End Get
         Set(value As Boolean)
+            Dim was As Boolean = _visible
             _visible = value
-            If value Then Host.Active = Me : Host.Opened(Me)
+            If value AndAlso Not was AndAlso Not TypeEx.StartsWith("-") Then Host.Active = Me : Host.Opened(Me) : Host.Post(Sub() Host.Activated(Me))
         End Set
     End Property
     Public Property VisibleEx As Boolean

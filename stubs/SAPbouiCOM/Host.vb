@@ -20,17 +20,9 @@ Friend Module Host
         mods.SubMenus.Add("2304", "Achats", BoMenuType.mt_POPUP, -1)
         mods.SubMenus.Add("2560", "Partenaires", BoMenuType.mt_POPUP, -1).SubMenus.Add("2563", "Activité", BoMenuType.mt_STRING, -1)
         Dim tools As MenuItem = App.Menus.Add("4864", "Outils", BoMenuType.mt_POPUP, -1)
-        Dim udt As MenuItem = tools.SubMenus.Add("51200", "Tables utilisateur", BoMenuType.mt_POPUP, -1)
+        tools.SubMenus.Add("51200", "Tables utilisateur", BoMenuType.mt_POPUP, -1)
         tools.SubMenus.Add("6913", "Champs utilisateur", BoMenuType.mt_STRING, -1)
-        Try
-            Dim n As Integer = 51200
-            For Each r As System.Data.DataRow In Db.Query("SELECT TableName, Descr FROM OUTB ORDER BY TableName").Rows
-                n += 1
-                udt.SubMenus.Add(n.ToString, CStr(r(0)) & " - " & Conv.ToText(r(1)), BoMenuType.mt_STRING, -1)
-            Next
-        Catch ex As Exception
-            Console.Error.WriteLine("stand-in: no user tables menu: " & ex.Message)
-        End Try
+        UdtMenus()
         Try
             Ui = New Control
             Ui.CreateControl()
@@ -42,9 +34,24 @@ Friend Module Host
         Return App
     End Function
 
-    ' Runs later on the UI thread, after the add-on's current call (as the client's events come).
+    ' One entry a user table (OUTB) under 51200, rebuilt on each metadata refresh.
+    Friend Sub UdtMenus()
+        Dim udt As Menus = App.Menus.Item("51200").SubMenus
+        udt.L.Clear()
+        Try
+            Dim n As Integer = 51200
+            For Each r As System.Data.DataRow In Db.Query("SELECT TableName, Descr FROM OUTB ORDER BY TableName").Rows
+                n += 1
+                udt.Add(n.ToString, CStr(r(0)) & " - " & Conv.ToText(r(1)), BoMenuType.mt_STRING, -1)
+            Next
+        Catch ex As Exception
+            Console.Error.WriteLine("stand-in: no user tables menu: " & ex.Message)
+        End Try
+    End Sub
+
+    ' Runs later on the UI thread, after the add-on's current call (as the client's events come); at once while no message loop runs.
     Friend Sub Post(a As Action)
-        If Ui IsNot Nothing AndAlso Ui.IsHandleCreated Then Ui.BeginInvoke(a) Else a()
+        If Ui Is Nothing OrElse Not Ui.IsHandleCreated OrElse (Not Ui.InvokeRequired AndAlso Not System.Windows.Forms.Application.MessageLoop) Then a() Else Ui.BeginInvoke(a)
     End Sub
 
     Friend Function OneLine(s As String) As String
@@ -109,6 +116,16 @@ Friend Module Host
         Return True
     End Function
 
+    ' The user's focus goes to a form: et_FORM_ACTIVATE when it changes.
+    Friend Sub Focus(f As Form)
+        If f.Closed OrElse Active Is f OrElse f.TypeEx.StartsWith("-") Then Return
+        Active = f
+        Activated(f)
+    End Sub
+    Friend Sub Activated(f As Form)
+        If Not f.Closed Then App.RaiseItem(f.UniqueID, ItemEv(f, BoEventTypes.et_FORM_ACTIVATE, False))
+    End Sub
+
     Friend Sub FormLoaded(f As Form)
         If f.Closed Then Return
         Both(f, BoEventTypes.et_FORM_LOAD)
@@ -159,14 +176,15 @@ Friend Module Host
         Dim f As Form = Active
         Select Case uid
             Case "1281" : If f IsNot Nothing Then f.Mode = BoFormMode.fm_FIND_MODE
-            Case "1282"
-                If f IsNot Nothing Then
-                    If f.IsHost Then f.DataSources.DBDataSources.L.ForEach(Sub(d) d.Clear())
-                    f.Mode = BoFormMode.fm_ADD_MODE
-                End If
+            Case "1282" : If f IsNot Nothing Then f.Mode = BoFormMode.fm_ADD_MODE
             Case "1288", "1289", "1290", "1291" : If f IsNot Nothing AndAlso f.IsHost Then HostForms.Browse(f, uid)
             Case "2563" : HostForms.Open("651", Nothing)
             Case "6913" : m.Checked = Not m.Checked
+            Case Else
+                If m.Parent.Owner IsNot Nothing AndAlso m.Parent.Owner.UID = "51200" Then
+                    Dim t As String = m.String.Split({" - "}, StringSplitOptions.None)(0)
+                    HostForms.GridForm(uid, t, "SELECT * FROM [@" & t & "]")
+                End If
         End Select
         App.RaiseMenu(New MenuEvent With {.MenuUID = uid, .BeforeAction = False})
     End Sub
@@ -178,7 +196,7 @@ Friend Module Host
     ' A click: et_CLICK, then et_ITEM_PRESSED with the item's own action.
     Friend Sub ClickItem(it As Item, row As Integer, col As String)
         Dim f As Form = it.Form
-        Active = If(f.UniqueID.StartsWith("-"), Active, f)
+        Focus(f)
         If Not Both(f, BoEventTypes.et_CLICK, it.UniqueID, col, row) Then Return
         Dim o As Object = it.Specific
         If TypeOf o Is Grid AndAlso row >= 0 Then
@@ -207,6 +225,7 @@ Friend Module Host
             If TypeOf c Is CheckBoxColumn AndAlso c.Editable Then CType(c, CheckBoxColumn).Check(row, Not CType(c, CheckBoxColumn).IsChecked(row)) : Touch(f, it)
         ElseIf TypeOf o Is Button AndAlso it.UniqueID = "1" Then
             Select Case f.Mode
+                Case BoFormMode.fm_FIND_MODE : If f.IsHost Then HostForms.Find(f)
                 Case BoFormMode.fm_OK_MODE : Post(Sub() CloseForm(f))
                 Case BoFormMode.fm_UPDATE_MODE, BoFormMode.fm_ADD_MODE
                     If f.IsHost Then HostForms.Save(f, f.Mode = BoFormMode.fm_ADD_MODE) Else If f.Mode = BoFormMode.fm_UPDATE_MODE Then f.Mode = BoFormMode.fm_OK_MODE
@@ -219,7 +238,7 @@ Friend Module Host
     ' Typing into a field: got focus, the value, validate, lost focus.
     Friend Sub TypeInto(it As Item, text As String)
         Dim f As Form = it.Form
-        Active = f
+        Focus(f)
         Dim o As Object = it.Specific
         If Not it.Enabled OrElse Not it.Visible Then Throw New Exception("Item - Can't set value on item because the item can't get focus " & it.UniqueID)
         App.RaiseItem(f.UniqueID, ItemEv(f, BoEventTypes.et_GOT_FOCUS, False, it.UniqueID))
@@ -228,8 +247,8 @@ Friend Module Host
             Dim v As ValidValue = c.ValidValues.L.FirstOrDefault(Function(x) x.Value = text OrElse x.Description = text)
             If v Is Nothing Then Throw New Exception("ValidValues - Value not found " & text)
             Both(f, BoEventTypes.et_COMBO_SELECT, it.UniqueID, "", -1, Sub()
-                                                                       c.S.SetV(v.Value) : Touch(f, it)
-                                                                   End Sub)
+                c.S.SetV(v.Value) : Touch(f, it)
+            End Sub)
         ElseIf TypeOf o Is CheckBox Then
             Dim c As CheckBox = CType(o, CheckBox)
             Dim want As Boolean = text = c.ValOn OrElse text = "1" OrElse text.ToUpper = "Y" OrElse text.ToLower = "true"
@@ -254,7 +273,7 @@ Friend Module Host
     ' Filling a grid or matrix cell.
     Friend Sub TypeCell(it As Item, col As String, row As Integer, text As String)
         Dim f As Form = it.Form
-        Active = f
+        Focus(f)
         Dim o As Object = it.Specific
         App.RaiseItem(f.UniqueID, ItemEv(f, BoEventTypes.et_GOT_FOCUS, False, it.UniqueID, col, row))
         If TypeOf o Is Grid Then
@@ -302,14 +321,14 @@ Friend Module Host
     End Sub
 
     Friend Sub DoubleClick(it As Item, row As Integer, col As String)
-        Active = it.Form
+        Focus(it.Form)
         Both(it.Form, BoEventTypes.et_DOUBLE_CLICK, it.UniqueID, col, row)
     End Sub
 
     ' A link arrow: et_MATRIX_LINK_PRESSED, then the linked object's form opens on its key.
     Friend Sub Link(it As Item, row As Integer, col As String)
         Dim f As Form = it.Form
-        Active = f
+        Focus(f)
         Dim o As Object = it.Specific
         Dim objType As String = "", key As String = ""
         If TypeOf o Is Grid Then
@@ -324,14 +343,14 @@ Friend Module Host
             If it.LinkTo <> "" Then key = f.Items.Item(it.LinkTo).Text
         End If
         Both(f, If(TypeOf o Is LinkedButton, BoEventTypes.et_ITEM_PRESSED, BoEventTypes.et_MATRIX_LINK_PRESSED), it.UniqueID, col, row, Sub()
-                                                                                                                                   If objType <> "" AndAlso objType <> "-1" AndAlso key <> "" Then HostForms.OpenObject(objType, key)
-                                                                                                                               End Sub)
+            If objType <> "" AndAlso objType <> "-1" AndAlso key <> "" Then HostForms.OpenObject(objType, key)
+        End Sub)
     End Sub
 
     ' Choosing rows in a choose-from-list: et_CHOOSE_FROM_LIST before, the rows (the alias goes into the field), after.
     Friend Sub Choose(it As Item, keys As String(), row As Integer, col As String)
         Dim f As Form = it.Form
-        Active = f
+        Focus(f)
         Dim o As Object = it.Specific
         Dim uid As String = "", [alias] As String = ""
         Dim put As Action(Of String) = Sub(v) it.Text = v
@@ -367,7 +386,7 @@ Friend Module Host
     End Sub
 
     Friend Sub RightClick(f As Form, item As String, row As Integer, col As String)
-        Active = f
+        Focus(f)
         Dim ci As New ContextMenuInfo With {.FormUID = f.UniqueID, .ItemUID = item, .Row = row, .ColUID = col, .BeforeAction = True}
         If Not App.RaiseRightClick(ci, f.TypeEx) Then Return
         Print("CONTEXT MENU " & f.UniqueID)

@@ -45,18 +45,24 @@ Friend Module HostForms
 
     ' A saved query (OUQR) run from its menu "UQ<key>": its result window, type "<key>-U-R".
     Friend Sub UserQuery(key As String)
-        Dim f As New Form(BatchXml.NextUid, key & "-U-R") With {.IsHost = True}
-        Dim d As DBDataSource = f.DataSources.DBDataSources.Add("OUQR")
-        Dim c As New Conditions
-        Dim x As Condition = c.Add
-        x.Alias = "IntrnalKey" : x.CondVal = key
-        d.Query(c)
-        If d.Size = 0 Then Throw New Exception("No saved query " & key)
-        f.Title = d.GetValue("QName", 0)
+        Dim t As System.Data.DataTable = Db.Query("SELECT QName, QString FROM OUQR WHERE IntrnalKey = @c0", New List(Of Object) From {key})
+        If t.Rows.Count = 0 Then Throw New Exception("No saved query " & key)
+        GridForm(key & "-U-R", CStr(t.Rows(0)(0)), CStr(t.Rows(0)(1)), key)
+    End Sub
+
+    ' A window of rows (grid "3"): saved query results, user tables.
+    Friend Sub GridForm(type As String, title As String, sql As String, Optional queryKey As String = Nothing)
+        Dim f As New Form(BatchXml.NextUid, type) With {.IsHost = True, .Title = title}
+        If queryKey IsNot Nothing Then
+            Dim c As New Conditions
+            Dim x As Condition = c.Add
+            x.Alias = "IntrnalKey" : x.CondVal = queryKey
+            f.DataSources.DBDataSources.Add("OUQR").Query(c)
+        End If
         Dim g As Grid = CType(f.Items.Add("3", BoFormItemTypes.it_GRID).Specific, Grid)
         g.DataTable = f.DataSources.DataTables.Add("DT")
         Try
-            g.DataTable.ExecuteQuery(d.GetValue("QString", 0))
+            g.DataTable.ExecuteQuery(sql)
         Catch ex As Exception
             Host.App.StatusBar.SetText(ex.Message, BoMessageTime.bmt_Short, BoStatusBarMessageType.smt_Error)
         End Try
@@ -95,6 +101,22 @@ Friend Module HostForms
     Private Function Main(f As Form) As DBDataSource
         Return f.DataSources.DBDataSources.Find(TableOf(f.ObjectType)(0))
     End Function
+
+    ' Button "1" in find mode: the first record matching the filled fields of the main table.
+    Friend Sub Find(f As Form)
+        Dim d As DBDataSource = Main(f)
+        Dim c As New Conditions
+        For Each it As Item In f.Items.L.Concat(If(f.UDFFormUID = "", New List(Of Item), Host.App.Forms.Item(f.UDFFormUID).Items.L))
+            If it.Bind.DataBound AndAlso it.Bind.TableName = d.TableName AndAlso it.Text <> "" Then
+                Dim x As Condition = c.Add
+                x.Alias = it.Bind.Alias : x.CondVal = it.Text
+            End If
+        Next
+        Dim ps As New List(Of Object)
+        Dim t As System.Data.DataTable = Db.Query("SELECT [" & f.KeyField & "] FROM [" & d.TableName & "]" & If(c.Count > 0, " WHERE " & c.ToSql(ps), "") & " ORDER BY 1 LIMIT 1", ps)
+        If t.Rows.Count = 0 Then Host.App.StatusBar.SetText("No matching records found", BoMessageTime.bmt_Short, BoStatusBarMessageType.smt_Error) : Return
+        Load(f, Conv.ToText(t.Rows(0)(0)))
+    End Sub
 
     ' Record navigation (1288 next, 1289 previous, 1290 first, 1291 last) by the key field.
     Friend Sub Browse(f As Form, uid As String)
@@ -147,8 +169,8 @@ Friend Module HostForms
                     End If
                 Next
                 d.Orig = d.T.Copy
-                If add Then d.Clear() : d.Orig.Rows.Clear()
             Next
+            If add Then f.Mode = BoFormMode.fm_OK_MODE
             f.Mode = If(add, BoFormMode.fm_ADD_MODE, BoFormMode.fm_OK_MODE)
         End Sub)
     End Sub
