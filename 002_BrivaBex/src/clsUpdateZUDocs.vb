@@ -1,6 +1,7 @@
 Imports IXVINOR_SBOClass.SBOTools
 Imports IXVINOR_ClassLib.Objets
 Public Class clsUpdateZUDocs
+    Inherits IXVINOR_SBOClass.clsExtensionBase
     Public LastErrorCode As Integer = 0
     Public LastErrorDesc As String = ""
     Public LasrErrorSource As String = ""

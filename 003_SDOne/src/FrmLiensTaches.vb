@@ -9,6 +9,7 @@ Public Class FrmLiensTaches
     ''' once.
     ''' </summary>
     Private Shared IXVINOR_TachesLink As Integer = 0
+    Private Shared GridType As New Dictionary(Of String, String)
 
     Public Shared Sub Load()
         Dim FormUID As String
@@ -93,6 +94,7 @@ Public Class FrmLiensTaches
 
             oGrid = SBOforms.Item(pformuid).Items.Item("ZeGrid").Specific
             oGrid.DataTable.ExecuteQuery(sQuery)
+            GridType(pformuid) = SBOforms.Item(pformuid).DataSources.UserDataSources.Item("TypeDoss").ValueEx ' the type the grid rows belong to, for SaveOrdre
 
             oRSTemp = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
             ' Initialisation des combos de la grille tache
@@ -148,14 +150,14 @@ Public Class FrmLiensTaches
             Rs = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
 
             ' Skipped when the grid does not yet hold the task query's columns or has no rows.
-            If oGrid.Columns.Count > 3 And oGrid.DataTable.Rows.Count > 0 Then
+            If oGrid.Columns.Count > 3 And oGrid.DataTable.Rows.Count > 0 AndAlso GridType.ContainsKey(pformuid) Then
                 For i = 0 To oGrid.DataTable.Rows.Count - 1
                     ' Rows with no task code are not written.
                     If oGrid.DataTable.GetValue("Code Tache", i).ToString.Length > 0 Then
                         ' The update matches on the task code alone, so every link row of that
                         ' task takes this order. An exception stops the loop, and the rows already
                         ' updated stay saved.
-                        Rs.DoQuery("Update ""@IXVINOR_TACHESDOSSIERS"" set ""U_Ordre""=" & CInt(oGrid.DataTable.GetValue("Ordre", i)).ToString(System.Globalization.CultureInfo.InvariantCulture) & " where ""U_IdTache""='" & SqlEsc(oGrid.DataTable.GetValue("Code Tache", i)) & "'")
+                        Rs.DoQuery("Update ""@IXVINOR_TACHESDOSSIERS"" set ""U_Ordre""=" & CInt(oGrid.DataTable.GetValue("Ordre", i)).ToString(System.Globalization.CultureInfo.InvariantCulture) & " where ""U_IdTache""='" & SqlEsc(oGrid.DataTable.GetValue("Code Tache", i)) & "' and ""U_TypeDossier""='" & SqlEsc(GridType(pformuid)) & "'") ' mended: updated the task's order in every case-file type
                     End If
                 Next
             End If
@@ -185,9 +187,9 @@ Public Class FrmLiensTaches
 
             If oComboItem.ValidValues.Count > 0 Then
 
-                For Each oVV As SAPbouiCOM.ValidValue In oComboItem.ValidValues
+                For i As Integer = oComboItem.ValidValues.Count - 1 To 0 Step -1 ' mended: removed a value as an index while iterating
 
-                    oComboItem.ValidValues.Remove(oVV.Value, BoSearchKey.psk_Index)
+                    oComboItem.ValidValues.Remove(i, BoSearchKey.psk_Index)
 
                 Next
 
@@ -215,9 +217,9 @@ Public Class FrmLiensTaches
 
             If oComboItem.ValidValues.Count > 0 Then
 
-                For Each oVV As SAPbouiCOM.ValidValue In oComboItem.ValidValues
+                For i As Integer = oComboItem.ValidValues.Count - 1 To 0 Step -1 ' mended: removed a value as an index while iterating
 
-                    oComboItem.ValidValues.Remove(oVV.Value, BoSearchKey.psk_Index)
+                    oComboItem.ValidValues.Remove(i, BoSearchKey.psk_Index)
 
                 Next
 
@@ -243,9 +245,9 @@ Public Class FrmLiensTaches
 
             If oComboItem.ValidValues.Count > 0 Then
 
-                For Each oVV As SAPbouiCOM.ValidValue In oComboItem.ValidValues
+                For i As Integer = oComboItem.ValidValues.Count - 1 To 0 Step -1 ' mended: removed a value as an index while iterating
 
-                    oComboItem.ValidValues.Remove(oVV.Value, BoSearchKey.psk_Index)
+                    oComboItem.ValidValues.Remove(i, BoSearchKey.psk_Index)
 
                 Next
 

@@ -375,7 +375,7 @@ Public Class FrmSaisieTempsRapide
                     Refgrid.Rows.SelectedRows.Add(i)
                     SBOapp.MessageBox("Le salarié n'est pas lié à un utilisateur. Impossible de créer l'actitvité.")
 
-                    Exit Sub
+                    Exit Try
                 End If
                 Contact.UserFields.Fields.Item("U_IXVINOR_Trajet").Value = Refgrid.DataTable.GetValue("Trajet (Hr)", CodeActivity)
                 Contact.UserFields.Fields.Item("U_IXVINOR_Pause").Value = Refgrid.DataTable.GetValue("Pause (Hr)", CodeActivity)
@@ -422,7 +422,7 @@ Public Class FrmSaisieTempsRapide
                     Refgrid.Rows.SelectedRows.Add(i)
                     SBOapp.MessageBox("Impossible de créer l'activité : " & SBOcomp.GetLastErrorDescription)
 
-                    Exit Sub
+                    Exit Try
                 End If
             Next
             SBOTools.SetStatusBarMessage("Sauvegardes des temps effectué.", CType(5, SAPbouiCOM.BoMessageTime), False)
@@ -492,7 +492,7 @@ Public Class FrmSaisieTempsRapide
             While Not CurrentRecord.EoF
                 ' Each displayed optional field becomes an extra column whose alias is its
                 ' description. That alias is the key Validation and LoadDefault use to read it.
-                Userfields += ", T1.U_" & CurrentRecord.Fields.Item(0).Value.ToString + " as '" + CurrentRecord.Fields.Item(1).Value.ToString + "' "
+                Userfields += ", T1.U_" & CurrentRecord.Fields.Item(0).Value.ToString + " as '" + CurrentRecord.Fields.Item(1).Value.ToString.Replace("'", "''") + "' "
                 CurrentRecord.MoveNext()
             End While
 

@@ -235,7 +235,7 @@ Public Class FrmTaches
             sService = SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Service").ValueEx
             sResponsable = SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Respons").ValueEx
             iOrdre = SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Ordre").Value
-            sContenus = SBOforms.Item(pformUID).DataSources.UserDataSources.Item("contenus").ValueEx
+            sContenus = SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Contenus").ValueEx ' mended: read as "contenus", set as "Contenus"
             iType = SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Type").Value
             sTache = SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Sujet").ValueEx
 
@@ -517,8 +517,8 @@ Public Class FrmTaches
             lCtrlStr = SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TacheSup").Value
             lRs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             If oCombo.ValidValues.Count > 0 Then
-                For Each oValid In oCombo.ValidValues
-                    oCombo.ValidValues.Remove(oValid.Value, BoSearchKey.psk_Index)
+                For i As Integer = oCombo.ValidValues.Count - 1 To 0 Step -1 ' mended: removed a value as an index while iterating
+                    oCombo.ValidValues.Remove(i, BoSearchKey.psk_Index)
                 Next
             End If
             ' Only top-level tasks are offered as parents, so the hierarchy stays two levels deep.
@@ -536,8 +536,8 @@ Public Class FrmTaches
             lCtrlStr = SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Filtre").Value
             lRs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             If oCombo.ValidValues.Count > 0 Then
-                For Each oValid In oCombo.ValidValues
-                    oCombo.ValidValues.Remove(oValid.Value, BoSearchKey.psk_Index)
+                For i As Integer = oCombo.ValidValues.Count - 1 To 0 Step -1 ' mended: removed a value as an index while iterating
+                    oCombo.ValidValues.Remove(i, BoSearchKey.psk_Index)
                 Next
             End If
             lRs.DoQuery("Select ""Code"", ""U_Description"" from ""@IXVINOR_TACHE"" where COALESCE(""U_TacheSup"",'')=''")

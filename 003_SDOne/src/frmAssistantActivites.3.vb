@@ -273,7 +273,7 @@ Partial Public Class frmAssistantActivites
             Dim StrCriteres As String
 
             oGrid1 = SBOapp.Forms.Item(pformUID).Items.Item("GR_1").Specific
-            StrReqGR2 = strReqGR2
+            StrReqGR2 = frmAssistantActivites.strReqGR2
 
             StrCriteres = ""
 
@@ -337,7 +337,7 @@ Partial Public Class frmAssistantActivites
             End If
 
         Catch ex As Exception
-            SBOTools.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            SBOTools.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             LoadGR_2 = 0
         End Try
     End Function

@@ -51,6 +51,8 @@ Partial Public Class frmAssistantValidationCommande
         Dim Ligne As Integer = oGrid.GetDataTableRowIndex(pRow)
         If Ligne < 0 Then Exit Sub
         Dim DocEntry As String = Convert.ToString(oGrid.DataTable.GetValue(">", Ligne))
+        ' An empty list still shows one blank row.
+        If Val(DocEntry) = 0 Then Exit Sub
         Dim Creer As Boolean = (Convert.ToString(oGrid.DataTable.GetValue("Dossier", Ligne)).Trim = "")
         CType(oForm.Items.Item("bOk").Specific, SAPbouiCOM.Button).Caption = If(Creer, "Créer le dossier", "Valider la commande")
         For Each UID As String In {"cRespons", "cTypeDoss", "cService", "cProjet", "tLibDos"}

@@ -589,11 +589,13 @@ Partial Public Class frmDossier
             ZeGridDoc.Columns.Item("Type Document").Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
             With CType(ZeGridDoc.Columns.Item("Type Document"), SAPbouiCOM.ComboBoxColumn)
                 .DisplayType = SAPbouiCOM.BoComboDisplayType.cdt_Description
+                If .ValidValues.Count = 0 Then
                 For Each Liste As Dictionary(Of String, String) In {ListOfSalesDocType, ListOfPurchasesDocType, ListOfStockDocType}
                     For Each Vv As KeyValuePair(Of String, String) In Liste
                         .ValidValues.Add(Vv.Key, Vv.Value)
                     Next
                 Next
+                End If
             End With
             CType(ZeGridDoc.Columns.Item("Code Partenaire"), SAPbouiCOM.EditTextColumn).LinkedObjectType = "2"
             For Each Colonne As SAPbouiCOM.GridColumn In ZeGridDoc.Columns

@@ -17,7 +17,7 @@ Public Class frmDossierZU
         Try
         ' The uid uses the count before the increment: first "IXVINOR_OptSR0", then
         ' "IXVINOR_OptSR1".
-        NomForm = "IXVINOR_OptSR" & IXVINOR_DossierZU.ToString()
+        NomForm = "IXVINOR_DosZU" & IXVINOR_DossierZU.ToString()
         IXVINOR_DossierZU += 1
             oSRF = SBOTools.LoadAndCleanSRF(AppPath & "frmOptionSaisieRapide.srf")
             ' The frmOptionSaisieRapide.srf layout is reused; FormType and uid are replaced before

@@ -264,6 +264,33 @@ Partial Module modSDOne
                 End If
             Next
 
+            CheckInstallDossier(NeedInitDB)
+            CheckInstallTypeFrais(NeedInitDB)
+            CheckInstallFraisInterne(NeedInitDB)
+            CheckInstallMarges(NeedInitDB)
+            CheckInstallOCRD(NeedInitDB)
+            CheckInstallOCLG(NeedInitDB)
+            CheckInstallTaches(NeedInitDB)
+            CheckInstallTacheStatus(NeedInitDB)
+            CheckInstallSuiviTaches(NeedInitDB)
+            CheckInstallOHEM(NeedInitDB)
+            CheckInstallOINV(NeedInitDB)
+            CheckInstallINV1(NeedInitDB)
+            CheckInstallORCT(NeedInitDB)
+            CheckInstallDossierPJ(NeedInitDB)
+            CheckInstallDossiersType(NeedInitDB)
+            CheckInstallDossierStatus(NeedInitDB)
+            CheckInstallTachesDossiers(NeedInitDB)
+            CheckInstallParamTemps(NeedInitDB)
+            CheckInstallParamHoraires(NeedInitDB)
+            CheckInstallOUSR(NeedInitDB)
+            CheckInstallOUDP(NeedInitDB)
+            CheckInstallOITB(NeedInitDB)
+            CheckInstallParamGeneraux(NeedInitDB)
+            CheckInstallSDImpr(NeedInitDB)
+            CheckInstallParamTab(NeedInitDB)
+            CheckInstallDossierZU(NeedInitDB)
+
             CheckInstallFMS(False)
 
 

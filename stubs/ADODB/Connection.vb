@@ -93,7 +93,7 @@ Public Class Connection
     Friend Function Run(sql As String, params As Parameters, timeout As Integer, ByRef affected As Object) As Recordset
         If State <> ObjectStateEnum.adStateOpen Then Throw New InvalidOperationException("Operation is not allowed when the object is closed.")
         SyncLock mLock
-            Using cmd As New MySqlCommand(SAPbobsCOM.StandInDb.Rewrite(TSql.Procedure(sql)), mCn)
+            Using cmd As New MySqlCommand(SAPbobsCOM.StandInDb.Rewrite(sql), mCn)
                 cmd.CommandTimeout = timeout
                 If params IsNot Nothing Then
                     For Each p As Parameter In params

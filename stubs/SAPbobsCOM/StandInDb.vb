@@ -40,7 +40,7 @@ Public Module StandInDb
     Public Function Rewrite(sql As String) As String
         If String.IsNullOrEmpty(sql) Then Return sql
         Dim lits As New List(Of String)
-        Dim s = Regex.Replace(sql, "N?'(?:[^']|'')*'", Function(m)
+        Dim s = Regex.Replace(Proc(sql), "N?'(?:[^']|'')*'", Function(m)
                                                          lits.Add(m.Value)
                                                          Return ChrW(1) & (lits.Count - 1) & ChrW(2)
                                                      End Function)
@@ -81,6 +81,49 @@ Public Module StandInDb
             End If
         End If
         Return Regex.Replace(s, "\u0001(\d+)\u0002", Function(m) lits(CInt(m.Groups(1).Value)))
+    End Function
+
+    ' CREATE|ALTER PROCEDURE p(@a t, ..) AS BEGIN .. END, one statement a line, IF takes one statement or BEGIN .. END
+    '   ->  CREATE OR REPLACE PROCEDURE p(v_a t, ..) BEGIN .. END (DECLARE v_x t; IF .. THEN .. END IF; SELECT x INTO v_a FROM ..)
+    Private Function Proc(sql As String) As String
+        Dim h = Regex.Match(sql, "^\s*(?:CREATE|ALTER)\s+PROCEDURE\s+([^\s(]+)\s*\((.*?)\)\s*AS\s+BEGIN\b", O)
+        If Not h.Success Then Return sql
+        Dim vars = Function(x As String) Regex.Replace(x, "(?<![\w\[""@])@(\w+)", "v_$1")
+        Dim sb As New Text.StringBuilder("CREATE OR REPLACE PROCEDURE " & h.Groups(1).Value & "(" & vars(h.Groups(2).Value) & ")" & vbLf & "BEGIN" & vbLf)
+        Dim blocks As New Stack(Of String), pendingIf As Boolean
+        blocks.Push("END")
+        For Each raw In Regex.Replace(sql.Substring(h.Length), "^\s*--[^\n]*", "", RegexOptions.Multiline).Split({vbCrLf, vbLf}, StringSplitOptions.None)
+            Dim l = vars(raw).Trim
+            If l = "" Then
+            ElseIf Regex.IsMatch(l, "^BEGIN$", O) Then
+                If Not pendingIf Then sb.AppendLine("BEGIN")
+                blocks.Push(If(pendingIf, "END IF;", "END;"))
+                pendingIf = False
+            ElseIf Regex.IsMatch(l, "^END$", O) Then
+                sb.AppendLine(blocks.Pop())
+                If blocks.Count = 0 Then Exit For
+            ElseIf Regex.IsMatch(l, "^IF\s", O) Then
+                sb.AppendLine(l & " THEN")
+                pendingIf = True
+            Else
+                l = Regex.Replace(l, "^DECLARE\s+(\w+)\s+AS\s", "DECLARE $1 ", O)
+                Dim m = Regex.Match(l, "^SELECT\s+(v_\w+\s*=.+?)\s+(FROM\s.+)$", O)
+                If m.Success Then
+                    Dim items As New List(Of String), a = m.Groups(1).Value, d = 0, st = 0
+                    For k = 0 To a.Length
+                        If k = a.Length OrElse (d = 0 AndAlso a(k) = ","c) Then items.Add(a.Substring(st, k - st)) : st = k + 1 : Continue For
+                        If a(k) = "("c Then d += 1
+                        If a(k) = ")"c Then d -= 1
+                    Next
+                    l = "SELECT " & String.Join(", ", items.Select(Function(x) x.Substring(x.IndexOf("="c) + 1).Trim)) &
+                        " INTO " & String.Join(", ", items.Select(Function(x) x.Substring(0, x.IndexOf("="c)).Trim)) & " " & m.Groups(2).Value
+                End If
+                sb.AppendLine(l & ";")
+                If pendingIf Then sb.AppendLine("END IF;")
+                pendingIf = False
+            End If
+        Next
+        Return sb.ToString
     End Function
 
     Private Function DatePart(p As String) As String

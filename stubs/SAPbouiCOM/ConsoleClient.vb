@@ -211,7 +211,7 @@ Friend Module ConsoleClient
         Host.Print("FORM " & f.UniqueID & " " & f.TypeEx & " """ & Host.OneLine(f.Title) & """ " & f.Mode.ToString & " pane=" & f.PaneLevel)
         For Each it As Item In f.Items.L
             Dim o As Object = it.Specific
-            Dim h As String = "  " & it.UniqueID & " " & If(it.Visible, "", "(hidden) ") & If(it.Enabled, "", "(disabled) ")
+            Dim h As String = "  " & it.UniqueID & " " & If(it.Visible, "", "(hidden) ") & If(it.Enabled, "", "(disabled) ") & If(it.FromPane > 0 AndAlso (f.PaneLevel < it.FromPane OrElse f.PaneLevel > it.ToPane), "(pane " & it.FromPane & ") ", "")
             If TypeOf o Is EditText Then
                 Host.Print(h & "edit = " & Host.OneLine(CType(o, EditText).String))
             ElseIf TypeOf o Is ComboBox Then

@@ -27,7 +27,10 @@ Friend Module Db
                     While r.Read
                         Dim row As System.Data.DataRow = t.NewRow
                         For i As Integer = 0 To r.FieldCount - 1
-                            If Not r.IsDBNull(i) Then row(i) = Convert.ChangeType(If(TypeOf r.GetValue(i) Is Byte(), Text.Encoding.UTF8.GetString(CType(r.GetValue(i), Byte())), r.GetValue(i)), t.Columns(i).DataType, CultureInfo.InvariantCulture)
+                            If r.IsDBNull(i) Then Continue For
+                            Dim v As Object = r.GetValue(i)
+                            If TypeOf v Is Byte() Then v = Text.Encoding.UTF8.GetString(CType(v, Byte()))
+                            row(i) = If(t.Columns(i).DataType Is GetType(String), Convert.ToString(v, CultureInfo.InvariantCulture), Convert.ChangeType(v, t.Columns(i).DataType, CultureInfo.InvariantCulture))
                         Next
                         t.Rows.Add(row)
                     End While
@@ -48,7 +51,7 @@ Friend Module Conv
         Return o.ToString
     End Function
     Friend Function ParseDate(s As String, ByRef d As DateTime) As Boolean
-        Return DateTime.TryParseExact(s, "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, d) OrElse DateTime.TryParse(s, d) OrElse DateTime.TryParse(s, CultureInfo.GetCultureInfo("fr-FR"), DateTimeStyles.None, d)
+        Return DateTime.TryParseExact(s, "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, d) OrElse DateTime.TryParseExact(s, DateFmt, CultureInfo.InvariantCulture, DateTimeStyles.None, d) OrElse DateTime.TryParse(s, d) OrElse DateTime.TryParse(s, CultureInfo.GetCultureInfo("fr-FR"), DateTimeStyles.None, d)
     End Function
     Friend Function Norm(s As String, isDate As Boolean) As String
         If s Is Nothing Then Return ""
@@ -56,10 +59,21 @@ Friend Module Conv
         If isDate AndAlso s <> "" AndAlso ParseDate(s, d) Then Return d.ToString("yyyyMMdd")
         Return s
     End Function
+    Private _fmtCs As String, _fmt As String
+    ' The company's date display format (OADM.DateFormat, DateSep), as the client shows and reads dates.
+    Private Function DateFmt() As String
+        If _fmtCs <> SAPbobsCOM.StandInDb.ConnectionString Then
+            Dim t As System.Data.DataTable = Db.Query("SELECT DateFormat, DateSep FROM OADM")
+            _fmt = "dd/MM/yyyy"
+            If t.Rows.Count > 0 Then _fmt = {"dd/MM/yy", "dd/MM/yyyy", "MM/dd/yy", "MM/dd/yyyy", "yyyy/MM/dd", "dd/MMMM/yyyy", "yy/MM/dd"}(CInt(t.Rows(0)(0))).Replace("/", "'" & t.Rows(0)(1).ToString & "'")
+            _fmtCs = SAPbobsCOM.StandInDb.ConnectionString
+        End If
+        Return _fmt
+    End Function
     ' What the user sees in a field (EditText.String).
     Friend Function Disp(s As String, isDate As Boolean) As String
         Dim d As DateTime
-        If isDate AndAlso s <> "" AndAlso DateTime.TryParseExact(s, "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d.ToShortDateString
+        If isDate AndAlso s <> "" AndAlso DateTime.TryParseExact(s, "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d.ToString(DateFmt, CultureInfo.InvariantCulture)
         Return s
     End Function
     Friend Function FromText(o As Object, ty As Type) As Object
@@ -70,11 +84,13 @@ Friend Module Conv
             If s = "" Then Return DBNull.Value
             If ty Is GetType(DateTime) Then
                 Dim d As DateTime
-                If ParseDate(s, d) Then Return d
+                If ParseDate(s, d) Then Return d.Date
                 Return DBNull.Value
             End If
             Return Convert.ChangeType(Double.Parse(s.Replace(",", "."), CultureInfo.InvariantCulture), ty)
         End If
+        ' Date fields of the host hold the day only.
+        If TypeOf o Is DateTime Then Return CDate(o).Date
         Return Convert.ChangeType(o, ty)
     End Function
 End Module

@@ -3,6 +3,7 @@ Public Class DataTable
     Public Property UniqueID As String = ""
     Friend T As New System.Data.DataTable
     Friend Ver As Integer
+    Friend Q As Integer ' queries run: a new query gives the grid new columns (their type, values and settings go)
     Public ReadOnly Property Columns As DataColumns
     Public ReadOnly Property Rows As DataRows
     Public Sub New()
@@ -10,15 +11,19 @@ Public Class DataTable
     End Sub
     Public Sub ExecuteQuery(ByVal SqlStatement As String)
         T = Db.Query(SqlStatement)
-        Ver += 1
+        ' As on the host, a query with no result leaves one empty row (IsEmpty tells it).
+        E = T.Rows.Count = 0
+        If E Then T.Rows.Add(T.NewRow)
+        Ver += 1 : Q += 1
     End Sub
     Public Sub Clear()
         T = New System.Data.DataTable
         Ver += 1
     End Sub
+    Friend E As Boolean
     Public ReadOnly Property IsEmpty As Boolean
         Get
-            Return T.Rows.Count = 0
+            Return T.Rows.Count = 0 OrElse E
         End Get
     End Property
     Public Function GetValue(ByVal Column As Object, ByVal rowIndex As Integer) As Object
@@ -32,7 +37,7 @@ Public Class DataTable
     End Function
     Public Sub SetValue(ByVal Column As Object, ByVal rowIndex As Integer, ByVal Value As Object)
         Dim c As Integer = Col(Column)
-        T.Rows(rowIndex)(c) = Conv.FromText(Value, T.Columns(c).DataType)
+        T.Rows(rowIndex)(c) = Conv.FromText(Value, T.Columns(c).DataType) : E = False
     End Sub
     Friend Function Col(c As Object) As Integer
         If TypeOf c Is String Then
@@ -186,7 +191,13 @@ End Class
 
 Public Class GridRows
     Private ReadOnly _g As Grid
-    Public ReadOnly Property SelectedRows As New SelectedRows
+    Private ReadOnly _sel As New SelectedRows
+    Public ReadOnly Property SelectedRows As SelectedRows
+        Get
+            _g.Columns.Sync() ' a new query clears the selection
+            Return _sel
+        End Get
+    End Property
     Friend Sub New(g As Grid)
         _g = g
     End Sub
@@ -247,7 +258,7 @@ Public Class GridColumns
     Implements IEnumerable
     Friend ReadOnly L As New List(Of GridColumn)
     Private ReadOnly _g As Grid
-    Private _ver As Integer = -1
+    Private _ver As Integer = -1, _q As Integer = -1
     Private _dt As DataTable
     Friend Sub New(g As Grid)
         _g = g
@@ -255,8 +266,9 @@ Public Class GridColumns
     Friend Sub Sync()
         Dim d As DataTable = _g.DataTable
         If d Is Nothing OrElse (d Is _dt AndAlso d.Ver = _ver) Then Return
-        _dt = d : _ver = d.Ver
-        Dim old As List(Of GridColumn) = L.ToList
+        Dim old As List(Of GridColumn) = If(d Is _dt AndAlso d.Q = _q, L.ToList, New List(Of GridColumn))
+        _dt = d : _ver = d.Ver : _q = d.Q
+        If old.Count = 0 Then _g.Rows.SelectedRows.Clear()
         L.Clear()
         For Each c As System.Data.DataColumn In d.T.Columns
             Dim o As GridColumn = old.FirstOrDefault(Function(x) x.UniqueID = c.ColumnName)

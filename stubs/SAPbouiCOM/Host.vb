@@ -5,6 +5,7 @@ Friend Module Host
     Friend App As Application
     Friend Ui As Control
     Friend Active As Form
+    Friend Popup As List(Of MenuItem)   ' the context menu last shown: its entries stay clickable after the add-on removes them (RightClick after)
     Private ReadOnly _out As New Object
     Private ReadOnly _pending As New List(Of Form)
 
@@ -150,6 +151,7 @@ Friend Module Host
     Friend Function FindMenu(uid As String) As MenuItem
         Dim m As MenuItem = App.Menus.Find(uid)
         If m Is Nothing AndAlso Active IsNot Nothing Then m = Active.Menu.Find(uid)
+        If m Is Nothing AndAlso Popup IsNot Nothing Then m = Popup.FirstOrDefault(Function(x) x.UID = uid)
         If m Is Nothing Then
             For Each f As Form In App.Forms.All
                 m = f.Menu.Find(uid)
@@ -170,6 +172,7 @@ Friend Module Host
             Return
         End If
         Dim m As MenuItem = FindMenu(uid)
+        Popup = Nothing
         If m Is Nothing Then Throw New Exception("Menu - Invalid UID " & uid)
         If Not m.Enabled OrElse (Active IsNot Nothing AndAlso Active.MenusOff.Contains(uid)) Then Throw New Exception("Menu - Disabled " & uid)
         If Not App.RaiseMenu(New MenuEvent With {.MenuUID = uid, .BeforeAction = True}) Then Return
@@ -214,6 +217,9 @@ Friend Module Host
 
     Private Sub Press(f As Form, it As Item, o As Object, row As Integer, col As String)
         If TypeOf o Is Folder Then
+            For Each x As Item In f.Items.L
+                If x IsNot it AndAlso TypeOf x.Specific Is Folder AndAlso Not x.Bind.DataBound Then CType(x.Specific, Folder).Checked = False
+            Next
             CType(o, Folder).Checked = True
             f.PaneLevel = CType(o, Folder).Pane
         ElseIf TypeOf o Is OptionBtn Then
@@ -391,6 +397,7 @@ Friend Module Host
         If Not App.RaiseRightClick(ci, f.TypeEx) Then Return
         Print("CONTEXT MENU " & f.UniqueID)
         f.Menu.Print("  ")
+        Popup = f.Menu.L.ToList
         App.RaiseRightClick(New ContextMenuInfo With {.FormUID = f.UniqueID, .ItemUID = item, .Row = row, .ColUID = col}, f.TypeEx)
     End Sub
 

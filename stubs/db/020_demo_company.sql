@@ -6,8 +6,9 @@ INSERT INTO OUDP VALUES (1, 'ING Ingénierie', 'Études et installations'), (2, 
   (3, 'ADM Administration', 'Services généraux');
 INSERT INTO OUSR VALUES (1, 'manager', 'Marie Martin', 'Y', 3, 'm.martin@demo.test', 'N'),
   (2, 'jdupont', 'Jean Dupont', 'N', 2, 'j.dupont@demo.test', 'N');
--- the second user: read-only on sales documents, nothing on purchasing
-INSERT INTO USR3 VALUES (2, '506', 'R'), (2, '75', 'R'), (2, '95', 'N'), (2, '93', 'N'), (2, '94', 'N');
+-- the second user: read-only on sales documents, nothing on purchasing; in the add-on: case files, quick time entry
+INSERT INTO USR3 VALUES (2, '506', 'R'), (2, '75', 'R'), (2, '95', 'N'), (2, '93', 'N'), (2, '94', 'N'),
+  (2, 'IXVINOR_SD-One', 'F'), (2, 'IXVINOR_Dossier', 'F'), (2, 'IXVINOR_SD-One_Outils', 'F'), (2, 'IXVINOR_SaisieTemps', 'F');
 INSERT INTO OSLP VALUES (-1, '-Aucun commercial-'), (1, 'Sophie Leroy');
 INSERT INTO OHEM VALUES (1, 'Marie', 'Martin', 1, 3, 'm.martin@demo.test', 1, 'Y'), (2, 'Jean', 'Dupont', 2, 2, 'j.dupont@demo.test', NULL, 'Y'),
   (3, 'Paul', 'Bernard', NULL, 1, 'p.bernard@demo.test', NULL, 'Y');
