@@ -18,6 +18,7 @@ Partial Class frmAskForParams
         Dim fcp As SAPbouiCOM.FormCreationParams = SBOapp.CreateObject(SAPbouiCOM.BoCreatableObjectType.cot_FormCreationParams)
         fcp.UniqueID = FormUID
         fcp.FormType = "IXVINOR_AskParams"
+        fcp.XmlData = "<Application><forms><action type=""add""><form FormType=""IXVINOR_AskParams"" uid=""" & FormUID & """ visible=""0"" left=""300"" top=""150""/></action></forms></Application>"
         SBOForm = SBOapp.Forms.AddEx(fcp)
         SBOForm.Title = title
         SBOForm.DataSources.UserDataSources.Add("RPT", SAPbouiCOM.BoDataType.dt_SHORT_TEXT, 254)

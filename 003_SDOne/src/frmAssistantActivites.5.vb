@@ -331,7 +331,7 @@ Partial Public Class frmAssistantActivites
                                     .SetValue("Dossier", intTarget, grDoc.DataTable.GetValue("Dossier", iLigneTemp))
                                     .SetValue("Libelle", intTarget, _
                                           clsDossier.GetLibelle(grDoc.DataTable.GetValue("Dossier", iLigneTemp).ToString))
-                                    .SetValue("Tâche liée", intTarget, grDoc.DataTable.GetValue("Nom Tâche", iLigneTemp))
+                                    .SetValue("Tâche liée", intTarget, grDoc.DataTable.GetValue("Code Tâche", iLigneTemp))
 
                                     ' The task line's person in charge gives both the handling
                                     ' user and the hourly rate.

@@ -36,6 +36,7 @@ Partial Public Class frmAssistantActivites
         Dim Row As Integer = pEvent.Row()
 
         ' An unchanged value exits before Freeze, so no freeze is left open.
+        ValOnLostFocus = CType(CType(SBOforms.Item(pFormUID).Items.Item("GR_3").Specific, SAPbouiCOM.Grid).DataTable.GetValue(pEvent.ColUID, Row), String)
         If ValOnGetFocus = ValOnLostFocus Then
             Exit Sub
         End If

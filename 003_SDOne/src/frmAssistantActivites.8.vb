@@ -40,7 +40,7 @@ Partial Public Class frmAssistantActivites
             "CAST('' AS VARCHAR(10)) AS ""Index nouvelle activité"", " & _
             "CAST(T0.""U_IXVINOR_LinkedTache"" AS VARCHAR(20)) AS ""Tâche liée"", " & _
             "CAST(T1.""firstName"" || ' ' || T1.""lastName"" AS VARCHAR(200)) AS ""Traité par"", " & _
-            "CAST(T0.""Details"", VARCHAR(8000)) AS ""Remarques"", " & _
+            "CAST(T0.""Details"" AS VARCHAR(8000)) AS ""Remarques"", " & _
             "T0.""Recontact"" AS ""Date de début"", " & _
             "T0.""BeginTime"" AS ""Heure de début"", " & _
             "T0.""endDate"" AS ""Date de fin"", " & _
@@ -95,7 +95,7 @@ Partial Public Class frmAssistantActivites
                         "CAST('' AS VARCHAR(10)) AS ""Index nouvelle activité"", " & _
                         "CAST(T0.""U_IXVINOR_LinkedTache"" AS VARCHAR(20)) AS ""Tâche liée"", " & _
                         "CAST(T1.""firstName"" || ' ' || T1.""lastName"" AS VARCHAR(200)) AS ""Traité par"", " & _
-                        "CAST(T0.""Details"", VARCHAR(8000)) AS ""Remarques"", " & _
+                        "CAST(T0.""Details"" AS VARCHAR(8000)) AS ""Remarques"", " & _
                         "T0.""Recontact"" AS ""Date de début"", " & _
                         "T0.""BeginTime"" AS ""Heure de début"", " & _
                         "T0.""endDate"" AS ""Date de fin"", " & _

@@ -36,11 +36,12 @@ Public Module StandInDb
 
     Private Const O As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
 
-    ' Rewrites only the T-SQL forms MariaDB rejects and the code sends; string literals stay untouched.
+    ' Rewrites only the T-SQL forms MariaDB rejects and the code sends; string literals (and "names" holding a ') stay untouched.
     Public Function Rewrite(sql As String) As String
         If String.IsNullOrEmpty(sql) Then Return sql
         Dim lits As New List(Of String)
-        Dim s = Regex.Replace(Proc(sql), "N?'(?:[^']|'')*'", Function(m)
+        Dim s = Regex.Replace(Proc(sql), "N?'(?:[^']|'')*'|""[^""]*""", Function(m)
+                                                         If m.Value.StartsWith("""") AndAlso Not m.Value.Contains("'") Then Return m.Value
                                                          lits.Add(m.Value)
                                                          Return ChrW(1) & (lits.Count - 1) & ChrW(2)
                                                      End Function)

@@ -60,6 +60,7 @@ Public Class Application
     End Sub
 
     Public Sub LoadBatchActions(ByVal XmlStr As String)
+        Host.Stir()
         BatchXml.Load(Me, XmlStr)
     End Sub
     Public Function GetLastBatchResults() As String
@@ -83,6 +84,7 @@ Public Class Application
     End Function
 
     Public Function GetFilter() As EventFilters
+        If _filters Is Nothing Then Return New EventFilters   ' none set: an empty set, as the host gives
         Return _filters
     End Function
     Public Sub SetFilter(Optional ByVal oFilters As EventFilters = Nothing)
@@ -95,7 +97,7 @@ Public Class Application
 
     ' True when the event filters let an event of this type (for this form type) through.
     Friend Function Passes(t As BoEventTypes, formType As String) As Boolean
-        If _filters Is Nothing Then Return True
+        If _filters Is Nothing OrElse _filters.Count = 0 Then Return True
         For Each f As EventFilter In _filters
             If f.EventType = BoEventTypes.et_ALL_EVENTS OrElse f.EventType = t Then
                 If f.Count = 0 OrElse formType Is Nothing OrElse f.Has(formType) Then Return True
@@ -105,6 +107,7 @@ Public Class Application
     End Function
 
     Friend Function RaiseItem(uid As String, ev As ItemEvent) As Boolean
+        Host.Stir()
         Dim bubble As Boolean = True
         If Not Passes(ev.EventType, ev.FormTypeEx) OrElse ItemEventEvent Is Nothing Then Return True
         For Each d As _IApplicationEvents_ItemEventEventHandler In ItemEventEvent.GetInvocationList

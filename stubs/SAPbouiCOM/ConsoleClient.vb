@@ -86,6 +86,18 @@ Friend Module ConsoleClient
                     If _busy Then n += 1
                 End While
                 If _waiting Then _answer = line : _waiting = False : Monitor.PulseAll(Lk) : Continue Do
+            End SyncLock
+            ' Threads of the add-on still working with the client finish first.
+            Dim last As Integer = -1, k As Integer = 0
+            While (last <> Host.Activity OrElse Host.Inflight > 0) AndAlso k < 300
+                last = Host.Activity : k += 1
+                Thread.Sleep(200)
+                SyncLock Lk
+                    If _waiting Then Exit While
+                End SyncLock
+            End While
+            SyncLock Lk
+                If _waiting Then _answer = line : _waiting = False : Monitor.PulseAll(Lk) : Continue Do
                 _busy = True
             End SyncLock
             Host.Post(Sub() RunOne(cmd))
@@ -176,6 +188,9 @@ Friend Module ConsoleClient
                 Else
                     Host.Choose(app.Forms.Item(w(1)).Items.Item(w(2)), rest(3).Split(","c).Select(Function(x) x.Trim).ToArray, -1, "")
                 End If
+            Case "picker"
+                need(3)
+                Host.Picker(app.Forms.Item(w(1)).Items.Item(w(2)))
             Case "rightclick"
                 need(2)
                 Host.RightClick(app.Forms.Item(w(1)), If(w.Count > 2, w(2), ""), If(w.Count > 3, CInt(w(3)), -1), If(w.Count > 4, w(4), ""))

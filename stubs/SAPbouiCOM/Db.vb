@@ -4,6 +4,16 @@ Imports MySqlConnector
 
 Friend Module Db
     Friend Function Query(sql As String, Optional ps As List(Of Object) = Nothing) As System.Data.DataTable
+        Host.Stir()
+        Threading.Interlocked.Increment(Host.Inflight)
+        Try
+            Return Run(sql, ps)
+        Finally
+            Threading.Interlocked.Decrement(Host.Inflight)
+            Host.Stir()
+        End Try
+    End Function
+    Private Function Run(sql As String, ps As List(Of Object)) As System.Data.DataTable
         Dim t As New System.Data.DataTable
         Using cn As MySqlConnection = SAPbobsCOM.StandInDb.Open()
             Using cmd As New MySqlCommand(SAPbobsCOM.StandInDb.Rewrite(sql), cn)

@@ -43,6 +43,7 @@ Public Class Forms
         Return All.FirstOrDefault(Function(f) String.Equals(f.UniqueID, uid, StringComparison.OrdinalIgnoreCase))
     End Function
     Friend Sub Register(f As Form)
+        Host.Stir()
         If Find(f.UniqueID) IsNot Nothing Then Throw New Exception("Form - Already exists [" & f.UniqueID & "]")
         f.TypeCount = All.Where(Function(x) x.TypeEx = f.TypeEx).Select(Function(x) x.TypeCount).DefaultIfEmpty(0).Max + 1
         All.Add(f)

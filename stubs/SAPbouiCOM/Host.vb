@@ -1,10 +1,13 @@
 ' Stand-in for the ERP desktop client: what the user's actions do (events before/after, the client's own action).
 Imports System.Windows.Forms
+' The job tests drive the client as its user does (TypeInto, DoubleClick, Choose, TypeCell).
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("SDOne.Tests")>
 
 Friend Module Host
     Friend App As Application
     Friend Ui As Control
     Friend Active As Form
+    Friend Activity, Inflight As Integer   ' calls into the client, and database reads running (the console waits till they settle)
     Friend Popup As List(Of MenuItem)   ' the context menu last shown: its entries stay clickable after the add-on removes them (RightClick after)
     Private ReadOnly _out As New Object
     Private ReadOnly _pending As New List(Of Form)
@@ -59,7 +62,12 @@ Friend Module Host
         Return If(s, "").Replace(vbCrLf, " ").Replace(vbLf, " ").Replace(vbCr, " ")
     End Function
 
+    Friend Sub Stir()
+        Threading.Interlocked.Increment(Activity)
+    End Sub
+
     Friend Sub Print(line As String)
+        Stir()
         SyncLock _out
             FlushOpens()
             Console.Out.WriteLine(line)
@@ -389,6 +397,12 @@ Friend Module Host
         If [alias] <> "" AndAlso dt.T.Columns.Contains([alias]) Then put(dt.Text(dt.Col([alias]), 0)) : Touch(f, it)
         ev = Fill(New ChooseFromListEvent With {.ChooseFromListUID = uid, .SelectedObjects = dt}, f, BoEventTypes.et_CHOOSE_FROM_LIST, False, it.UniqueID, col, row)
         App.RaiseItem(f.UniqueID, ev)
+    End Sub
+
+    ' The picker (magnifier) of an edit field: et_PICKER_CLICKED before and after.
+    Friend Sub Picker(it As Item)
+        Focus(it.Form)
+        Both(it.Form, BoEventTypes.et_PICKER_CLICKED, it.UniqueID)
     End Sub
 
     Friend Sub RightClick(f As Form, item As String, row As Integer, col As String)
