@@ -74,6 +74,9 @@ Partial Public Class frmDossier
                             ExpandedTask = False
                             ZeGridTache.Rows.CollapseAll()
                         Case "cSousTache", "cRetard" : LoadSuivi()
+                        ' The task picker and the new-task form reload the tasks through Shared_LoadSuivi.
+                        Case "bAddTache" : FrmSelectTache.Load(FormUid)
+                        Case "bCreaTache" : frmCreationTacheDossier.Load(SboUserDataSources.Item("CodeDos").ValueEx, FormUid)
                         Case "bActualise", "chDocAchat", "chDocVtes", "chDocStock", "cOpenDoc", "cClosedDoc", "cDetailDoc" : LoadDocuments()
                         Case "bActMarg" : LoadMarges(False, False)
                         Case "bCalSynt", "cAchSto", "cActClot", "cActEnCour", "cFraisInt" : LoadSynthese()

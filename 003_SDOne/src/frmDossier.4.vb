@@ -217,14 +217,14 @@ Partial Public Class frmDossier
 
                 SboFormItems.Item("tCodeCli").Specific.Value = sQry.Fields.Item("CardCode").Value.ToString
                 SboFormItems.Item("tLibCli").Specific.Value = sQry.Fields.Item("CardName").Value.ToString
-                ' ComboBox.Select by value needs that value to be present, so customer data
-                ' and contacts are loaded before the contact is chosen.
+                ' The contacts are loaded before the contact is chosen by its name (the
+                ' combo's description; its values are contact codes).
                 LoadInfosClients(SboFormItems.Item("tCodeCli").Specific.Value.ToString)
 
                 LoadContacts()
 
                 strSlpCode = SboFormItems.Item("cContact").Specific
-                strSlpCode.Select(sQry.Fields.Item("CntctPrsn").Value.ToString, BoSearchKey.psk_ByValue)
+                strSlpCode.Select(sQry.Fields.Item("CntctPrsn").Value.ToString, BoSearchKey.psk_ByDescription)
 
 
                 stareason = SboFormItems.Item("cStatDos").Specific

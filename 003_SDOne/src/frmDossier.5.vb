@@ -48,11 +48,7 @@ Partial Public Class frmDossier
                 ' A checked cManDoss means the user typed the code, so the department counter is
                 ' not read or advanced.
                 If Not SboFormItems.Item("cManDoss").Specific.checked() Then
-                    ' In order-creation mode the code is taken as entered in tNewDos, without
-                    ' using the counter.
-                    If SboUserDataSources.Item("modeCrea").ValueEx() = "Y" Then
-                        oDos.Code = CType(SboFormItems.Item("tNewDos").Specific, EditText).Value.ToString()
-                    Else
+                    ' In order-creation mode too the code comes from the counter, so it advances.
                         ' The first pass always runs because the code starts empty. Each pass
                         ' takes the department's next number and advances the counter, so a number
                         ' is used up even when its code turns out to be free. The loop repeats
@@ -73,7 +69,6 @@ Partial Public Class frmDossier
                             End If
                             rs.DoQuery("Select 1 from ""@IXVINOR_DOSSIER"" where ""Code"" ='" & StrClean(oDos.Code, False) & "'")
                         End While
-                    End If
                 Else
                     oDos.Code = CType(SboFormItems.Item("tNewDos").Specific, EditText).Value.ToString()
                 End If
@@ -193,6 +188,7 @@ Partial Public Class frmDossier
                         SetStatusBarMessage("La mise à jour de la commande à échouer.", BoMessageTime.bmt_Long, True)
                     End If
                 End If
+                Return True
             Else
                 ' A failed follow-up save returns False, but the dossier itself has already been
                 ' updated.

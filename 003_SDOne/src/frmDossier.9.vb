@@ -103,9 +103,10 @@ Partial Public Class frmDossier
             If Not ZeGridTache.DataTable.Columns.Item(0).Name = "Groupe de taches" Then
                 For row = 0 To ZeGridTache.DataTable.Rows.Count - 1
                     If ZeGridTache.DataTable.GetValue("Tache", row) <> "" Then
-                        ' The first row with an end date before its start stops the save. Rows
-                        ' already rewritten stay written.
-                        If ZeGridTache.DataTable.GetValue("Date fin", row) = Nothing OrElse ZeGridTache.DataTable.GetValue("Date début", row) <= ZeGridTache.DataTable.GetValue("Date fin", row) Then
+                        ' The first row with an end date before its start stops the save (an empty
+                        ' date reads as 30/12/1899, so before 1950 means none). Rows already
+                        ' rewritten stay written.
+                        If ZeGridTache.DataTable.GetValue("Date fin", row) < #1/1/1950# OrElse ZeGridTache.DataTable.GetValue("Date début", row) <= ZeGridTache.DataTable.GetValue("Date fin", row) Then
                             ZeDeleteQuery = ""
                             ZeDeleteQuery = "Delete From ""@IXVINOR_SUIVITACHE"" where ""Code""='" & StrClean(ZeGridTache.DataTable.GetValue("Code", row).ToString, False) & "' "
                             oRs.DoQuery(ZeDeleteQuery)

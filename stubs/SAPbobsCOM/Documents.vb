@@ -337,6 +337,33 @@ Public Class Documents
         End Try
     End Function
 
+    ' A loaded draft becomes the document of its ObjType (lines, expenses and text lines as drafted); the draft is closed.
+    Public Function SaveDraftToDocument() As Integer
+        If _key Is Nothing OrElse Not IsDraft Then Return _c.SetError(-2028, "No matching records found")
+        Dim d As New Documents(_c, CType(CInt(H("ObjType")), BoObjectTypes))
+        Dim cp = Function(r As Rec, t As String) New DocLine(Copied(r, t))
+        d._h = Copied(_h, "O" & d.Prefix)
+        d._lines.Recs = _lines.Recs.Select(Function(l) New DocLine(Copied(l.R, d.Prefix & "1")) With {
+            .Expenses = New Document_LinesAdditionalExpenses(_c, d.Prefix & "2") With {.Recs = l.Expenses.Recs.Select(Function(e) cp(e.R, d.Prefix & "2")).ToList()}}).ToList()
+        d._exp.Recs = _exp.Recs.Select(Function(e) cp(e.R, d.Prefix & "3")).ToList()
+        d._special.Recs = _special.Recs.Select(Function(e) cp(e.R, d.Prefix & "10")).ToList()
+        Dim own = Not _c.InTransaction
+        If own Then _c.Exec("START TRANSACTION")
+        Dim ret = d.Add()
+        If ret = 0 Then _c.Exec("UPDATE ODRF SET DocStatus='C' WHERE DocEntry=@p0", _key)
+        If own Then _c.Exec(If(ret = 0, "COMMIT", "ROLLBACK"))
+        Return ret
+    End Function
+
+    ' The values of a draft row for the same row of the document (keys and what Add derives left out).
+    Private Shared Function Copied(r As Rec, table As String) As Rec
+        Dim n As New Rec(r.C, table)
+        For Each kv In r.Vals
+            If Not IsDBNull(kv.Value) AndAlso Not "DocEntry DocNum LineNum VisOrder LineSeq GroupNum ObjType Series DocStatus CANCELED LineStatus OpenQty TrgetEntry DocTotal UserSign CreateDate".Split(" "c).Contains(kv.Key) Then n.Set(kv.Key, kv.Value)
+        Next
+        Return n
+    End Function
+
     Public Function GetAsXML() As String
         Dim x As New XElement("BO", New XElement("AdmInfo", New XElement("Object", CInt(_type))),
                               New XElement("Documents", New XElement("row", _h.Vals.Select(Function(p) New XElement(p.Key, p.Value)))),

@@ -84,6 +84,15 @@ Public Class UserFieldsMD
         Return t
     End Function
 
+    ' As on the host, a field of a marketing document's header or lines is in every marketing document (drafts too).
+    Private Shared Function DocTables(tid As String) As String()
+        Dim docs = "INV DLN RDR PCH PDN POR QUT DRF RIN RDN RPC RPD DPI DPO PQT".Split(" "c)
+        Dim u = tid.ToUpperInvariant()
+        If u.Length = 4 AndAlso u.StartsWith("O") AndAlso docs.Contains(u.Substring(1)) Then Return docs.Select(Function(p) "O" & p).ToArray()
+        If u.Length = 4 AndAlso u.EndsWith("1") AndAlso docs.Contains(u.Substring(0, 3)) Then Return docs.Select(Function(p) p & "1").ToArray()
+        Return {tid}
+    End Function
+
     Private Function ColumnType() As String
         Dim n As Integer = If(EditSize > 0, EditSize, If(Size > 0, Size, 10))
         Select Case Type
@@ -127,7 +136,9 @@ Public Class UserFieldsMD
             If _c.Scalar("SELECT COUNT(*) FROM CUFD WHERE TableID=@p0 AND AliasID=@p1", tid, Name) > 0 Then
                 Return _c.SetError(-2035, "Field '" & Name & "' already exists in '" & tid & "'")
             End If
-            _c.Exec("ALTER TABLE [" & tid & "] ADD [U_" & Name & "] " & ColumnDef())
+            For Each t In DocTables(tid)
+                _c.Exec("ALTER TABLE [" & t & "] ADD COLUMN IF NOT EXISTS [U_" & Name & "] " & ColumnDef())
+            Next
             _fieldId = CInt(_c.Scalar("SELECT COALESCE(MAX(FieldID),-1)+1 FROM CUFD WHERE TableID=@p0", tid))
             _c.Exec("INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditType, SizeID, EditSize, Dflt, NotNull, RTable) " &
                     "VALUES (@p0,@p1,@p2,@p3,@p4,@p5,@p6,@p7,@p8,@p9,@p10)", tid, _fieldId, Name, Left(Description, 80), TypeIds(CInt(Type)).ToString,

@@ -39,7 +39,15 @@ Friend Module ConsoleClient
     Private _box As System.Windows.Forms.Form
     Private Sub OnBox(sender As Object, e As EventArgs)
         If Thread.CurrentThread IsNot _ui Then Return
-        For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms
+        ' A copy: waiter windows open and close on their own threads meanwhile.
+        Dim fs As System.Windows.Forms.Form() = Nothing
+        While fs Is Nothing
+            Try
+                fs = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToArray
+            Catch ex As InvalidOperationException
+            End Try
+        End While
+        For Each f As System.Windows.Forms.Form In fs
             If f Is _box OrElse Not f.Visible OrElse f.GetType.Name <> "MessageBoxForm" Then Continue For
             _box = f
             Dim bs As List(Of System.Windows.Forms.Button) = f.Controls.OfType(Of System.Windows.Forms.Button).OrderBy(Function(b) b.Left).ToList

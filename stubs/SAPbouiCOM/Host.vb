@@ -290,6 +290,7 @@ Friend Module Host
         Focus(f)
         Dim o As Object = it.Specific
         App.RaiseItem(f.UniqueID, ItemEv(f, BoEventTypes.et_GOT_FOCUS, False, it.UniqueID, col, row))
+        App.RaiseItem(f.UniqueID, ItemEv(f, BoEventTypes.et_KEY_DOWN, False, it.UniqueID, col, row))
         If TypeOf o Is Grid Then
             Dim g As Grid = CType(o, Grid)
             Dim c As GridColumn = g.Columns.Item(col)
