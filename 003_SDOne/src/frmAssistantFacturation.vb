@@ -154,6 +154,7 @@ Public Class frmAssistantFacturation
     End Sub
 
     Public Shared Sub itemEvent(ByVal sFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent)
+        If pEvent.EventType = BoEventTypes.et_FORM_CLOSE Then Exit Sub ' the form is gone after its close
         Dim oForm As Form = SBOforms.Item(sFormUID)
 
         Select Case pEvent.EventType
@@ -1311,7 +1312,7 @@ Public Class frmAssistantFacturation
                 Dim oDocModel As Documents = SBOcomp.GetBusinessObject(BoObjectTypes.oOrders)
                 ' The column starts with the order DocNum followed by "-", e.g. "1045-..." gives
                 ' 1045, which is turned into a DocEntry of ORDR.
-                oDocModel.GetByKey(clsDocs.GetDocEntry("ORDR", gLinesModel.DataTable.GetValue("Commande Modèle + Client", i).ToString.Split("-")(0)))
+                oDocModel.GetByKey(clsDocs.GetDocEntry("RDR", gLinesModel.DataTable.GetValue("Commande Modèle + Client", i).ToString.Split("-")(0)))
 
                 Dim Lines As SAPbobsCOM.Document_Lines
                 Dim j As Integer

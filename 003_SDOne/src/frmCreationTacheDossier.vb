@@ -378,11 +378,11 @@ Public Class frmCreationTacheDossier
                              "',  '" & Replace(sTache, "'", "''") & "', '" & StrClean(sLibelle, False) & "', '" & StrClean(sCommentaire, False) & _
                              "', '" & Replace(sCardCode, "'", "''") & "', '" & Replace(sContact, "'", "''") & "', '" & Format(dtDebut, "yyyyMMdd") & "', '" & Format(dtFin, "yyyyMMdd") & _
                              "', '" & Format(dtFinPrev, "yyyyMMdd") & "',"
-                ' An empty status is stored as NULL. Any other status is inserted without quotes.
+                ' An empty status is stored as NULL, any other as a quoted text (U_Status is alphanumeric).
                 If sStat = "" Then
                     sInsert = sInsert & " NULL,"
                 Else
-                    sInsert = sInsert & " " & sStat & ","
+                    sInsert = sInsert & " '" & Replace(sStat, "'", "''") & "',"
                 End If
 
                 ' The "0" prefix turns an empty service or person in charge into 0, and "5"

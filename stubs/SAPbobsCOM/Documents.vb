@@ -342,16 +342,13 @@ Public Class Documents
         If _key Is Nothing OrElse Not IsDraft Then Return _c.SetError(-2028, "No matching records found")
         Dim d As New Documents(_c, CType(CInt(H("ObjType")), BoObjectTypes))
         Dim cp = Function(r As Rec, t As String) New DocLine(Copied(r, t))
-        d._h = Copied(_h, "O" & d.Prefix)
+        d._h = Copied(_h, "O" & d.Prefix) : d._h.Set("ObjType", H("ObjType"))
         d._lines.Recs = _lines.Recs.Select(Function(l) New DocLine(Copied(l.R, d.Prefix & "1")) With {
             .Expenses = New Document_LinesAdditionalExpenses(_c, d.Prefix & "2") With {.Recs = l.Expenses.Recs.Select(Function(e) cp(e.R, d.Prefix & "2")).ToList()}}).ToList()
         d._exp.Recs = _exp.Recs.Select(Function(e) cp(e.R, d.Prefix & "3")).ToList()
         d._special.Recs = _special.Recs.Select(Function(e) cp(e.R, d.Prefix & "10")).ToList()
-        Dim own = Not _c.InTransaction
-        If own Then _c.Exec("START TRANSACTION")
         Dim ret = d.Add()
         If ret = 0 Then _c.Exec("UPDATE ODRF SET DocStatus='C' WHERE DocEntry=@p0", _key)
-        If own Then _c.Exec(If(ret = 0, "COMMIT", "ROLLBACK"))
         Return ret
     End Function
 

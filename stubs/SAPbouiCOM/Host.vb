@@ -358,6 +358,8 @@ Friend Module Host
             If it.LinkTo <> "" Then key = f.Items.Item(it.LinkTo).Text
         End If
         Both(f, If(TypeOf o Is LinkedButton, BoEventTypes.et_ITEM_PRESSED, BoEventTypes.et_MATRIX_LINK_PRESSED), it.UniqueID, col, row, Sub()
+            ' The before-event may still set the column's object type (as the host reads it after).
+            If TypeOf o Is Grid AndAlso TypeOf CType(o, Grid).Columns.Item(col) Is EditTextColumn Then objType = CType(CType(o, Grid).Columns.Item(col), EditTextColumn).LinkedObjectType
             If objType <> "" AndAlso objType <> "-1" AndAlso key <> "" Then HostForms.OpenObject(objType, key)
         End Sub)
     End Sub

@@ -24,11 +24,41 @@ Friend Module HostForms
         Return {"@" & CStr(t.Rows(0)(0)), "Code", "UserObjectParams", "Code", "-"}
     End Function
 
+    Private ReadOnly Drafts As New Dictionary(Of Form, String)
+
     Friend Function OpenObject(objType As String, key As String) As Form
+        If objType = "112" Then Return OpenDraft(key)
         Dim ft As String = TableOf(objType)(4)
         If ft = "-" Then Throw New Exception("No form of object " & objType & " in the stand-in")
         Return Open(ft, key)
     End Function
+
+    ' A draft opens in add mode in the form of the document it stands for, showing the draft's rows; its "1" adds that document.
+    Private Function OpenDraft(key As String) As Form
+        Dim t As System.Data.DataTable = Db.Query("SELECT ObjType FROM ODRF WHERE DocEntry = @c0", New List(Of Object) From {key})
+        If t.Rows.Count = 0 Then Throw New Exception("No record " & key & " in ODRF")
+        Dim f As Form = Open(TableOf(CStr(t.Rows(0)(0)))(4), Nothing)
+        For Each d As DBDataSource In f.DataSources.DBDataSources.L
+            d.T = Db.Query("SELECT * FROM " & If(d.TableName.StartsWith("O"), "ODRF", "DRF1") & " WHERE DocEntry = @c0", New List(Of Object) From {key})
+        Next
+        Drafts(f) = key
+        Return f
+    End Function
+
+    Private Sub SaveDraft(f As Form)
+        Dim c As New SAPbobsCOM.Company
+        c.Connect()
+        Dim d As SAPbobsCOM.Documents = CType(c.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oDrafts), SAPbobsCOM.Documents)
+        Dim key As String = Conv.ToText(Db.Query("SELECT IFNULL(MAX(DocEntry), 0) + 1 FROM [" & TableOf(f.ObjectType)(0) & "]").Rows(0)(0))
+        Try
+            DataEvent(f, BoEventTypes.et_FORM_DATA_ADD, "<?xml version=""1.0"" encoding=""UTF-16"" ?><DocumentParams><DocEntry>" & key & "</DocEntry></DocumentParams>", Sub()
+                If Not d.GetByKey(CInt(Drafts(f))) OrElse d.SaveDraftToDocument() <> 0 Then Throw New Exception(c.GetLastErrorDescription)
+                Drafts.Remove(f)
+            End Sub)
+        Catch ex As Exception
+            Host.App.StatusBar.SetText(ex.Message)
+        End Try
+    End Sub
 
     Friend Function Open(type As String, key As String) As Form
         Dim path As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(HostForms).Assembly.Location), "forms", type & ".srf")
@@ -131,6 +161,7 @@ Friend Module HostForms
 
     ' Button "1" in add or update mode: the form's records go to their tables (new key: the next number).
     Friend Sub Save(f As Form, add As Boolean)
+        If Drafts.ContainsKey(f) Then SaveDraft(f) : Return
         Dim m As DBDataSource = Main(f)
         If m Is Nothing OrElse m.Orig Is Nothing Then Return
         If m.Size = 0 Then m.InsertRecord(0)

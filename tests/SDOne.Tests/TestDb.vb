@@ -1,0 +1,69 @@
+' Shared test fixture: a fresh company database (stubs/db/start --fresh) and the add-on's code connected to it
+' as Sub Main connects it, with the console client off (message boxes take their default button).
+
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Module TestDb
+    Private Const Any As Reflection.BindingFlags = Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic
+    ' The add-on's module (Friend): reached by reflection, as the try harness does.
+    Public ReadOnly SDOne As Type = GetType(SD_One.clsSDOne).Assembly.GetType("SD_One.modSDOne", True)
+
+    ' Runs a member of modSDOne (Public or Private) by name.
+    Public Function Run(name As String, ParamArray args() As Object) As Object
+        Try
+            Return SDOne.GetMethod(name, Any).Invoke(Nothing, args)
+        Catch ex As Reflection.TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
+    ' Creates database name_<process id> fresh from stubs/db/*.sql (parallel runs don't meet; dropped at exit) and points every stand-in at it.
+    Public Sub Fresh(name As String)
+        name &= "_" & Process.GetCurrentProcess.Id
+        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not File.Exists(Path.Combine(d, "stubs", "db", "start"))
+            d = Path.GetDirectoryName(d.TrimEnd("/"c, "\"c))
+        End While
+        Dim cs As New MySqlConnector.MySqlConnectionStringBuilder(SAPbobsCOM.StandInDb.ConnectionString) With {.Database = name}
+        Dim psi As New ProcessStartInfo("bash", """" & Path.Combine(d, "stubs", "db", "start") & """ --fresh " & name) With {.UseShellExecute = False, .RedirectStandardError = True}
+        psi.EnvironmentVariables("SDONE_DB") = cs.ConnectionString
+        Using p As Process = Process.Start(psi)
+            Dim err As String = p.StandardError.ReadToEnd
+            p.WaitForExit()
+            If p.ExitCode <> 0 Then Throw New Exception("stubs/db/start --fresh " & name & ": " & err)
+        End Using
+        SAPbobsCOM.StandInDb.ConnectionString = cs.ConnectionString
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub()
+                                                            Try
+                                                                Using cn As New MySqlConnector.MySqlConnection(cs.ConnectionString), cmd As New MySqlConnector.MySqlCommand("DROP DATABASE `" & name & "`", cn)
+                                                                    cn.Open() : cmd.ExecuteNonQuery()
+                                                                End Using
+                                                            Catch
+                                                            End Try
+                                                        End Sub
+    End Sub
+
+    ' Connects the add-on's code to the current database as user, and sets what Sub Main sets.
+    Public Sub Connect(Optional user As String = "manager")
+        Environment.SetEnvironmentVariable("SDONE_CONSOLE", "0")
+        If SBOTools.SBOapp Is Nothing AndAlso Not SBOTools.Connect("", False) Then Throw New Exception("Connect")
+        Dim c As New SAPbobsCOM.Company With {.UserName = user}
+        If c.Connect() <> 0 Then Throw New Exception(c.GetLastErrorDescription)
+        GetType(SBOTools).GetField("_comp", Any).SetValue(Nothing, c)
+        GetType(SBOTools).GetField("_cn", Any).SetValue(Nothing, Nothing)
+        Dim ado As ADODB.Connection = SBOTools.GetADOcnx()
+        For Each kv In {({"SBOapp", SBOTools.SBOapp}), ({"SBOcomp", c}), ({"SBOforms", SBOTools.SBOforms}), ({"ADOcnSBO", ado}),
+                        ({"AppPath", AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & IO.Path.DirectorySeparatorChar})}
+            Dim f As Reflection.FieldInfo = SDOne.GetField(CStr(kv(0)), Any)
+            If f IsNot Nothing Then f.SetValue(Nothing, kv(1)) Else SDOne.GetProperty(CStr(kv(0)), Any).SetValue(Nothing, kv(1), Nothing)
+        Next
+        SD_One.clsSDOne.ADOcnSBO = ado : SD_One.clsSDOne.sbocomp = c : SD_One.clsSDOne.SBOforms = SBOTools.SBOforms
+    End Sub
+
+    ' First column of the first row of a query on the current database.
+    Public Function Scalar(sql As String) As Object
+        Using cn As MySqlConnector.MySqlConnection = SAPbobsCOM.StandInDb.Open(), cmd As New MySqlConnector.MySqlCommand(sql, cn)
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+End Module
