@@ -4,12 +4,13 @@ Partial Public Class SBOTools
     Public Class DI
 
         ''' <summary>Copies the user fields of pSource into the same-named fields of pTarget (documents, lines, expenses...).
-        ''' pIgnoreErrors: a field missing or refused in the target is skipped.</summary>
+        ''' pIgnoreErrors: a field missing or refused in the target is skipped. An empty source value is not copied.</summary>
         Public Shared Sub UserFieldsCopy(ByVal pSource As Object, ByVal pTarget As Object, ByVal pIgnoreErrors As Boolean)
             Dim src As Object = pSource.UserFields.Fields
             Dim dst As Object = pTarget.UserFields.Fields
             For i As Integer = 0 To src.Count - 1
                 Dim f As Object = src.Item(i)
+                If IsNothing(f.Value) OrElse IsDBNull(f.Value) OrElse f.Value.ToString() = "" Then Continue For
                 Try
                     dst.Item(f.Name).Value = f.Value
                 Catch ex As Exception

@@ -17,7 +17,7 @@ Public Module TestDb
         End Try
     End Function
 
-    ' Creates database name_<process id> fresh from stubs/db/*.sql (parallel runs don't meet; dropped at exit) and points every stand-in at it.
+    ' Creates database name_<process id> fresh from stubs/db/*.sql (parallel runs don't meet) and points every stand-in at it.
     Public Sub Fresh(name As String)
         name &= "_" & Process.GetCurrentProcess.Id
         Dim d As String = AppDomain.CurrentDomain.BaseDirectory
@@ -33,14 +33,18 @@ Public Module TestDb
             If p.ExitCode <> 0 Then Throw New Exception("stubs/db/start --fresh " & name & ": " & err)
         End Using
         SAPbobsCOM.StandInDb.ConnectionString = cs.ConnectionString
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub()
-                                                            Try
-                                                                Using cn As New MySqlConnector.MySqlConnection(cs.ConnectionString), cmd As New MySqlConnector.MySqlCommand("DROP DATABASE `" & name & "`", cn)
-                                                                    cn.Open() : cmd.ExecuteNonQuery()
-                                                                End Using
-                                                            Catch
-                                                            End Try
-                                                        End Sub
+        ' Databases of earlier runs whose process is gone are dropped.
+        Dim old As New List(Of String)
+        Using cn As MySqlConnector.MySqlConnection = SAPbobsCOM.StandInDb.Open(), cmd As New MySqlConnector.MySqlCommand("SHOW DATABASES LIKE 'sdone\_test\_%\_%'", cn), r = cmd.ExecuteReader
+            While r.Read
+                Dim pid As Integer
+                If Integer.TryParse(r.GetString(0).Substring(r.GetString(0).LastIndexOf("_"c) + 1), pid) AndAlso Not Process.GetProcesses.Any(Function(x) x.Id = pid) Then old.Add(r.GetString(0))
+            End While
+        End Using
+        For Each o In old
+            Scalar("DROP DATABASE `" & o & "`")
+        Next
+    End Sub
     End Sub
 
     ' Connects the add-on's code to the current database as user, and sets what Sub Main sets.
