@@ -104,6 +104,8 @@ Public Class frmChangAffectationActivite
 
     Public Shared Sub itemEvent(ByVal sFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent)
         Try
+            ' After FORM_CLOSE the form is gone and Forms.Item would fail.
+            If pEvent.EventType = SAPbouiCOM.BoEventTypes.et_FORM_CLOSE Then Return
             Dim oForm As SAPbouiCOM.Form = SBOapp.Forms.Item(sFormUID)
             Select Case pEvent.EventType
                 Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED

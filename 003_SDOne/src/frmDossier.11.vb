@@ -142,7 +142,7 @@ Partial Public Class frmDossier
             For i As Integer = 0 To ZeGridFrais.Rows.Count - 1
                 ' Rows with no Descriptif are skipped and are not stored again after the delete
                 ' above.
-                If ZeGridFrais.DataTable.GetValue("Descriptif", i) Is Nothing Then Continue For
+                If ZeGridFrais.DataTable.GetValue("Descriptif", ZeGridFrais.GetDataTableRowIndex(i)) = "" Then Continue For
                 Dim ZeClsFrais As New clsFrais
                 ZeClsFrais.Dossier = ZeCode
                 If ZeGridFrais.DataTable.GetValue("Date", ZeGridFrais.GetDataTableRowIndex(i)) IsNot Nothing Then

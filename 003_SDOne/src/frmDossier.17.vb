@@ -176,6 +176,10 @@ Partial Public Class frmDossier
             SboFormItems.Item("bActCli").Enabled = True
 
             LoadMarges(True)
+            ' Saving rewrites the case's fees from their grid and its tasks from theirs: the fees
+            ' are loaded with the case, and tasks of the previous case are dropped.
+            LoadFrais()
+            ZeGridTache.DataTable.Rows.Clear()
             LoadPane()
         Catch ex As Exception
             LogError("frmDossier.LoadDossier", ex)

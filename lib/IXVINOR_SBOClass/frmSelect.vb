@@ -21,7 +21,7 @@ Public Class frmSelect
     Public Sub New(ByVal pParentFormUid As String, ByVal pMultiSelect As Boolean, ByVal pSrfFile As String)
         _parent = pParentFormUid
         Counter += 1
-        _uid = "IXVINOR_Sel" & Counter
+        _uid = "IXVINOR_PickSel" & Counter ' IXVINOR_Sel<n> are the case form's own selection lists
         If pSrfFile = "" Then pSrfFile = Path.Combine(Path.GetDirectoryName(GetType(frmSelect).Assembly.Location), "frmSelect.srf")
         Dim xml As XmlDocument = SBOTools.LoadAndCleanSRF(pSrfFile)
         xml.SelectSingleNode("/Application/forms/action/form/@uid").Value = _uid

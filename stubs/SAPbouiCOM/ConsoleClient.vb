@@ -20,6 +20,22 @@ Friend Module ConsoleClient
         AddHandler System.Windows.Forms.Application.Idle, AddressOf OnBox
         Dim t As New Thread(AddressOf Reader) With {.IsBackground = True, .Name = "stand-in console"}
         t.Start()
+        Dim d As New Thread(AddressOf Dialogs) With {.IsBackground = True, .Name = "stand-in file dialogs"}
+        d.Start()
+    End Sub
+
+    ' The add-on's file dialogs are answered from the input like message boxes; its own windows on other threads are work going on.
+    Private Sub Dialogs()
+        Dim done As System.Windows.Forms.Form = Nothing
+        Do
+            Thread.Sleep(100)
+            If FileDialogs.Busy(_ui) Then Host.Stir()
+            Dim f As System.Windows.Forms.Form = FileDialogs.Shown()
+            If f Is Nothing OrElse f Is done Then Continue Do
+            done = f
+            Host.Print("FILE DIALOG: " & FileDialogs.Title(f))
+            FileDialogs.Answer(f, Answer())
+        Loop
     End Sub
 
     ' Commands wait until the add-on runs its message loop.

@@ -45,7 +45,6 @@ Public Module TestDb
             Scalar("DROP DATABASE `" & o & "`")
         Next
     End Sub
-    End Sub
 
     ' Connects the add-on's code to the current database as user, and sets what Sub Main sets.
     Public Sub Connect(Optional user As String = "manager")
