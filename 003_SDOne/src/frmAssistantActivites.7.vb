@@ -62,9 +62,9 @@ Partial Public Class frmAssistantActivites
                     IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("Veuillez entrer un Code Dossier.", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                     Return False
                 Else
-                    ' An unset date comes back as year 1, which is treated as missing.
+                    ' An unset date comes back as 30/12/1899, which is treated as missing.
                     oDate = CDate(.GetValue("Date de début", i))
-                    If oDate.Year = 1 Then
+                    If oDate.Year < 1900 Then
                         IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("Veuillez entrer une Date de début.", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                         Return False
                     Else

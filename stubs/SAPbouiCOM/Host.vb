@@ -96,6 +96,8 @@ Friend Module Host
         Console.Error.WriteLine("stand-in: add-on handler failed: " & ex.ToString)
     End Sub
 
+    ' Answers given ahead (tests): each message box takes the next one before asking the console.
+    Friend ReadOnly Answers As New Queue(Of Integer)
     Friend Function AskBox(text As String, def As Integer, buttons As String()) As Integer
         Dim n As Integer = buttons.Count(Function(b) Not String.IsNullOrEmpty(b))
         Dim l As String = "MESSAGE: " & OneLine(text)
@@ -103,7 +105,7 @@ Friend Module Host
             If Not String.IsNullOrEmpty(buttons(i)) Then l &= " " & (i + 1) & "=" & buttons(i)
         Next
         Print(l)
-        Dim a As String = ConsoleClient.Answer()
+        Dim a As String = If(Answers.Count > 0, CStr(Answers.Dequeue), ConsoleClient.Answer())
         Dim k As Integer
         If Integer.TryParse(If(a, "").Trim, k) AndAlso k >= 1 AndAlso k <= buttons.Length AndAlso Not String.IsNullOrEmpty(buttons(k - 1)) Then Return k
         Return If(def >= 1, def, 1)

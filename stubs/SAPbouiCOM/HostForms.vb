@@ -58,6 +58,7 @@ Friend Module HostForms
         Catch ex As Exception
             Host.App.StatusBar.SetText(ex.Message)
         End Try
+        c.Disconnect()
     End Sub
 
     Friend Function Open(type As String, key As String) As Form
