@@ -337,7 +337,7 @@ Partial Public Class frmAssistantActivites
             End If
 
         Catch ex As Exception
-            SBOTools.SetStatusBarMessage(ex.ToString, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            SBOTools.SetStatusBarMessage(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             LoadGR_2 = 0
         End Try
     End Function

@@ -11,11 +11,6 @@ Partial Public Class frmAssistantValidationCommande
             If pEvent.EventType = SAPbouiCOM.BoEventTypes.et_CLICK AndAlso pEvent.ItemUID = "ZeGrid" AndAlso pEvent.Row = -1 AndAlso pEvent.ColUID <> "RowsHeader" Then
                 pBubbleEvent = False
                 LoadSelect(pFormUID, pEvent.ColUID)
-                LastLoaded.Remove(pFormUID)
-            End If
-            If pEvent.EventType = SAPbouiCOM.BoEventTypes.et_FORM_CLOSE Then
-                LastLoaded.Remove(pFormUID)
-                DepuisDevis.Remove(pFormUID)
             End If
         Catch ex As Exception
             LogError("frmAssistantValidationCommande.beforeItemEvent", ex)
@@ -49,7 +44,6 @@ Partial Public Class frmAssistantValidationCommande
         oGrid.Rows.SelectedRows.Clear()
         oGrid.Rows.SelectedRows.Add(pRow)
         Dim Ligne As Integer = oGrid.GetDataTableRowIndex(pRow)
-        If Ligne < 0 Then Exit Sub
         Dim DocEntry As String = Convert.ToString(oGrid.DataTable.GetValue(">", Ligne))
         ' An empty list still shows one blank row.
         If Val(DocEntry) = 0 Then Exit Sub
@@ -89,30 +83,19 @@ Partial Public Class frmAssistantValidationCommande
         End If
         If Not IsWaiting AndAlso Not CheckRestrictionsQuotation(CInt(DocEntry)) Then Exit Sub
 
-        ' The order is due on the quotation's due date, today at the earliest.
-        Dim DueDate As Date = Today
-        Dim oDevis As SAPbobsCOM.Documents = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
-        If oDevis.GetByKey(CInt(DocEntry)) AndAlso oDevis.DocDueDate > DueDate Then DueDate = oDevis.DocDueDate
-
         If Convert.ToString(DepuisDevis(pFormUID)) = DocEntry Then
-            CreerDossierDepuisDevis(pFormUID, DocEntry, IsWaiting, DueDate)
+            CreerDossierDepuisDevis(pFormUID, DocEntry, IsWaiting, Today)
         Else
-            CreerDossierDepuisSelection(pFormUID, DocEntry, IsWaiting, DueDate, Dossier)
+            CreerDossierDepuisSelection(pFormUID, DocEntry, IsWaiting, Today, Dossier)
         End If
     End Sub
 
     ''' <summary>
     ''' Button "Créer le dossier" of a quotation form (149): opens the assistant on that quotation.
-    ''' The quotation must be saved first.
     ''' </summary>
     Public Shared Sub LoadAssistantDepuisDevis(ByVal pFormUID As String)
         Try
-            Dim oDevis As SAPbouiCOM.Form = SBOforms.Item(pFormUID)
-            If oDevis.Mode <> SAPbouiCOM.BoFormMode.fm_OK_MODE Then
-                SBOapp.MessageBox("Veuillez enregistrer le devis avant de créer le dossier.")
-                Exit Sub
-            End If
-            Dim DocEntry As String = oDevis.DataSources.DBDataSources.Item("OQUT").GetValue("DocEntry", 0).Trim
+            Dim DocEntry As String = SBOforms.Item(pFormUID).DataSources.DBDataSources.Item("OQUT").GetValue("DocEntry", 0).Trim
             Load()
             Dim AssUID As String = "IXVINOR_VCom" & (IXVINOR_AssComVal - 1).ToString
             DepuisDevis(AssUID) = DocEntry

@@ -15,8 +15,8 @@ Public Class frmDossierZU
         Dim oSRF As Xml.XmlDocument = New Xml.XmlDocument()
         Dim oForm As SAPbouiCOM.Form
         Try
-        ' The uid uses the count before the increment: first "IXVINOR_OptSR0", then
-        ' "IXVINOR_OptSR1".
+        ' The uid uses the count before the increment: first "IXVINOR_DosZU0", then
+        ' "IXVINOR_DosZU1".
         NomForm = "IXVINOR_DosZU" & IXVINOR_DossierZU.ToString()
         IXVINOR_DossierZU += 1
             oSRF = SBOTools.LoadAndCleanSRF(AppPath & "frmOptionSaisieRapide.srf")

@@ -577,9 +577,21 @@ ByVal pEvent As SAPbouiCOM.ItemEvent)
 
             FileDialog.Dispose()
 
-            ' Grid edits are written first because this save rewrites the table. The new row's
+            ' Grid edits are written first because this save rewrites the table (in a transaction,
+            ' so a refused grid leaves the rows as they were). The new row's
             ' code is then computed from the saved rows.
-            If SaveImpressions(lFormUID) Then
+            ' The save renumbers the rows (menu rows first, in grid order): the row's code after it.
+            If ParamsForCode IsNot Nothing AndAlso ParamsForCode <> "" Then
+                Dim g As Grid = SBOforms.Item(lFormUID).Items.Item("ZeGridMenu").Specific, n As Integer = 0
+                For r As Integer = 0 To g.DataTable.Rows.Count - 1
+                    If g.DataTable.GetValue("Code", r).ToString = ParamsForCode Then ParamsForCode = n.ToString : Exit For
+                    If g.DataTable.GetValue("Fichier Modèle", r).ToString <> "" Then n += 1
+                Next
+            End If
+            SBOTools.StartTransaction()
+            Dim saved As Boolean = SaveImpressions(lFormUID)
+            SBOTools.EndTransaction(If(saved, BoWfTransOpt.wf_Commit, BoWfTransOpt.wf_RollBack))
+            If saved Then
 
                 ' This is the file name after the last backslash.
                 NomFichier = Chemin.Substring((Chemin.LastIndexOf("\")) + 1, Chemin.Length - (Chemin.LastIndexOf("\") + 1))

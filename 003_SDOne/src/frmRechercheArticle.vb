@@ -277,7 +277,7 @@ Public Class frmRechercheArticle
             If CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).Items.Item("cFam2").Visible Then
 
                 bf = "SELECT T1.""Code"", T1.""U_Famille2"" FROM ""@IXVINOR_FAMILLE2"" T1 INNER JOIN OITB T0 ON T1.""U_Famille1"" = T0.""ItmsGrpCod"" " & _
-                     "WHERE (T0.""U_IXVINOR_Activite"" = '" & WhereF1 & "' OR '" & WhereF1 & "' = 'ALL') "
+                     "WHERE (T0.""U_IXVINOR_Activite"" IN (SELECT ""Code"" FROM ""@IXVINOR_ACTIVITE"" WHERE ""Name"" = '" & WhereF1 & "') OR '" & WhereF1 & "' = 'ALL') "
 
                 ' Level 2 is narrowed by the chosen level 1. Levels 3 and 4 below add each chosen
                 ' level above them in the same way.
@@ -317,7 +317,7 @@ Public Class frmRechercheArticle
 
                 bf = "SELECT T2.""Code"", T2.""U_Famille3"" FROM ""@IXVINOR_FAMILLE3"" T2 INNER JOIN ""@IXVINOR_FAMILLE2"" T1 ON T1.""Code"" = T2.""U_Famille2"" " & _
                     "INNER JOIN OITB T0 ON T1.""U_Famille1"" = T0.""ItmsGrpCod"" " & _
-                     "WHERE (T0.""U_IXVINOR_Activite"" = '" & WhereF1 & "' OR '" & WhereF1 & "' = 'ALL') "
+                     "WHERE (T0.""U_IXVINOR_Activite"" IN (SELECT ""Code"" FROM ""@IXVINOR_ACTIVITE"" WHERE ""Name"" = '" & WhereF1 & "') OR '" & WhereF1 & "' = 'ALL') "
 
                 If CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).DataSources.UserDataSources.Item("Fam1").ValueEx.Length > 0 Then
                     bf += " AND  T0.""ItmsGrpCod"" = '" & CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).DataSources.UserDataSources.Item("Fam1").ValueEx.Replace("'", "''") & "' "
@@ -357,7 +357,7 @@ Public Class frmRechercheArticle
                 bf = "SELECT T3.""Code"", T3.""U_Famille4"" FROM ""@IXVINOR_FAMILLE4"" T3 INNER JOIN ""@IXVINOR_FAMILLE3"" T2 ON T2.""Code"" = T3.""U_Famille3"" " & _
                      "INNER JOIN ""@IXVINOR_FAMILLE2"" T1 ON T1.""Code"" = T2.""U_Famille2"" " & _
                      "INNER JOIN OITB T0 ON T1.""U_Famille1"" = T0.""ItmsGrpCod"" " & _
-                     "WHERE (T0.""U_IXVINOR_Activite"" = '" & WhereF1 & "' OR '" & WhereF1 & "' = 'ALL') "
+                     "WHERE (T0.""U_IXVINOR_Activite"" IN (SELECT ""Code"" FROM ""@IXVINOR_ACTIVITE"" WHERE ""Name"" = '" & WhereF1 & "') OR '" & WhereF1 & "' = 'ALL') "
 
                 If CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).DataSources.UserDataSources.Item("Fam1").ValueEx.Length > 0 Then
                     bf += " AND T0.""ItmsGrpCod"" = '" & CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).DataSources.UserDataSources.Item("Fam1").ValueEx.Replace("'", "''") & "' "

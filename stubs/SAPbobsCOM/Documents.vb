@@ -272,6 +272,9 @@ Public Class Documents
             Dim num = _c.Scalar("SELECT NextNumber FROM NNM1 WHERE Series=@p0", H("Series"))
             If num Is Nothing Then num = _c.Scalar("SELECT COALESCE(MAX(DocNum),0)+1 FROM [O" & Prefix & "]")
             _c.Exec("UPDATE NNM1 SET NextNumber=NextNumber+1 WHERE Series=@p0", H("Series"))
+            ' Lines copied from a base document bring its business partner when none is set.
+            Dim bl = _lines.Recs.FirstOrDefault(Function(l) l.R.Changed.Contains("BaseEntry"))
+            If CardCode = "" AndAlso bl IsNot Nothing Then CardCode = CStr(_c.Scalar("SELECT CardCode FROM [O" & PrefixOf(CInt(bl.R.Get("BaseType"))) & "] WHERE DocEntry=@p0", bl.R.Get("BaseEntry")))
             If CardName = "" Then H("CardName") = If(_c.Scalar("SELECT CardName FROM OCRD WHERE CardCode=@p0", CardCode), "")
             If Not _h.Changed.Contains("DocDate") Then DocDate = Date.Today
             If Not _h.Changed.Contains("DocDueDate") Then DocDueDate = DocDate
@@ -768,6 +771,13 @@ Public Class Document_SpecialLines
     Friend Sub New(d As Documents)
         MyBase.New(d.C, d.Prefix & "10")
     End Sub
+
+    ' Only the special lines the document holds count (none: 0, unlike document lines).
+    Public Shadows ReadOnly Property Count As Integer
+        Get
+            Return If(Recs.Count = 1 AndAlso Not Recs(0).Loaded AndAlso Recs(0).R.Changed.Count = 0, 0, Recs.Count)
+        End Get
+    End Property
 
     Public Property LineType As BoDocSpecialLineType
         Get

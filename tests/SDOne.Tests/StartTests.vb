@@ -58,7 +58,7 @@ Public Class StartTests
         Connect()
 
         For Each t In {"IXVINOR_DOSSIER", "IXVINOR_TACHE", "IXVINOR_SUIVITACHE", "IXVINOR_PARAMGENERAUX", "IXVINOR_FRAIS", "IXVINOR_TACHESTATUS"}
-            Assert.True(SBOTools.UDTExists(t), t & " DBG " & SBOTools.SBOcomp.CompanyDB & " " & SAPbobsCOM.StandInDb.ConnectionString & " " & CStr(Scalar("SELECT COUNT(*) FROM OUTB")) & run1.Replace(vbLf, " | "))
+            Assert.True(SBOTools.UDTExists(t), t)
         Next
         For Each tf In {"@IXVINOR_DOSSIER.U_CardCode", "@IXVINOR_TACHE.U_Description", "OCLG.U_IXVINOR_Dossier", "RDR1.U_IXVINOR_Dossier", "OCRD.U_IXVINOR_SD1_PRPCODE", "OHEM.U_IXVINOR_Taux"}
             Dim p = tf.Split("."c)
@@ -84,7 +84,7 @@ Public Class StartTests
         IO.Directory.CreateDirectory(rpt)
         IO.File.WriteAllText(IO.Path.Combine(rpt, "Dossier.rpt"), "TITLE: Dossier" & vbLf & "SQL:" & vbLf & "SELECT ""Code"" FROM ""@IXVINOR_DOSSIER""")
         Scalar("INSERT INTO ""@IXVINOR_PARAMGENERAUX"" (""Code"", ""Name"", ""U_CheminRPT"") VALUES ('1', '1', '" & rpt & "');" &
-               "INSERT INTO ""@IXVINOR_SD_IMPR"" (""Code"", ""Name"", ""U_MenuName"", ""U_RptFile"", ""U_Active"", ""U_IsMenu"", ""U_Ordre"") VALUES ('1', '1', 'Fiche dossier', 'Dossier.rpt', 'Y', 'Y', 1)")
+               "INSERT INTO ""@IXVINOR_SD_IMPR"" (""Code"", ""Name"", ""U_MenuName"", ""U_RptFile"", ""U_Active"", ""U_IsMenu"", ""U_Ordre"") VALUES ('ST1', 'ST1', 'Fiche dossier', 'Dossier.rpt', 'Y', 'Y', 1)")
 
         Assert.NotEqual(LicenseLib.enLicenseStatut.OK, LicenseLib.CheckLicense(LicenseLib.en_StorageType.Database))
         LicenseLib.ShowFrmLicense()
@@ -92,7 +92,7 @@ Public Class StartTests
 
         Run("InitMenu")
         Dim manager = Tree("IXVINOR_SD-One_Main")
-        For Each m In {"IXVINOR_SD-One_Dossiers", "IXVINOR_SD-One_SaisieTmp", "IXVINOR_ParamGen", "IXVINOR_SD-One_Print", "IXVINOR_SD_PRINT1", "IXVINOR_SD1-SQL-Install", "IXVINOR_SD1-FMS-Install"}
+        For Each m In {"IXVINOR_SD-One_Dossiers", "IXVINOR_SD-One_SaisieTmp", "IXVINOR_ParamGen", "IXVINOR_SD-One_Print", "IXVINOR_SD_PRINTST1", "IXVINOR_SD1-SQL-Install", "IXVINOR_SD1-FMS-Install"}
             Assert.Contains(m, manager)
         Next
 

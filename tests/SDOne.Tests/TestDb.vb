@@ -42,7 +42,7 @@ Public Module TestDb
             End While
         End Using
         For Each o In old
-            Scalar("DROP DATABASE `" & o & "`")
+            Scalar("DROP DATABASE IF EXISTS `" & o & "`")
         Next
     End Sub
 
