@@ -65,10 +65,7 @@ Partial Public Class frmAssistantValidationCommande
     Private Shared Sub ValiderDevis(ByVal pFormUID As String)
         Dim oForm As SAPbouiCOM.Form = SBOforms.Item(pFormUID)
         Dim oGrid As SAPbouiCOM.Grid = oForm.Items.Item("ZeGrid").Specific
-        If oGrid.Rows.SelectedRows.Count = 0 Then
-            SBOapp.MessageBox("Veuillez sélectionner un devis.")
-            Exit Sub
-        End If
+        ' bOk is only enabled once a quotation is selected (SelectDevis).
         Dim Ligne As Integer = oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
         Dim DocEntry As String = Convert.ToString(oGrid.DataTable.GetValue(">", Ligne))
         Dim Dossier As String = Convert.ToString(oGrid.DataTable.GetValue("Dossier", Ligne)).Trim
@@ -101,7 +98,7 @@ Partial Public Class frmAssistantValidationCommande
             DepuisDevis(AssUID) = DocEntry
             Dim oGrid As SAPbouiCOM.Grid = SBOforms.Item(AssUID).Items.Item("ZeGrid").Specific
             For Ligne As Integer = 0 To oGrid.Rows.Count - 1
-                If oGrid.GetDataTableRowIndex(Ligne) >= 0 AndAlso Convert.ToString(oGrid.DataTable.GetValue(">", oGrid.GetDataTableRowIndex(Ligne))) = DocEntry Then
+                If Convert.ToString(oGrid.DataTable.GetValue(">", Ligne)) = DocEntry Then
                     SelectDevis(AssUID, Ligne)
                     Exit Sub
                 End If

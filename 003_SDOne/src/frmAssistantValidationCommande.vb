@@ -334,7 +334,6 @@ Partial Public Class frmAssistantValidationCommande
 
         Using DI As New BusinessObjectManager(Nothing)
             Dim params As clsAssistantValidationCommandeParams = AssistantValidationCommandeParams
-            SetStatusBarMessage("DBG " & params.isDefined & " " & params.Bloque_commande_prospect & " [" & clsOCRD.GetCardType(pCardCode) & "] " & pCardCode, 20, True)
             With params
 
                 ' When the parameters are not defined, no partner check is made and the order may

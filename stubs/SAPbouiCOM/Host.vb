@@ -205,6 +205,10 @@ Friend Module Host
     Private Sub Touch(f As Form, it As Item)
         If it.AffectsFormMode AndAlso f.Mode = BoFormMode.fm_OK_MODE Then f.Mode = BoFormMode.fm_UPDATE_MODE
     End Sub
+    ' A value the add-on sets on a host form changes its mode as the user's typing does.
+    Friend Sub Changed(it As Item)
+        If it IsNot Nothing AndAlso it.Form.IsHost Then Touch(it.Form, it)
+    End Sub
 
     ' A click: et_CLICK, then et_ITEM_PRESSED with the item's own action.
     Friend Sub ClickItem(it As Item, row As Integer, col As String)

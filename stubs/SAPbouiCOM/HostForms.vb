@@ -188,7 +188,7 @@ Friend Module HostForms
                     For Each c As System.Data.DataColumn In d.Orig.Columns
                         Dim v As Object = d.T.Rows(r)(c.ColumnName)
                         If isNew AndAlso Not IsDBNull(v) Then cols.Add("[" & c.ColumnName & "]") : ps.Add(v)
-                        If Not isNew AndAlso Not keys.Contains(c.ColumnName) AndAlso Not Equals(v, d.Orig.Rows(r)(c.ColumnName)) Then cols.Add("[" & c.ColumnName & "] = @c" & ps.Count) : ps.Add(v)
+                        If Not isNew AndAlso (d Is m OrElse Not keys.Contains(c.ColumnName)) AndAlso Not Equals(v, d.Orig.Rows(r)(c.ColumnName)) Then cols.Add("[" & c.ColumnName & "] = @c" & ps.Count) : ps.Add(v)
                     Next
                     If isNew Then
                         DbExec.Exec("INSERT INTO [" & d.TableName & "] (" & String.Join(", ", cols) & ") VALUES (" & String.Join(", ", ps.Select(Function(x, j) "@c" & j)) & ")", ps)
@@ -198,6 +198,13 @@ Friend Module HostForms
                             w.Add("[" & k & "] = @c" & ps.Count) : ps.Add(d.Orig.Rows(r)(k))
                         Next
                         DbExec.Exec("UPDATE [" & d.TableName & "] SET " & String.Join(", ", cols) & " WHERE " & String.Join(" AND ", w), ps)
+                        ' A changed code (e.g. a business partner's) is changed wherever the host's tables hold it.
+                        Dim was As Object = d.Orig.Rows(r)(f.KeyField)
+                        If d Is m AndAlso Not Equals(was, d.T.Rows(r)(f.KeyField)) Then
+                            For Each t As System.Data.DataRow In Db.Query("SELECT TABLE_NAME FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE() AND COLUMN_NAME = @c0 AND TABLE_NAME <> @c1", New List(Of Object) From {f.KeyField, d.TableName}).Rows
+                                DbExec.Exec("UPDATE [" & CStr(t(0)) & "] SET [" & f.KeyField & "] = @c0 WHERE [" & f.KeyField & "] = @c1", New List(Of Object) From {d.T.Rows(r)(f.KeyField), was})
+                            Next
+                        End If
                     End If
                 Next
                 d.Orig = d.T.Copy

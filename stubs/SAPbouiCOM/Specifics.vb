@@ -43,7 +43,7 @@ Public Class EditText
             Return S.GetV()
         End Get
         Set(value As String)
-            S.SetV(Conv.Norm(value, S.IsDate()))
+            S.SetV(Conv.Norm(value, S.IsDate())) : Host.Changed(Item)
         End Set
     End Property
     Public Property [String] As String
@@ -80,7 +80,7 @@ Public Class ComboBox
         End Get
     End Property
     Public Sub [Select](ByVal Index As Object, Optional ByVal SearchKey As BoSearchKey = BoSearchKey.psk_Index)
-        S.SetV(ValidValues.Resolve(Index, SearchKey).Value)
+        S.SetV(ValidValues.Resolve(Index, SearchKey).Value) : Host.Changed(Item)
     End Sub
     Public Sub SelectExclusive(ByVal Index As Object, Optional ByVal SearchKey As BoSearchKey = BoSearchKey.psk_Index)
         [Select](Index, SearchKey)
@@ -131,8 +131,9 @@ Public Class ValidValues
         If r Is Nothing Then Throw New Exception("ValidValues - Value not found " & CStr(i))
         Return r
     End Function
+    ' A copy, as the client's enumerator: the add-on removes entries while it walks them.
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return L.GetEnumerator
+        Return L.ToList.GetEnumerator
     End Function
 End Class
 

@@ -19,6 +19,9 @@ Public Class Issue13Fixture
                        "INSERT INTO ""@IXVINOR_TACHE"" (Code, Name, U_Description, U_TacheSup) VALUES ('ETU', 'ETU', 'Etudes', NULL), ('ETU1', 'ETU1', 'Relevés', 'ETU'), ('ETU2', 'ETU2', 'Plans', 'ETU'), ('TRA', 'TRA', 'Travaux', NULL)",
                        "INSERT INTO ""@IXVINOR_TACHESTATUS"" (Code, Name, U_UpdateDate, U_Retard) VALUES ('AF', 'A faire', 'N', 'Y'), ('TE', 'Terminé', 'Y', 'N')",
                        "INSERT INTO ""@IXVINOR_PARAMTAB"" (Code, Name, U_Name, U_DisplayName, U_Visible) VALUES ('T1', 'T1', 'IXVINOR_INTERV', 'Intervenants', 'Y')",
+                       "CREATE TEMPORARY TABLE h AS SELECT * FROM ORDR WHERE DocEntry = 1; UPDATE h SET DocEntry = 2, DocNum = 2, CardCode = 'C0002', U_IXVINOR_Dossier = 'D-1'; INSERT INTO ORDR SELECT * FROM h; " &
+                       "CREATE TEMPORARY TABLE l AS SELECT * FROM RDR1 WHERE DocEntry = 1 AND LineNum = 0; UPDATE l SET DocEntry = 2, Quantity = 2, Price = 100, LineTotal = 200, U_IXVINOR_Dossier = 'D-1'; INSERT INTO RDR1 SELECT * FROM l",
+                       "UPDATE OQUT SET DocStatus = 'O', U_IXVINOR_Dossier = 'S-2' WHERE DocEntry = 1",
                        "INSERT INTO ""@IXVINOR_DOSSIERZU"" (Code, Name, U_FieldID, U_Description, U_PosX, U_IsDisplayed, U_IsReadOnly, U_DisplayType) VALUES ('1', '1', 'Chantier', 'Chantier', 1, 'Y', 'N', 'ZU'), ('2', '2', 'Visite', 'Date visite', 2, 'Y', 'N', 'GEN')"}
             Scalar(s)
         Next
@@ -32,6 +35,7 @@ Public Class Issue13Fixture
             If md.Add() <> 0 Then Throw New Exception(SBOTools.SBOcomp.GetLastErrorDescription)
         Next
         Run("InitMenu")
+        HostForms.Open("139", "1") ' the screen opens over an active window
     End Sub
 
     ' The install as at a start (SDOne.exe beside the tests, where its files are), every message answered 1.
@@ -62,9 +66,12 @@ Public Class Issue13Tests
         Connect()
     End Sub
 
+    Private ReadOnly _out As New IO.StringWriter
+
     Public Sub New(f As Issue13Fixture)
         Use()
         Scalar("UPDATE OUSR SET U_IXVINOR_AllDossier = 'Y'")
+        Console.SetOut(_out)
     End Sub
 
     ' A case file written straight into its table.
@@ -118,10 +125,7 @@ Public Class Issue13Tests
 
     <Fact>
     Public Sub Open_FindModeWithListsAndTableMenus()
-        Dim sw As New IO.StringWriter : Console.SetOut(sw)
-        Dim f As Form = Nothing
-        Try : f = Ouvrir() : Catch ex As Exception : IO.File.WriteAllText("/tmp/j13out.txt", sw.ToString & ex.ToString) : End Try
-        IO.File.WriteAllText("/tmp/j13out.txt", sw.ToString & SBOTools.SBOapp.Forms.Count)
+        Dim f = Ouvrir()
         Assert.Equal(BoFormMode.fm_FIND_MODE, f.Mode)
         Assert.True(f.UniqueID.StartsWith("IXVINOR_Dos"))
         Assert.Equal("FOR,REG", String.Join(",", CType(f.Items.Item("cTypeDoss").Specific, ComboBox).ValidValues.L.Select(Function(v) v.Value)))
@@ -129,5 +133,145 @@ Public Class Issue13Tests
         Assert.True(f.Menu.Exists("IXVINOR_TB-" & f.UniqueID.Substring(11) & "-T1"))
         Assert.Equal(8, f.Items.Item("EDITChanti").FromPane)
         Assert.Equal(1, f.Items.Item("EDITVisite").FromPane)
+    End Sub
+    <Fact>
+    Public Sub Create_CodeFromTheCounter_MandatoryFields_DefaultFees_ManualCode()
+        Dim f = Ouvrir()
+        Menu(f, "1282")
+        Assert.Equal(BoFormMode.fm_ADD_MODE, f.Mode)
+        Saisir(f, "cService", "1")
+        Assert.Equal("ING24007", T(f, "tNewDos"))
+        Clic(f, "1")
+        Assert.Contains("MESSAGE: Veuillez renseigner une information dans le champ Type Dossier", _out.ToString)
+        Host.Choose(f.Items.Item("tCodeCli"), {"C0001"}, -1, "")
+        Assert.Equal("Boulangerie Durand|Boutique|1,2", T(f, "tLibCli") & "|" & T(f, "cAdresDos") & "|" & String.Join(",", CType(f.Items.Item("cContact").Specific, ComboBox).ValidValues.L.Select(Function(v) v.Value)))
+        For Each kv In {({"tLibDos", "Vitrine"}), ({"cTypeDoss", "REG"}), ({"cStatDos", "O"}), ({"cOwner", "1"}), ({"cComercial", "1"}), ({"cContact", "2"})}
+            Saisir(f, kv(0), kv(1))
+        Next
+        Clic(f, "1")
+        Assert.Equal(BoFormMode.fm_OK_MODE, f.Mode)
+        Assert.Equal("Vitrine|C0001|2|O|Boutique|REG", Q("SELECT CONCAT_WS('|', U_Libelle, U_CardCode, U_ContactCode, U_Status, U_CodeAdresse, U_TypeDossier) FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'ING24007'"))
+        Assert.Equal("24008|DEP:35", Q("SELECT U_IXVINOR_Next FROM OUDP WHERE Code = '1'") & "|" & Q("SELECT GROUP_CONCAT(CONCAT(U_Type, ':', U_Prix + 0)) FROM ""@IXVINOR_FRAIS"" WHERE U_Dossier = 'ING24007'"))
+        ' A code typed by hand leaves the counter as it is.
+        Dim suivant = Q("SELECT U_IXVINOR_Next FROM OUDP WHERE Code = '2'")
+        Menu(f, "1282")
+        Saisir(f, "cManDoss", "Y") : Saisir(f, "tNewDos", "SPE-1")
+        Host.Choose(f.Items.Item("tCodeCli"), {"L0001"}, -1, "")
+        For Each kv In {({"tLibDos", "Audit"}), ({"cTypeDoss", "FOR"}), ({"cStatDos", "W"}), ({"cService", "2"}), ({"cOwner", "2"}), ({"cComercial", "1"})}
+            Saisir(f, kv(0), kv(1))
+        Next
+        Clic(f, "1")
+        Assert.Equal("L0001|" & suivant, Q("SELECT U_CardCode FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'SPE-1'") & "|" & Q("SELECT U_IXVINOR_Next FROM OUDP WHERE Code = '2'"))
+    End Sub
+
+    <Fact>
+    Public Sub Find_ByCodeAndThroughThePickerList()
+        Dossier("F-1") : Dossier("F-2", 2, "W", "C0002")
+        Dim f = Ouvrir()
+        Saisir(f, "tCodeDos", "F-1") : Clic(f, "1")
+        Assert.Equal("F-1|Lib F-1|Boulangerie Durand", T(f, "tCodeDos") & "|" & T(f, "tLibDos") & "|" & T(f, "tLibCli"))
+        Menu(f, "1281")
+        Saisir(f, "tCodeDos", "NOPE") : Clic(f, "1")
+        Assert.Equal(BoFormMode.fm_FIND_MODE, f.Mode)
+        Host.Picker(f.Items.Item("tCodeDos"))
+        Dim s = Derniere("IXVINOR_Select")
+        Dim i = Col(s, "ZeGrid", "Code").Split(","c).ToList.IndexOf("F-2")
+        Clic(s, "ZeGrid", i, "Code") : Clic(s, "bOK")
+        Assert.Equal("F-2|C0002|W", T(f, "tCodeDos") & "|" & T(f, "tCodeCli") & "|" & T(f, "cStatDos"))
+        ' The list's second button opens the choice in a window of its own.
+        Menu(f, "1281")
+        Host.Picker(f.Items.Item("tCodeDos"))
+        s = Derniere("IXVINOR_Select")
+        Clic(s, "ZeGrid", Col(s, "ZeGrid", "Code").Split(","c).ToList.IndexOf("F-1"), "Code") : Clic(s, "bCont")
+        Attendre()
+        Assert.NotSame(f, Derniere("IXVINOR_Dossier"))
+        Assert.Equal("F-1", T(Derniere("IXVINOR_Dossier"), "tCodeDos"))
+    End Sub
+
+    <Fact>
+    Public Sub Browse_CasesOfTheUsersDepartment_UnsavedChangesPrompt()
+        Dossier("N-1", 3) : Dossier("N-2", 1) : Dossier("N-3", 3)
+        Scalar("UPDATE OUSR SET U_IXVINOR_AllDossier = 'N'") ' manager is in department 3
+        Dim f = Ouvrir()
+        Menu(f, "1290")
+        Assert.Equal("N-1", T(f, "tCodeDos"))
+        Menu(f, "1288")
+        Assert.Equal("N-3", T(f, "tCodeDos"))
+        Scalar("UPDATE OUSR SET U_IXVINOR_AllDossier = 'Y'")
+        Saisir(f, "tLibDos", "Modifié")
+        Host.Answers.Enqueue(2) ' "Non": stays on the case
+        Menu(f, "1289")
+        Assert.Equal("N-3|Modifié", T(f, "tCodeDos") & "|" & T(f, "tLibDos"))
+        Menu(f, "1289")
+        Assert.Equal("N-2|Lib N-2", T(f, "tCodeDos") & "|" & T(f, "tLibDos"))
+    End Sub
+
+    <Fact>
+    Public Sub Status_RulesOpenQuotationAndEndDate()
+        Dossier("S-1") : Dossier("S-2", 1, "W")
+        Dim f = Ouvrir("S-1")
+        Saisir(f, "cStatDos", "W")
+        Assert.Equal("O|O", T(f, "cStatDos") & "|" & Q("SELECT U_Status FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'S-1'"))
+        Saisir(f, "cStatDos", "C")
+        Assert.Equal("C|" & Today.ToString("yyyy-MM-dd"), Q("SELECT CONCAT(U_Status, '|', DATE(U_DateFin)) FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'S-1'"))
+        f = Ouvrir("S-2")
+        Saisir(f, "cStatDos", "O") ' quotation 1 of the case is still open
+        Assert.Contains("l'assistant de validation de commande sur le devis n°1", _out.ToString)
+        Assert.Equal("W|W", T(f, "cStatDos") & "|" & Q("SELECT U_Status FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'S-2'"))
+        Saisir(f, "cStatDos", "A") ' confirmed
+        Assert.Equal("A", Q("SELECT U_Status FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'S-2'"))
+    End Sub
+
+    <Fact>
+    Public Sub UserFields_LaidOutSavedAndReloaded()
+        Dossier("Z-1")
+        Dim f = Ouvrir("Z-1")
+        Clic(f, "Fold8")
+        Saisir(f, "EDITChanti", "Rue Neuve") : Saisir(f, "EDITVisite", "20/12/2026")
+        Clic(f, "1")
+        Assert.Equal("Rue Neuve|2026-12-20", Q("SELECT CONCAT(U_Chantier, '|', DATE(U_Visite)) FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'Z-1'"))
+        f = Ouvrir("Z-1")
+        Assert.Equal("Rue Neuve|20/12/2026", T(f, "EDITChanti") & "|" & CType(f.Items.Item("EDITVisite").Specific, EditText).String)
+    End Sub
+
+    <Fact>
+    Public Sub ExtraTable_FromTheFormMenu_AddAndRemoveRows()
+        Dossier("X-1")
+        Dim f = Ouvrir("X-1")
+        Menu(f, "IXVINOR_TB-" & f.UniqueID.Substring(11) & "-T1")
+        Dim t = Derniere("IXVINOR_TabIXVINOR_INTERV")
+        Clic(t, "bAdd")
+        Host.TypeCell(t.Items.Item("ZeGrid"), "U_Nom", 0, "Paul") : Host.TypeCell(t.Items.Item("ZeGrid"), "U_Nom", 1, "Jacques")
+        Clic(t, "1")
+        Assert.Equal("Jacques,Paul", Q("SELECT GROUP_CONCAT(U_Nom ORDER BY U_Nom) FROM ""@IXVINOR_INTERV"" WHERE U_IXVINOR_Dossier = 'X-1'"))
+        Clic(t, "ZeGrid", 0, "U_Nom") : Clic(t, "bRemove") : Clic(t, "1")
+        Assert.Equal("Jacques", Q("SELECT GROUP_CONCAT(U_Nom) FROM ""@IXVINOR_INTERV"" WHERE U_IXVINOR_Dossier = 'X-1'"))
+    End Sub
+
+    <Fact>
+    Public Sub FromOrder_CreateStampsTheOrder_GoToOpensIt_SalesCheck()
+        Dim o = HostForms.Open("139", "1")
+        Saisir(SBOTools.SBOapp.Forms.Item(o.UDFFormUID), "U_IXVINOR_TypeDossier", "REG")
+        Host.RightClick(o, "", -1, "")
+        Host.ClickMenu("IXVINOR_CREADOS-" & o.UniqueID & "-1")
+        Attendre()
+        Dim f = Derniere("IXVINOR_Dossier")
+        Assert.Equal(BoFormMode.fm_ADD_MODE, f.Mode)
+        Assert.Equal("C0001|1|O|1|REG", String.Join("|", {"tCodeCli", "cContact", "cStatDos", "cComercial", "cTypeDoss"}.Select(Function(i) T(f, i))))
+        Saisir(f, "cService", "2") : Saisir(f, "cOwner", "1") : Saisir(f, "tLibDos", "Commande Durand")
+        Clic(f, "1")
+        Dim code = T(f, "tCodeDos")
+        Assert.StartsWith("MAI", code)
+        Assert.Equal(code & "|" & code, Q("SELECT CONCAT(U_IXVINOR_Dossier, '|', (SELECT GROUP_CONCAT(DISTINCT U_IXVINOR_Dossier) FROM RDR1 WHERE DocEntry = 1)) FROM ORDR WHERE DocEntry = 1"))
+        o = HostForms.Open("139", "1")
+        Host.RightClick(o, "", -1, "")
+        Host.ClickMenu("IXVINOR_GDOS-" & o.UniqueID & "-" & code)
+        Attendre()
+        Assert.Equal(code, T(Derniere("IXVINOR_Dossier"), "tCodeDos"))
+        ' A sales document naming an unknown case is not saved.
+        Saisir(SBOTools.SBOapp.Forms.Item(o.UDFFormUID), "U_IXVINOR_Dossier", "NOPE")
+        Clic(o, "1")
+        Assert.Contains("MESSAGE: Le dossier NOPE n'existe pas.", _out.ToString)
+        Assert.Equal(code, Q("SELECT U_IXVINOR_Dossier FROM ORDR WHERE DocEntry = 1"))
     End Sub
 End Class

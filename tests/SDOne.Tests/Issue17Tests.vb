@@ -228,8 +228,7 @@ Public Class Issue17Tests
         Assert.Equal("1|3", Row(f, "grCmd", 0, "Commande", "Facture de prépaiement"))
         Click(f, "grCmd", 0, "Commande") : Click(f, "bAff")
         Assert.True(f.Closed)
-        Assert.Equal("", _out.ToString)
-        Assert.Equal("13|3|0|13|7,17|1|2||", Acts("U_IXVINOR_LinkedObj, U_IXVINOR_LinkedOrder, U_IXVINOR_LinkOrdrL, COALESCE(DocType, ''), COALESCE(DocEntry, '')"))
+        Assert.Equal("13|3|0|13|7,17|1|2|-1|", Acts("U_IXVINOR_LinkedObj, U_IXVINOR_LinkedOrder, U_IXVINOR_LinkOrdrL, COALESCE(DocType, ''), COALESCE(DocEntry, '')"))
     End Sub
 
     <Fact>

@@ -89,11 +89,12 @@ Public Class Issue21Tests
         Dim m As MenuItem = SBOTools.SBOapp.Menus.Item("IXVINOR_SD-One_Print")
         Assert.Equal("Etats", m.String)
         Assert.Equal("Liste des dossiers|Activités par période", String.Join("|", m.SubMenus.Cast(Of MenuItem).Select(Function(x) x.String)))
+        Dim n = SBOTools.SBOapp.Forms.Count
         Host.ClickMenu("IXVINOR_SD_PRINT1")
         Dim t = Preview("ListeDossiers")
         Assert.Contains("PARAM: Societe = " & SBOTools.SBOcomp.CompanyName, t)
         Assert.Contains("ROW: D1 | Pose cuisine | C0001 | O" & vbLf & "ROW: D2 | Révision | C0002 | O" & vbLf & "ROWS: 2", t)
-        Assert.Null(Last("IXVINOR_AskParams"))
+        Assert.Equal(n, SBOTools.SBOapp.Forms.Count) ' no parameter form
     End Sub
 
     <Fact>
@@ -167,9 +168,9 @@ Public Class Issue21Tests
     <Fact>
     Public Sub PrintButton_OneReport_AsksItsParametersAtOnce()
         Scalar("UPDATE ""@IXVINOR_SD_IMPR"" SET U_Active = 'N' WHERE Code = '4'")
-        Dim n = SBOTools.SBOapp.Forms.Count
-        Press(CaseFile("D1"), "IXVINOR_bImpr")
-        Assert.Equal(n + 1, SBOTools.SBOapp.Forms.Count)
+        Dim d = CaseFile("D1"), n = SBOTools.SBOapp.Forms.Count
+        Press(d, "IXVINOR_bImpr")
+        Assert.Equal(n + 1, SBOTools.SBOapp.Forms.Count) ' no list of reports
         Dim f = Last("IXVINOR_AskParams")
         Assert.Equal("Fiche dossier|D1", f.Title & "|" & f.DataSources.UserDataSources.Item("P1").ValueEx)
         Press(f, "bImprime")

@@ -2,31 +2,6 @@
 ' second start changes nothing, licence refused with its form open and no add-on menu, then InitMenu behind it.
 
 Public Class StartTests
-    ' Starts SDOne.exe as its user does (console client on standard input) on the test database: answers 1 to
-    ' every message box, then types forms, menus, quit once the add-on is up. Returns what it printed.
-    Private Shared Function StartExe() As String
-        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim psi As New ProcessStartInfo("mono", """" & IO.Path.Combine(dir, "SDOne.exe") & """") With {
-            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = dir}
-        psi.EnvironmentVariables("SDONE_DB") = SAPbobsCOM.StandInDb.ConnectionString
-        psi.EnvironmentVariables("SDONE_USER") = "manager"
-        psi.EnvironmentVariables("SDONE_CONSOLE") = "1"
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Dim out As New Text.StringBuilder
-        Using p As Process = Process.Start(psi), killer As New Threading.Timer(Sub() p.Kill(), Nothing, 300000, -1)
-            Do
-                Dim l As String = p.StandardOutput.ReadLine
-                If l Is Nothing Then Exit Do
-                out.AppendLine(l)
-                If l.StartsWith("MESSAGE:") Then p.StandardInput.WriteLine("1")
-                If l = "STATUS Success: SD-One initialisé" Then p.StandardInput.Write("forms" & vbLf & "menus" & vbLf & "quit" & vbLf)
-            Loop
-            p.WaitForExit()
-            Assert.Equal(0, p.ExitCode)
-        End Using
-        Return out.ToString
-    End Function
-
     ' Row counts of the metadata tables and the numbers of columns, routines and views of the company.
     Private Shared Function Snapshot() As String
         Dim r As New List(Of String)
@@ -50,7 +25,7 @@ Public Class StartTests
     <Fact>
     Public Sub InstallLicenceAndMenus()
         Fresh("sdone_test_start")
-        Dim run1 As String = StartExe()
+        Dim run1 As String = Start("forms", "menus", "quit")
         Assert.Contains("FORM OPEN IXVINOR_Licence", run1)
         Assert.Contains("IXVINOR_Licence IXVINOR_Licence ""Licence""", run1)
         Assert.DoesNotContain("IXVINOR_SD-One", run1)
@@ -75,7 +50,7 @@ Public Class StartTests
         Assert.True(CInt(Scalar("SELECT COUNT(*) FROM OUPT WHERE PermId LIKE 'IXVINOR%'")) > 20)
 
         Dim first = Snapshot()
-        Dim run2 As String = StartExe()
+        Dim run2 As String = Start("quit")
         Assert.DoesNotContain("MESSAGE:", run2)
         Assert.Equal(first, Snapshot())
 
@@ -95,6 +70,8 @@ Public Class StartTests
         For Each m In {"IXVINOR_SD-One_Dossiers", "IXVINOR_SD-One_SaisieTmp", "IXVINOR_ParamGen", "IXVINOR_SD-One_Print", "IXVINOR_SD_PRINTST1", "IXVINOR_SD1-SQL-Install", "IXVINOR_SD1-FMS-Install"}
             Assert.Contains(m, manager)
         Next
+
+        IO.Directory.Delete(rpt, True)
 
         Connect("jdupont")
         Run("InitMenu")

@@ -46,6 +46,32 @@ Public Module TestDb
         Next
     End Sub
 
+    ' Starts SDOne.exe (beside the tests, where its files are) as its user does, on the current database: answers 1 to
+    ' every message box, types the commands once the add-on is up (end with "quit"), returns what it printed.
+    ' Start("quit") on a fresh database is the manager's first start: the install, as on the real client.
+    Public Function Start(ParamArray commands() As String) As String
+        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim psi As New ProcessStartInfo("mono", """" & IO.Path.Combine(dir, "SDOne.exe") & """") With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = dir}
+        psi.EnvironmentVariables("SDONE_DB") = SAPbobsCOM.StandInDb.ConnectionString
+        psi.EnvironmentVariables("SDONE_USER") = "manager"
+        psi.EnvironmentVariables("SDONE_CONSOLE") = "1"
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Dim out As New Text.StringBuilder
+        Using p As Process = Process.Start(psi), killer As New Threading.Timer(Sub() p.Kill(), Nothing, 300000, -1)
+            Do
+                Dim l As String = p.StandardOutput.ReadLine
+                If l Is Nothing Then Exit Do
+                out.AppendLine(l)
+                If l.StartsWith("MESSAGE:") Then p.StandardInput.WriteLine("1")
+                If l = "STATUS Success: SD-One initialisé" Then p.StandardInput.Write(String.Join(vbLf, commands) & vbLf)
+            Loop
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+        Return out.ToString
+    End Function
+
     ' Connects the add-on's code to the current database as user, and sets what Sub Main sets.
     Public Sub Connect(Optional user As String = "manager")
         Environment.SetEnvironmentVariable("SDONE_CONSOLE", "0")
