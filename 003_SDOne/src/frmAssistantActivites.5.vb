@@ -336,9 +336,10 @@ Partial Public Class frmAssistantActivites
                                     ' The task line's person in charge gives both the handling
                                     ' user and the hourly rate.
                                     rwUti = clsOHEM.GetEmployeeDataRow(grDoc.DataTable.GetValue("Responsable", iLigneTemp))
-                                    .SetValue("Traité par", intTarget, rwUti.Item("userId").ToString)
+                                    ' A task with no known person in charge leaves both empty.
+                                    If rwUti IsNot Nothing Then .SetValue("Traité par", intTarget, rwUti.Item("userId").ToString)
 
-                                    .SetValue("Taux horaire", intTarget, rwUti.Item("U_IXVINOR_Taux").ToString)
+                                    If rwUti IsNot Nothing Then .SetValue("Taux horaire", intTarget, rwUti.Item("U_IXVINOR_Taux").ToString)
 
                                     ' The follow-up line's own short description and comments win
                                     ' when not empty; otherwise the task's defaults are used. The

@@ -303,7 +303,7 @@ Partial Public Class frmAssistantActivites
                     lRetCode = oComp_activite_par_ligne.Update()
 
                     If lRetCode <> 0 Then
-                        SBOTools.StatusBarSetText("Mise à jour de l'activité " & oGR_AS_Nouvelles.DataTable.GetValue("Code activité", selectedRow_As_Nouvelles) & " impossible", BoMessageTime.bmt_Long, BoStatusBarMessageType.smt_Success)
+                        SBOTools.StatusBarSetText("Mise à jour de l'activité " & oGR_AS_Nouvelles.DataTable.GetValue("Code activité", selectedRow_As_Nouvelles) & " impossible", BoMessageTime.bmt_Long, BoStatusBarMessageType.smt_Error)
                     End If
 
                 End If

@@ -393,8 +393,10 @@ Partial Public Class frmAssistantActivites
                             Case "Document"
                                 pBubbleEvent = False
                                 Dim currGrid As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("GR_4").Specific
-                                Dim type As String = currGrid.DataTable.GetValue("Type de document", pEvent.Row)
-                                SBOapp.OpenForm(CType(type, SAPbouiCOM.BoFormObjectEnum), "", GetObjectKeyFromStrings(type, currGrid.DataTable.GetValue("Document", pEvent.Row)))
+                                ' GR_4 is grouped: the grid row is turned into its data table row.
+                                Dim r As Integer = currGrid.GetDataTableRowIndex(pEvent.Row)
+                                Dim type As String = currGrid.DataTable.GetValue("Type de document", r)
+                                SBOapp.OpenForm(CType(type, SAPbouiCOM.BoFormObjectEnum), "", GetObjectKeyFromStrings(type, currGrid.DataTable.GetValue("Document", r)))
                         End Select
                 End Select
         End Select

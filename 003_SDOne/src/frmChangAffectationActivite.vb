@@ -277,7 +277,7 @@ Public Class frmChangAffectationActivite
                         ' A failed update is reported and the loop carries on with the next
                         ' activity.
                         If lRetCode <> 0 Then
-                            SBOTools.StatusBarSetText("Mise à jour de l'activité " & oRs.Fields.Item("ClgCode").Value.ToString & " a échoué.", SAPbouiCOM.BoMessageTime.bmt_Long, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+                            SBOTools.StatusBarSetText("Mise à jour de l'activité " & oRs.Fields.Item("ClgCode").Value.ToString & " a échoué.", SAPbouiCOM.BoMessageTime.bmt_Long, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
                         End If
                     End If
                     oRs.MoveNext()

@@ -169,15 +169,15 @@ Partial Module modSDOne
 
         Public Sub New(pTableName As String, pAliasID As String)
             Dim lDT As DataTable
-            ' Throws when the field is not defined for the table. A NULL Dflt or DfltDate makes
-            ' the assignment below throw.
+            ' Throws when the field is not defined for the table. A NULL Dflt or DfltDate (no
+            ' default) gives "" or no date.
             lDT = QueryToDataTable(ADOcnSBO, "SELECT ""TypeID"", ""NotNull"", ""Dflt"", ""DfltDate"" FROM CUFD WHERE ""AliasID"" = '" & StrClean(pAliasID) & "' AND ""TableID"" = '" & StrClean(pTableName) & "'", "")
             If lDT.Rows.Count = 0 Then Throw New Exception("La ZU " & pAliasID & " n'a pas été trouvé pour la table " & pTableName)
             TypeID = lDT.Rows(0)("TypeID")
             ' Any value other than "Y" counts as nullable.
             NotNull = (lDT.Rows(0)("NotNull") = "Y")
-            Dflt = lDT.Rows(0)("Dflt")
-            DfltDate = lDT.Rows(0)("DfltDate")
+            Dflt = lDT.Rows(0)("Dflt").ToString
+            If Not IsDBNull(lDT.Rows(0)("DfltDate")) Then DfltDate = lDT.Rows(0)("DfltDate")
         End Sub
 
 
@@ -193,7 +193,7 @@ Partial Module modSDOne
             ' Throws when pFldValue is not one of the field's valid values.
             If lDT.Rows.Count = 0 Then Throw New Exception("La ValidValue " & pFldValue & " pour la ZU " & pAliasID & " n'a pas été trouvé pour la table " & pTableName)
             TypeID = lDT.Rows(0)("TypeID")
-            FldDate = lDT.Rows(0)("FldDate")
+            If Not IsDBNull(lDT.Rows(0)("FldDate")) Then FldDate = lDT.Rows(0)("FldDate")
         End Sub
 
         ''' <summary>

@@ -213,6 +213,7 @@ Friend Module Host
     ' A click: et_CLICK, then et_ITEM_PRESSED with the item's own action.
     Friend Sub ClickItem(it As Item, row As Integer, col As String)
         Dim f As Form = it.Form
+        If TypeOf it.Specific Is Grid AndAlso row >= CType(it.Specific, Grid).Rows.Count Then Throw New Exception("Grid - Invalid row " & row)
         Focus(f)
         If Not Both(f, BoEventTypes.et_CLICK, it.UniqueID, col, row) Then Return
         Dim o As Object = it.Specific

@@ -23,22 +23,28 @@ Public Class Issue17Fixture
         For Each s In {"UPDATE OHEM SET U_IXVINOR_Taux = 50 WHERE empID = 1", "UPDATE OHEM SET U_IXVINOR_Taux = 40 WHERE empID = 2",
             "INSERT INTO ""@IXVINOR_DOSSIER"" (Code, Name, U_Libelle, U_CardCode, U_Contact, U_Status, U_Responsable) VALUES ('D0001', 'D0001', 'Installation Durand', 'C0001', 'Pierre Durand', 'W', 1), ('D0002', 'D0002', 'Maintenance', 'C0002', NULL, 'A', 2), ('D0003', 'D0003', 'Clos', 'C0001', NULL, 'F', 1)",
             "INSERT INTO ""@IXVINOR_TACHE"" (Code, Name, U_Description, U_TacheSup, U_Contenus, U_TypeAct, U_Sujet) VALUES ('ETU', 'ETU', 'Études', '', NULL, NULL, NULL), ('ETU-REL', 'ETU-REL', 'Relevé sur site', 'ETU', 'Relevé des mesures', 1, 1), ('ETU-PLN', 'ETU-PLN', 'Plans', 'ETU', 'Plans du réseau', 2, 3)",
-            "INSERT INTO ""@IXVINOR_SUIVITACHE"" (Code, Name, U_Dossier, U_Tache, U_ShortDesc, U_Description, U_DebDate, U_Commentaires, U_Ordre, U_Responsable) VALUES ('1', '1', 'D0001', 'ETU', 'Études', 'Études', '2026-12-14', NULL, 1, 1), ('2', '2', 'D0001', 'ETU-REL', 'Relevé', 'Relevé sur site', '2026-12-14', 'Prévoir échelle', 2, 1), ('3', '3', 'D0001', 'ETU-PLN', '', 'Plans', '2026-12-15', NULL, 3, 2)",
+            "INSERT INTO ""@IXVINOR_SUIVITACHE"" (Code, Name, U_Dossier, U_Tache, U_ShortDesc, U_Description, U_DebDate, U_Commentaires, U_Ordre, U_Responsable) VALUES ('1', '1', 'D0001', 'ETU', 'Études', 'Études', '2026-12-14', NULL, 1, 1), ('2', '2', 'D0001', 'ETU-REL', 'Relevé', 'Relevé sur site', '2026-12-14', 'Prévoir échelle', 2, 1), ('3', '3', 'D0001', 'ETU-PLN', '', 'Plans', '2026-12-15', NULL, 3, 2), ('4', '4', 'D0002', 'ETU', '', 'Études', '2026-12-14', NULL, 1, NULL), ('5', '5', 'D0002', 'ETU-PLN', 'Plans garage', 'Plans', '2026-12-14', NULL, 2, NULL)",
             "UPDATE ORDR SET U_IXVINOR_Dossier = 'D0001'", "UPDATE RDR1 SET U_IXVINOR_Dossier = 'D0001'", "UPDATE RDR1 SET U_IXVINOR_TacheDossier = 'ETU-REL' WHERE LineNum = 2",
             "UPDATE OPOR SET U_IXVINOR_Dossier = 'D0001'", "UPDATE POR1 SET U_IXVINOR_Dossier = 'D0001'",
             "INSERT INTO OINV (DocEntry, DocNum, ObjType, CANCELED, DocStatus, isIns, Series, DocDate, DocDueDate, TaxDate, CardCode, CardName, DocCur, DocTotal, U_IXVINOR_Dossier) VALUES (7, 3, '13', 'N', 'O', 'Y', 4, '2026-12-01', '2026-12-31', '2026-12-01', 'C0001', 'Durand', 'EUR', 260, 'D0001')",
             "INSERT INTO INV1 (DocEntry, LineNum, VisOrder, ObjType, LineStatus, ItemCode, Dscription, Quantity, OpenQty, Price, LineTotal, Currency, BaseType, BaseEntry, BaseLine, U_IXVINOR_Dossier) VALUES (7, 0, 0, '13', 'O', 'S0001', 'Main d''oeuvre', 4, 4, 65, 260, 'EUR', 17, 1, 1, 'D0001')"}
             Scalar(s)
         Next
+        Dim md As SAPbobsCOM.UserFieldsMD = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields) ' an activity field shown in the assistant
+        md.TableName = "OCLG" : md.Name = "Zone17" : md.Description = "Zone" : md.Size = 10 : md.EditSize = 10 : md.DefaultValue = "N"
+        md.ValidValues.Value = "N" : md.ValidValues.Description = "Nord" : md.ValidValues.Add()
+        md.ValidValues.Value = "S" : md.ValidValues.Description = "Sud"
+        If md.Add() <> 0 Then Throw New Exception(SBOTools.SBOcomp.GetLastErrorDescription)
+        Scalar("INSERT INTO ""@IXVINOR_OPTSAISIE"" (Code, Name, U_FieldID, U_Description, U_IsDisplayed) VALUES ('1', '1', 'Zone17', 'Zone', 'Y')")
         Run("InitMenu")
         Issue17Tests.Base = CInt(Scalar("SELECT MAX(ClgCode) FROM OCLG"))
     End Sub
 End Class
 
 Public Class Issue17Tests
-    Implements IClassFixture(Of Issue17Fixture)
+    Implements IClassFixture(Of Issue17Fixture), IDisposable
     Public Shared Cs As String, Base As Integer
-    Private ReadOnly _out As New StringWriter
+    Private ReadOnly _out As New StringWriter, _before As New List(Of Form)
 
     Public Sub New(f As Issue17Fixture)
         SAPbobsCOM.StandInDb.ConnectionString = Cs
@@ -46,6 +52,15 @@ Public Class Issue17Tests
         Scalar("DELETE FROM OCLG WHERE ClgCode > " & Base)
         Host.Answers.Clear()
         Console.SetOut(_out)
+        _before.AddRange(SBOTools.SBOapp.Forms.All)
+    End Sub
+
+    ' Forms a test opened are closed, so the next tests find only their own.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each f In SBOTools.SBOapp.Forms.All.Except(_before).ToList
+            f.Close()
+        Next
+        Host.Answers.Clear()
     End Sub
 
     Private Shared Function Last(type As String) As Form
@@ -124,6 +139,15 @@ Public Class Issue17Tests
     End Sub
 
     <Fact>
+    Public Sub Menu_TaskWithoutPersonInCharge_IsStillPlanned()
+        Dim f = Wizard()
+        Click(f, "GR_1", 1, "Dossier") : Ask(1) : Click(f, "BU_S")
+        Cell(f, "GR_2", "Nombre d'activités", 2, "1") : Click(f, "BU_S")
+        Assert.Equal("D0002|ETU-PLN||Plans garage|C0002|1", Row(f, "GR_3", 0, "Dossier", "Tâche liée", "Traité par", "Remarques", "Partenaire", "Heures de déplacement"))
+        Assert.Equal(1, G(f, "GR_3").DataTable.Rows.Count)
+    End Sub
+
+    <Fact>
     Public Sub Menu_WithoutTasks_RowChecksAndCellRules()
         Dim f = ToPane(2)
         Assert.Equal(3, f.PaneLevel)
@@ -159,6 +183,7 @@ Public Class Issue17Tests
         Cell(f, "GR_3", "Dossier", 0, "D0001") : Cell(f, "GR_3", "Traité par", 0, "1") : Cell(f, "GR_3", "Type", 0, "2")
         Cell(f, "GR_3", "Lieu", 0, "1") : Cell(f, "GR_3", "Facturable", 0, "Y") : Cell(f, "GR_3", "Remarques", 0, "Réunion")
         Cell(f, "GR_3", "Date de début", 0, "20261216") : Cell(f, "GR_3", "Heure de début", 0, "1000") : Cell(f, "GR_3", "Heure de fin", 0, "1100")
+        Cell(f, "GR_3", "Zone", 0, "Sud")
         Host.DoubleClick(f.Items.Item("GR_3"), 0, "Contenus")
         Dim t = Last("IXVINOR_TL")
         Host.TypeInto(t.Items.Item("texte"), "Ordre du jour : planning") : Click(t, "bOK")
@@ -172,6 +197,7 @@ Public Class Issue17Tests
         Assert.True(f.Closed)
         Assert.Equal(String.Join(",", Enumerable.Repeat("D0001|2|1|Réunion|Ordre du jour : planning|1000|1100|C0001|Y", 3)),
                      Acts("U_IXVINOR_Dossier, CntctType, AttendUser, Details, Notes, BeginTime, ENDTime, CardCode, U_IXVINOR_Facturabl"))
+        Assert.Equal("S,N,N", Acts("U_Zone17")) ' copies leave the field empty: its default
     End Sub
 
     <Fact>
@@ -182,6 +208,8 @@ Public Class Issue17Tests
         Ask(1) : Click(f, "BU_S")
         Assert.Equal(4, f.PaneLevel)
         Assert.Equal("17:1:1,17:1:2,13:3:0", String.Join(",", Enumerable.Range(0, 3).Select(Function(r) Row(f, "GR_4", r, "Type de document", "Document", "N° de la ligne").Replace("|", ":"))))
+        Host.Link(f.Items.Item("GR_4"), 7, "Document") ' the grouped grid's row 7: prepayment invoice 3
+        Assert.Equal("3", CType(Last("133").Items.Item("8").Specific, EditText).Value)
         Click(f, "GR_4", 3, "Article") ' order 1, line 1 (65)
         Assert.Equal((Base + 1) & "|,0|0", Row(f, "GR_5", 0, "Code activité", "Index nouvelle activité") & "," & Row(f, "GR_5", 1, "Code activité", "Index nouvelle activité"))
         Cell(f, "GR_5", "Facturation HT", 0, "80")

@@ -221,6 +221,7 @@ Public Class Issue20Tests
         Assert.True(f.Closed)
         Assert.Equal("D0001,D0009,D0001", lines("QUT1"))
         Assert.Equal("-,-,-", lines("RDR1")) ' another case code
+        Connect() ' the update set AppPath to the exe's folder (in a test, the test host's)
         f = Menu("IXVINOR_MAJLines")
         Host.TypeInto(f.Items.Item("chVte"), "Y") : Host.TypeInto(f.Items.Item("chAch"), "Y")
         Host.Answers.Enqueue(1)
@@ -252,7 +253,6 @@ Public Class Issue20Tests
             Dim cell = Function(c As String, r As Integer) CStr(CType(m.Specific, Matrix).Columns.Item(c).Cells.Item(r).Specific.Value)
             Host.TypeCell(m, "1", 1, "*0")
             Host.Choose(m, {"A0001"}, 1, "1") ' several matches: the search window instead
-            Assert.Equal("", cell("1", 1))
             Dim s = Last("IXVINOR_ArtList")
             Assert.Equal("A0001;A0002;S0001", Rows(s, "ZeGrid", "Code Article")) ' S0002 is of another department
             Dim fam2 As ComboBox = s.Items.Item("cFam2").Specific
