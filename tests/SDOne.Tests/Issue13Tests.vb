@@ -34,6 +34,14 @@ Public Class Issue13Fixture
             If fd(2) = "D" Then md.Type = SAPbobsCOM.BoFieldTypes.db_Date Else md.Size = 30 : md.EditSize = 30
             If md.Add() <> 0 Then Throw New Exception(SBOTools.SBOcomp.GetLastErrorDescription)
         Next
+        ' What Main sets before its message loop: the document types of the lists, the user's rights.
+        For Each kv In {({"SalesDocs", "17,23,13"}), ({"PurDocs", "22,18"}), ({"StockDocs", "59,60"})}
+            SDOne.GetField("SQLFiltre_" & kv(0)).SetValue(Nothing, "'" & kv(1).Replace(",", "','") & "'")
+        Next
+        With CType(SDOne.GetField("ListOfSalesDocType").GetValue(Nothing), Dictionary(Of String, String))
+            If .Count = 0 Then .Add("17", "Commande client") : .Add("23", "Offre")
+        End With
+        Run("LoadAuthorisations")
         Run("InitMenu")
         HostForms.Open("139", "1") ' the screen opens over an active window
     End Sub
@@ -151,7 +159,7 @@ Public Class Issue13Tests
         Clic(f, "1")
         Assert.Equal(BoFormMode.fm_OK_MODE, f.Mode)
         Assert.Equal("Vitrine|C0001|2|O|Boutique|REG", Q("SELECT CONCAT_WS('|', U_Libelle, U_CardCode, U_ContactCode, U_Status, U_CodeAdresse, U_TypeDossier) FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'ING24007'"))
-        Assert.Equal("24008|DEP:35", Q("SELECT U_IXVINOR_Next FROM OUDP WHERE Code = '1'") & "|" & Q("SELECT GROUP_CONCAT(CONCAT(U_Type, ':', U_Prix + 0)) FROM ""@IXVINOR_FRAIS"" WHERE U_Dossier = 'ING24007'"))
+        Assert.Equal("24008|DEP:35", Q("SELECT U_IXVINOR_Next FROM OUDP WHERE Code = '1'") & "|" & Q("SELECT GROUP_CONCAT(CONCAT(U_Type, ':', U_Prix + 0e0)) FROM ""@IXVINOR_FRAIS"" WHERE U_Dossier = 'ING24007'"))
         ' A code typed by hand leaves the counter as it is.
         Dim suivant = Q("SELECT U_IXVINOR_Next FROM OUDP WHERE Code = '2'")
         Menu(f, "1282")
@@ -269,7 +277,7 @@ Public Class Issue13Tests
         Attendre()
         Assert.Equal(code, T(Derniere("IXVINOR_Dossier"), "tCodeDos"))
         ' A sales document naming an unknown case is not saved.
-        Saisir(SBOTools.SBOapp.Forms.Item(o.UDFFormUID), "U_IXVINOR_Dossier", "NOPE")
+        Saisir(o, "16", "Urgent") : Saisir(SBOTools.SBOapp.Forms.Item(o.UDFFormUID), "U_IXVINOR_Dossier", "NOPE")
         Clic(o, "1")
         Assert.Contains("MESSAGE: Le dossier NOPE n'existe pas.", _out.ToString)
         Assert.Equal(code, Q("SELECT U_IXVINOR_Dossier FROM ORDR WHERE DocEntry = 1"))
