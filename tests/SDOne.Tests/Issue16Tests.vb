@@ -7,7 +7,7 @@ Imports Xunit
 Public Class Issue16Fixture
     Public Sub New()
         Fresh("sdone_test_j16")
-        Install()
+        Start("quit")
         Issue16Tests.Use()
         For Each s In {"UPDATE OHEM SET U_IXVINOR_Taux = 60 WHERE empID = 1", "UPDATE OHEM SET U_IXVINOR_Taux = 45 WHERE empID = 2",
                        "INSERT INTO ""@IXVINOR_DOSSIER"" (Code, Name, U_Libelle, U_CardCode, U_TypeDossier) VALUES ('D1', 'D1', 'Pose caisse', 'C0001', 'REG'), ('D2', 'D2', 'Révision', 'C0002', '')",
@@ -23,22 +23,6 @@ Public Class Issue16Fixture
         Issue16Tests.Base = CInt(Scalar("SELECT MAX(ClgCode) FROM OCLG"))
     End Sub
 
-    ' The install runs as at a start (SDOne.exe beside the tests, where its files are): every message answered 1.
-    Private Shared Sub Install()
-        Dim psi As New ProcessStartInfo("mono", "SDOne.exe") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory}
-        psi.EnvironmentVariables("SDONE_DB") = SAPbobsCOM.StandInDb.ConnectionString
-        psi.EnvironmentVariables("SDONE_CONSOLE") = "1"
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using p As Process = Process.Start(psi), k As New Threading.Timer(Sub() p.Kill(), Nothing, 300000, -1)
-            Do
-                Dim l As String = p.StandardOutput.ReadLine
-                If l Is Nothing Then Exit Do
-                If l.StartsWith("MESSAGE:") Then p.StandardInput.WriteLine("1")
-                If l.StartsWith("STATUS Success: SD-One initialisé") Then p.StandardInput.WriteLine("quit")
-            Loop
-            p.WaitForExit()
-        End Using
-    End Sub
 End Class
 
 Public Class Issue16Tests

@@ -63,13 +63,6 @@ Public Class Issue17Tests
         Host.Answers.Clear()
     End Sub
 
-    Private Shared Function Last(type As String) As Form
-        Dim r As Form = Nothing
-        For i As Integer = 0 To SBOTools.SBOapp.Forms.Count - 1
-            If SBOTools.SBOapp.Forms.Item(i).TypeEx = type Then r = SBOTools.SBOapp.Forms.Item(i)
-        Next
-        Return r
-    End Function
     Private Shared Function Wizard() As Form
         Host.ClickMenu("IXVINOR_AssCreaActivite")
         Return Last("IXVINOR_ACA")

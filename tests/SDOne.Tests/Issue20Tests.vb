@@ -240,9 +240,6 @@ Public Class Issue20Tests
                "INSERT INTO ""@IXVINOR_FAMILLE2"" (Code, Name, U_Famille1, U_Famille2) VALUES ('F21', 'F21', '100', 'Portables'), ('F22', 'F22', '100', 'Ecrans');" &
                "UPDATE OITM SET U_IXVINOR_Famille2 = CASE ItemCode WHEN 'A0001' THEN 'Portables' WHEN 'A0002' THEN 'Ecrans' END")
     End Sub
-    Private Shared Function Last(type As String) As Form
-        Return Enumerable.Range(0, SBOTools.SBOapp.Forms.Count).Select(Function(i) SBOTools.SBOapp.Forms.Item(i)).LastOrDefault(Function(x) x.TypeEx = type AndAlso Not x.Closed)
-    End Function
 
     <Fact>
     Public Sub ItemSearch_OnDocumentLines()

@@ -11,17 +11,7 @@ Public Class Issue21Fixture
     Public Sub New()
         Fresh("sdone_test_j21")
         Cs = SAPbobsCOM.StandInDb.ConnectionString
-        ' The install as at a first start: SDOne.exe beside the tests, every message answered 1.
-        Dim psi As New ProcessStartInfo("mono", "SDOne.exe") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory}
-        psi.EnvironmentVariables("SDONE_DB") = Cs : psi.EnvironmentVariables("SDONE_CONSOLE") = "1" : psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using p As Process = Process.Start(psi)
-            Dim l As String = p.StandardOutput.ReadLine
-            While l IsNot Nothing
-                If l.StartsWith("MESSAGE:") Then p.StandardInput.WriteLine("1")
-                If l.StartsWith("STATUS Success: SD-One initialis") Then p.StandardInput.WriteLine("quit")
-                l = p.StandardOutput.ReadLine
-            End While
-        End Using
+        Start("quit")
         ' The standard reports as the general settings import them into the reports folder.
         Directory.CreateDirectory(Rpt)
         IXVINOR_ZIP.IXVINOR_ZIP.UnZip(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "StdReports.zip"), Rpt, True)
@@ -58,12 +48,6 @@ Public Class Issue21Tests
             CType(GetType(SD_One.ClsImpressions).GetField(n, BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Hashtable).Clear()
         Next
     End Sub
-    Private Shared Function Last(type As String) As Form
-        For i = SBOTools.SBOapp.Forms.Count - 1 To 0 Step -1
-            If SBOTools.SBOapp.Forms.Item(i).TypeEx = type Then Return SBOTools.SBOapp.Forms.Item(i)
-        Next
-        Return Nothing
-    End Function
     Private Shared Sub Press(f As Form, item As String)
         Host.ClickItem(f.Items.Item(item), -1, "")
     End Sub

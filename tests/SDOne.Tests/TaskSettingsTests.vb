@@ -12,7 +12,7 @@ Public Class TaskSettingsTests
         If _cs Is Nothing Then
             Fresh("sdone_test_tasks")
             _cs = SAPbobsCOM.StandInDb.ConnectionString
-            Install()
+            Start("quit")
         End If
         SAPbobsCOM.StandInDb.ConnectionString = _cs
         Connect()
@@ -23,31 +23,10 @@ Public Class TaskSettingsTests
         Console.SetOut(_out)
     End Sub
 
-    ' The install as at a first start: SDOne.exe beside the tests (StartupPath holds its files), messages answered 1.
-    Private Shared Sub Install()
-        Dim psi As New ProcessStartInfo("mono", "SDOne.exe") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory}
-        psi.EnvironmentVariables("SDONE_DB") = _cs : psi.EnvironmentVariables("SDONE_CONSOLE") = "1" : psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using p As Process = Process.Start(psi)
-            Dim l As String = p.StandardOutput.ReadLine
-            While l IsNot Nothing
-                If l.StartsWith("MESSAGE:") Then p.StandardInput.WriteLine("1")
-                If l.StartsWith("STATUS Success: SD-One initialis") Then p.StandardInput.WriteLine("quit")
-                l = p.StandardOutput.ReadLine
-            End While
-            p.WaitForExit()
-        End Using
-    End Sub
 
     Private Shared Function Open(menu As String, type As String) As Form
         SBOTools.SBOapp.ActivateMenuItem(menu)
         Return Last(type)
-    End Function
-    Private Shared Function Last(type As String) As Form
-        Dim r As Form = Nothing
-        For i As Integer = 0 To SBOTools.SBOapp.Forms.Count - 1
-            If SBOTools.SBOapp.Forms.Item(i).TypeEx = type Then r = SBOTools.SBOapp.Forms.Item(i)
-        Next
-        Return r
     End Function
     Private Shared Sub Typ(f As Form, item As String, text As String)
         Host.TypeInto(f.Items.Item(item), text)

@@ -95,4 +95,13 @@ Public Module TestDb
             Return cmd.ExecuteScalar()
         End Using
     End Function
+
+    ' The last open form of a type.
+    Public Function Last(type As String) As SAPbouiCOM.Form
+        Dim r As SAPbouiCOM.Form = Nothing
+        For i As Integer = 0 To SBOTools.SBOapp.Forms.Count - 1
+            If SBOTools.SBOapp.Forms.Item(i).TypeEx = type AndAlso Not SBOTools.SBOapp.Forms.Item(i).Closed Then r = SBOTools.SBOapp.Forms.Item(i)
+        Next
+        Return r
+    End Function
 End Module
