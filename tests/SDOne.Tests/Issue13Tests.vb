@@ -21,6 +21,7 @@ Public Class Issue13Fixture
                        "INSERT INTO ""@IXVINOR_PARAMTAB"" (Code, Name, U_Name, U_DisplayName, U_Visible) VALUES ('T1', 'T1', 'IXVINOR_INTERV', 'Intervenants', 'Y')",
                        "CREATE TEMPORARY TABLE h AS SELECT * FROM ORDR WHERE DocEntry = 1; UPDATE h SET DocEntry = 2, DocNum = 2, CardCode = 'C0002', U_IXVINOR_Dossier = 'D-1'; INSERT INTO ORDR SELECT * FROM h; " &
                        "CREATE TEMPORARY TABLE l AS SELECT * FROM RDR1 WHERE DocEntry = 1 AND LineNum = 0; UPDATE l SET DocEntry = 2, Quantity = 2, Price = 100, LineTotal = 200, U_IXVINOR_Dossier = 'D-1'; INSERT INTO RDR1 SELECT * FROM l",
+                       "INSERT INTO ""@IXVINOR_DOSSIER"" (Code, Name, U_Libelle, U_CardCode, U_TypeDossier, U_Status, U_Service, U_Commercial, U_Responsable) VALUES ('D-1', 'D-1', 'Atelier', 'C0002', 'REG', 'O', 1, 1, 1)",
                        "UPDATE OQUT SET DocStatus = 'O', U_IXVINOR_Dossier = 'S-2' WHERE DocEntry = 1",
                        "INSERT INTO ""@IXVINOR_DOSSIERZU"" (Code, Name, U_FieldID, U_Description, U_PosX, U_IsDisplayed, U_IsReadOnly, U_DisplayType) VALUES ('1', '1', 'Chantier', 'Chantier', 1, 'Y', 'N', 'ZU'), ('2', '2', 'Visite', 'Date visite', 2, 'Y', 'N', 'GEN')"}
             Scalar(s)
@@ -42,6 +43,7 @@ Public Class Issue13Fixture
             If .Count = 0 Then .Add("17", "Commande client") : .Add("23", "Offre")
         End With
         Run("LoadAuthorisations")
+        SDOne.GetField("FormType_Recherche_Dossier").SetValue(Nothing, Run("GetInternalKeyQuery", "IXVINOR_Dossiers", "Recherche_Dossiers") & "-U-R")
         Run("InitMenu")
         HostForms.Open("139", "1") ' the screen opens over an active window
     End Sub
@@ -126,6 +128,10 @@ Public Class Issue13Tests
     Private Shared Function Col(f As Form, item As String, c As String) As String
         Dim gr = G(f, item)
         Return String.Join(",", Enumerable.Range(0, gr.Rows.Count).Select(Function(r) gr.GetDataTableRowIndex(r)).Where(Function(r) r >= 0).Select(Function(r) Conv.ToText(gr.DataTable.GetValue(c, r))))
+    End Function
+    ' The grid row showing row dt of its data table.
+    Private Shared Function Ligne(f As Form, item As String, dt As Integer) As Integer
+        Return Enumerable.Range(0, G(f, item).Rows.Count).First(Function(i) G(f, item).GetDataTableRowIndex(i) = dt)
     End Function
     Private Shared Function Q(sql As String) As String
         Return Convert.ToString(Scalar(sql))
@@ -281,5 +287,146 @@ Public Class Issue13Tests
         Clic(o, "1")
         Assert.Contains("MESSAGE: Le dossier NOPE n'existe pas.", _out.ToString)
         Assert.Equal(code, Q("SELECT U_IXVINOR_Dossier FROM ORDR WHERE DocEntry = 1"))
+    End Sub
+    <Fact>
+    Public Sub Tasks_PickerGroupsSubTasksEditsDeleteNewTaskLateView()
+        Dossier("T-1")
+        Dim f = Ouvrir("T-1")
+        Clic(f, "Fold2")
+        Saisir(f, "cSousTache", "N") ' the groups
+        Clic(f, "bAddTache")
+        Dim s = Derniere("IXVINOR_SelTache")
+        Assert.Equal("ETU,TRA", Col(s, "ZeGrid", "Code"))
+        Clic(s, "ZeGrid", 0, "Code") : Clic(s, "bSelect") ' with its sub-tasks (Oui)
+        Assert.Equal("ETU", Col(f, "ZeGridSui", "Groupe de taches"))
+        Assert.Equal("ETU,ETU1,ETU2", Q("SELECT GROUP_CONCAT(U_Tache ORDER BY U_Tache) FROM ""@IXVINOR_SUIVITACHE"" WHERE U_Dossier = 'T-1'"))
+        Saisir(f, "cSousTache", "Y")
+        Assert.Equal("ETU1,ETU2", Col(f, "ZeGridSui", "CodeTache"))
+        Dim r = Ligne(f, "ZeGridSui", 1)
+        Host.Choose(f.Items.Item("ZeGridSui"), {"C0002"}, r, "Partenaire")
+        Host.TypeCell(f.Items.Item("ZeGridSui"), "Statut", r, "TE") ' a status that ends the task dates it
+        Assert.Equal("Garage Moreau", Conv.ToText(G(f, "ZeGridSui").DataTable.GetValue("Nom Partenaire", 1)))
+        Clic(f, "1")
+        Assert.Equal("Plans|C0002|TE|" & Today.ToString("yyyy-MM-dd"), Q("SELECT CONCAT_WS('|', U_ShortDesc, U_CardCode, U_Status, DATE(U_FinDate)) FROM ""@IXVINOR_SUIVITACHE"" WHERE U_Dossier = 'T-1' AND U_Tache = 'ETU2'"))
+        Clic(f, "ZeGridSui", r - 1, "Tache") : Menu(f, "1293")
+        Assert.Equal("ETU,ETU2", Q("SELECT GROUP_CONCAT(U_Tache ORDER BY U_Tache) FROM ""@IXVINOR_SUIVITACHE"" WHERE U_Dossier = 'T-1'"))
+        ' A new task of the group, planned long ago: the late view shows it.
+        Clic(f, "bCreaTache")
+        Dim c = Derniere("IXVINOR_CTD")
+        For Each kv In {({"cTacheSup", "ETU"}), ({"tIdTache", "ETU9"}), ({"tLibTache", "Métré"}), ({"cbStatus", "AF"}), ({"tDateDeb", "06/01/2020"}), ({"tDateFinPr", "10/01/2020"})}
+            Saisir(c, kv(0), kv(1))
+        Next
+        Clic(c, "1")
+        Assert.Equal("ETU|AF", Q("SELECT CONCAT(T.U_TacheSup, '|', S.U_Status) FROM ""@IXVINOR_TACHE"" T JOIN ""@IXVINOR_SUIVITACHE"" S ON S.U_Tache = T.Code WHERE T.Code = 'ETU9' AND S.U_Dossier = 'T-1'"))
+        Saisir(f, "cRetard", "Y")
+        Assert.Equal("ETU9", Col(f, "ZeGridSui", "CodeTache"))
+        ' Deleting a group deletes its sub-tasks (confirmed).
+        Saisir(f, "cRetard", "N") : Saisir(f, "cSousTache", "N")
+        Clic(f, "ZeGridSui", Ligne(f, "ZeGridSui", 0), "Groupe de taches") : Menu(f, "1293")
+        Assert.Equal("0", Q("SELECT COUNT(*) FROM ""@IXVINOR_SUIVITACHE"" WHERE U_Dossier = 'T-1'"))
+    End Sub
+
+    <Fact>
+    Public Sub Documents_FiltersDetailAndLink()
+        Dim f = Ouvrir("D-1")
+        Clic(f, "Fold3")
+        Assert.Equal("2|200", Col(f, "ZeGridDoc", "N° Document") & "|" & Col(f, "ZeGridDoc", "Total"))
+        Saisir(f, "cDetailDoc", "Y")
+        Assert.Equal("A0001|2", Col(f, "ZeGridDoc", "Article") & "|" & Col(f, "ZeGridDoc", "Quantité"))
+        Saisir(f, "cTypeDoc", "23")
+        Assert.Equal(0, G(f, "ZeGridDoc").Rows.Count)
+        Saisir(f, "cTypeDoc", "17") : Saisir(f, "tFinDoc", "01/01/2020") : Clic(f, "bActualise")
+        Assert.Equal(0, G(f, "ZeGridDoc").Rows.Count)
+        Saisir(f, "tFinDoc", "") : Clic(f, "bActualise")
+        Host.Link(f.Items.Item("ZeGridDoc"), 0, ">")
+        Assert.Equal("2", CType(Derniere("139").Items.Item("8").Specific, EditText).Value)
+    End Sub
+
+    <Fact>
+    Public Sub Activity_FromTheCase_ThenTheTimesTab()
+        Dossier("A-1")
+        Dim f = Ouvrir("A-1")
+        Clic(f, "bActCli")
+        Dim k = Q("SELECT MAX(ClgCode) FROM OCLG")
+        Assert.Equal(k, CType(Derniere("651").Items.Item("5").Specific, EditText).Value)
+        Assert.Equal("C0001|N|40 cours Gambetta|Lyon|60|900", Q("SELECT CONCAT_WS('|', CardCode, Personal, Street, City, U_IXVINOR_Taux + 0e0, BeginTime) FROM OCLG WHERE ClgCode = " & k))
+        Clic(f, "bNewAct")
+        Assert.Equal("Y|", Q("SELECT CONCAT(Personal, '|', COALESCE(CardCode, '')) FROM OCLG WHERE ClgCode = " & k & " + 1"))
+        Clic(f, "Fold4")
+        Assert.Equal(k & "," & (CInt(k) + 1), Col(f, "ZeGridTemp", "Activité"))
+        Clic(f, "ZeGridTemp", -1, "Partenaire") ' sorted on the clicked column
+        Assert.Equal("C0001,Non définis", Col(f, "ZeGridTemp", "Partenaire"))
+        Saisir(f, "cTmpG1", "Salarie")
+        Assert.Equal("Salarié", G(f, "ZeGridTemp").DataTable.Columns.Item(0).Name)
+    End Sub
+
+    <Fact>
+    Public Sub Fees_TypeGivesThePrice_AddDeleteSave()
+        Dossier("R-1")
+        Dim f = Ouvrir("R-1")
+        Clic(f, "Fold5")
+        Dim gi = f.Items.Item("ZeGridFrai")
+        Host.TypeCell(gi, "Type", 0, "REP") : Host.TypeCell(gi, "Descriptif", 0, "Repas")
+        Menu(f, "1292")
+        Host.TypeCell(gi, "Type", 1, "DEP") : Host.TypeCell(gi, "Descriptif", 1, "Trajet")
+        Assert.Equal("18,35", Col(f, "ZeGridFrai", "Prix"))
+        Menu(f, "1292") ' an empty row is not kept
+        Clic(f, "1")
+        Assert.Equal("DEP:35,REP:18", Q("SELECT GROUP_CONCAT(CONCAT(U_Type, ':', U_Prix + 0e0) ORDER BY U_Type) FROM ""@IXVINOR_FRAIS"" WHERE U_Dossier = 'R-1'"))
+        Clic(f, "ZeGridFrai", 0, "Type") : Menu(f, "1293") : Clic(f, "1")
+        ' A save from another tab keeps the fees.
+        Clic(f, "Fold1") : Saisir(f, "tLibDos", "Autre") : Clic(f, "1")
+        Assert.Equal("DEP", Q("SELECT GROUP_CONCAT(U_Type) FROM ""@IXVINOR_FRAIS"" WHERE U_Dossier = 'R-1'"))
+    End Sub
+
+    <Fact>
+    Public Sub Attachments_SelectDeleteRowAndFile_NotInViewMode()
+        Dossier("P-1")
+        Dim dir = SBOTools.SBOcomp.AttachMentPath
+        IO.Directory.CreateDirectory(dir)
+        Dim fic = IO.Path.Combine(dir, "P-1_note.txt")
+        IO.File.WriteAllText(fic, "note")
+        Scalar("INSERT INTO ""@IXVINOR_DOSSIER_PJ"" (Code, Name, U_Dossier, U_FileName, U_FileExt, U_FileAccess) VALUES ('901', '901', 'P-1', 'note.txt', 'txt', '" & fic & "')")
+        Dim f = Ouvrir("P-1")
+        Clic(f, "Fold6")
+        Assert.Equal("note.txt", Col(f, "ZeGridPJ", "Nom Fichier"))
+        f.Mode = BoFormMode.fm_VIEW_MODE
+        Clic(f, "ZeGridPJ", 0, "Nom Fichier")
+        Assert.False(f.Items.Item("bDeletePJ").Enabled)
+        f.Mode = BoFormMode.fm_OK_MODE
+        Clic(f, "ZeGridPJ", 0, "Nom Fichier")
+        Assert.True(f.Items.Item("bDeletePJ").Enabled)
+        Clic(f, "bDeletePJ")
+        Assert.Equal("0|False", Q("SELECT COUNT(*) FROM ""@IXVINOR_DOSSIER_PJ"" WHERE U_Dossier = 'P-1'") & "|" & IO.File.Exists(fic))
+    End Sub
+
+    <Fact>
+    Public Sub Summary_FiguresAndDocumentLists()
+        Dim f = Ouvrir("D-1")
+        Clic(f, "Fold7") : Clic(f, "bCalSynt")
+        Assert.StartsWith("200", T(f, "tCommande"))
+        Assert.StartsWith("200", T(f, "tResult"))
+        Clic(f, "LnkCdes")
+        Dim s = Derniere("IXVINOR_Slctio")
+        Assert.Equal("2", Col(s, "ZeGrid", "N° Document"))
+        Host.Link(s.Items.Item("ZeGrid"), 0, ">")
+        Assert.Equal("2", CType(Derniere("139").Items.Item("8").Specific, EditText).Value)
+        Clic(f, "LnkFacture") ' no invoice: no list
+        Assert.Same(s, Derniere("IXVINOR_Slctio"))
+    End Sub
+
+    <Fact>
+    Public Sub Margins_BaseOrderGroupingAndActivityDetail()
+        Dim f = Ouvrir("D-1")
+        Clic(f, "Fold9")
+        Saisir(f, "cTyMargDoc", "17") : Saisir(f, "cRegMethod", "Aucun")
+        Clic(f, "bDocMgEnt") : Host.Choose(f.Items.Item("bDocMgEnt"), {"2"}, -1, "")
+        Assert.Equal("17|2", Q("SELECT CONCAT(U_DocType, '|', U_DocEntry) FROM ""@IXVINOR_MARGES_PARAMS"" WHERE U_Dossier = 'D-1'"))
+        Assert.Contains("A0001", Col(f, "ZeGridMarg", "Article"))
+        Saisir(f, "cRegMethod", "GrpArt") : Clic(f, "bActMarg")
+        Assert.Equal("Groupe article", G(f, "ZeGridMarg").DataTable.Columns.Item(0).Name)
+        Host.RightClick(f, "ZeGridMarg", 0, "Groupe article")
+        Host.ClickMenu("IXVINOR_DetAct-" & f.UniqueID.Substring(11) & "-")
+        Assert.Equal("Détails de la marge des temps pour le dossier", Derniere("IXVINOR_Slctio").Title)
     End Sub
 End Class
