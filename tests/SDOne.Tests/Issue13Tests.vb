@@ -234,6 +234,16 @@ Public Class Issue13Tests
         Assert.Equal("W|W", T(f, "cStatDos") & "|" & Q("SELECT U_Status FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'S-2'"))
         Saisir(f, "cStatDos", "A") ' confirmed
         Assert.Equal("A", Q("SELECT U_Status FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'S-2'"))
+        ' A user who may update cases but not close them; without the case right, view mode.
+        Dossier("S-3")
+        Scalar("REPLACE INTO USR3 (UserLink, PermId, Permission) VALUES (2, 'IXVINOR_Dossier', 'F')")
+        Connect("jdupont")
+        f = Ouvrir("S-3")
+        Saisir(f, "cStatDos", "C")
+        Assert.Equal("O|O", T(f, "cStatDos") & "|" & Q("SELECT U_Status FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'S-3'"))
+        Assert.Contains("autorisation de cloturer", _out.ToString)
+        Scalar("UPDATE USR3 SET Permission = 'N' WHERE UserLink = 2 AND PermId = 'IXVINOR_Dossier'")
+        Assert.Equal(BoFormMode.fm_VIEW_MODE, Ouvrir("S-3").Mode)
     End Sub
 
     <Fact>
@@ -302,6 +312,8 @@ Public Class Issue13Tests
         Assert.Equal("ETU,ETU1,ETU2", Q("SELECT GROUP_CONCAT(U_Tache ORDER BY U_Tache) FROM ""@IXVINOR_SUIVITACHE"" WHERE U_Dossier = 'T-1'"))
         Saisir(f, "cSousTache", "Y")
         Assert.Equal("ETU1,ETU2", Col(f, "ZeGridSui", "CodeTache"))
+        Saisir(f, "tRechTache", "etu2")
+        Assert.Equal(1, G(f, "ZeGridSui").GetDataTableRowIndex(G(f, "ZeGridSui").Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))
         Dim r = Ligne(f, "ZeGridSui", 1)
         Host.Choose(f.Items.Item("ZeGridSui"), {"C0002"}, r, "Partenaire")
         Host.TypeCell(f.Items.Item("ZeGridSui"), "Statut", r, "TE") ' a status that ends the task dates it
@@ -353,7 +365,8 @@ Public Class Issue13Tests
         Clic(f, "bNewAct")
         Assert.Equal("Y|", Q("SELECT CONCAT(Personal, '|', COALESCE(CardCode, '')) FROM OCLG WHERE ClgCode = " & k & " + 1"))
         Clic(f, "Fold4")
-        Assert.Equal(k & "," & (CInt(k) + 1), Col(f, "ZeGridTemp", "Activité"))
+        For i = 1 To 3 : Saisir(f, "cTmpG" & i, "") : Next ' the last grouping chosen is kept in the local settings
+        Assert.Equal(2, Col(f, "ZeGridTemp", "Activité").Split(","c).Length)
         Clic(f, "ZeGridTemp", -1, "Partenaire") ' sorted on the clicked column
         Assert.Equal("C0001,Non définis", Col(f, "ZeGridTemp", "Partenaire"))
         Saisir(f, "cTmpG1", "Salarie")
