@@ -7,12 +7,10 @@ Imports Xunit
 ' document lines (NumLot) and a delivery made from line 0 of sales order 1.
 Public Class UpdateZUDocsFixture
     Implements IDisposable
-    Private ReadOnly _filters As EventFilters
 
     Public Sub New()
         Fresh("sdone_test_bbx")
         Connect()
-        _filters = SBOTools.SBOapp.GetFilter
         Dim menus As EventFilters = SBOTools.SBOapp.GetFilter ' the add-on's own filters (FORMEVENTS.txt) take the menu clicks
         menus.Add(BoEventTypes.et_MENU_CLICK)
         SBOTools.SBOapp.SetFilter(menus)
@@ -31,9 +29,9 @@ Public Class UpdateZUDocsFixture
         Assert.True(dl.Add() = 0, comp.GetLastErrorDescription)
     End Sub
 
-    ' The other tests get their event filters back and no extension.
+    ' The other tests get no event filter (GetFilter hands back the set itself, so it can't be kept aside) and no extension.
     Public Sub Dispose() Implements IDisposable.Dispose
-        SBOTools.SBOapp.SetFilter(_filters)
+        SBOTools.SBOapp.SetFilter(Nothing)
         SDOne.GetField("UpdateZU_Tools").SetValue(Nothing, Nothing)
     End Sub
 End Class
