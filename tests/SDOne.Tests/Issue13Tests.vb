@@ -9,7 +9,7 @@ Imports Xunit
 Public Class Issue13Fixture
     Public Sub New()
         Fresh("sdone_test_j13")
-        Install()
+        Start("quit")
         Issue13Tests.Use()
         For Each s In {"INSERT INTO ""@IXVINOR_DOSSIERSTYPE"" (Code, Name) VALUES ('REG', 'Régie'), ('FOR', 'Forfait')",
                        "INSERT INTO ""@IXVINOR_FRAISTYPE"" (Code, Name, U_Description, U_PrixBase, U_Default) VALUES ('DEP', 'DEP', 'Déplacement', 35, 'Y'), ('REP', 'REP', 'Repas', 18, 'N')",
@@ -46,22 +46,6 @@ Public Class Issue13Fixture
         SDOne.GetField("FormType_Recherche_Dossier").SetValue(Nothing, Run("GetInternalKeyQuery", "IXVINOR_Dossiers", "Recherche_Dossiers") & "-U-R")
         Run("InitMenu")
         HostForms.Open("139", "1") ' the screen opens over an active window
-    End Sub
-
-    ' The install as at a start (SDOne.exe beside the tests, where its files are), every message answered 1.
-    Private Shared Sub Install()
-        Dim psi As New ProcessStartInfo("mono", "SDOne.exe") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory}
-        psi.EnvironmentVariables("SDONE_DB") = SAPbobsCOM.StandInDb.ConnectionString
-        psi.EnvironmentVariables("SDONE_CONSOLE") = "1" : psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using p As Process = Process.Start(psi), k As New Timer(Sub() p.Kill(), Nothing, 300000, -1)
-            Dim l As String = p.StandardOutput.ReadLine
-            While l IsNot Nothing
-                If l.StartsWith("MESSAGE:") Then p.StandardInput.WriteLine("1")
-                If l.StartsWith("STATUS Success: SD-One initialis") Then p.StandardInput.WriteLine("quit")
-                l = p.StandardOutput.ReadLine
-            End While
-            p.WaitForExit()
-        End Using
     End Sub
 End Class
 

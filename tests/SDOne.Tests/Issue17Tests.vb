@@ -8,17 +8,7 @@ Public Class Issue17Fixture
     Public Sub New()
         Fresh("sdone_test_j17")
         Issue17Tests.Cs = SAPbobsCOM.StandInDb.ConnectionString
-        Dim psi As New ProcessStartInfo("mono", "SDOne.exe") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory}
-        psi.EnvironmentVariables("SDONE_DB") = Issue17Tests.Cs : psi.EnvironmentVariables("SDONE_CONSOLE") = "1" : psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using p As Process = Process.Start(psi) ' the install as at a first start, every message answered 1
-            Dim l As String = p.StandardOutput.ReadLine
-            While l IsNot Nothing
-                If l.StartsWith("MESSAGE:") Then p.StandardInput.WriteLine("1")
-                If l.StartsWith("STATUS Success: SD-One initialis") Then p.StandardInput.WriteLine("quit")
-                l = p.StandardOutput.ReadLine
-            End While
-            p.WaitForExit()
-        End Using
+        Start("quit") ' the install as at a first start, every message answered 1
         Connect()
         For Each s In {"UPDATE OHEM SET U_IXVINOR_Taux = 50 WHERE empID = 1", "UPDATE OHEM SET U_IXVINOR_Taux = 40 WHERE empID = 2",
             "INSERT INTO ""@IXVINOR_DOSSIER"" (Code, Name, U_Libelle, U_CardCode, U_Contact, U_Status, U_Responsable) VALUES ('D0001', 'D0001', 'Installation Durand', 'C0001', 'Pierre Durand', 'W', 1), ('D0002', 'D0002', 'Maintenance', 'C0002', NULL, 'A', 2), ('D0003', 'D0003', 'Clos', 'C0001', NULL, 'F', 1)",

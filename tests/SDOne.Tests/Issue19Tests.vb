@@ -44,13 +44,6 @@ Public Class Issue19Tests
         Console.SetOut(_out)
     End Sub
 
-    Private Shared Function Last(type As String) As Form
-        Dim r As Form = Nothing
-        For i As Integer = 0 To SBOTools.SBOapp.Forms.Count - 1
-            If SBOTools.SBOapp.Forms.Item(i).TypeEx = type AndAlso Not SBOTools.SBOapp.Forms.Item(i).Closed Then r = SBOTools.SBOapp.Forms.Item(i)
-        Next
-        Return r
-    End Function
     Private Shared Function Assistant() As Form
         Host.ClickMenu("IXVINOR_SD-One_AssCom")
         Return Last("IXVINOR_AsValCom")
