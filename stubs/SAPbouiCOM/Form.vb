@@ -186,37 +186,47 @@ Public Class FormSettings
     Public Property MatrixUID As String = ""
 End Class
 
-Public Class Items
+' A collection of the client whose entries are reached by position or by their UID.
+Public MustInherit Class UidList(Of T As Class)
     Implements IEnumerable
-    Friend ReadOnly L As New List(Of Item)
-    Private ReadOnly _f As Form
-    Friend Sub New(f As Form)
-        _f = f
-    End Sub
+    Friend ReadOnly L As New List(Of T)
     Public ReadOnly Property Count As Integer
         Get
             Return L.Count
         End Get
     End Property
-    Public Function Item(ByVal Index As Object) As Item
+    Public Function Item(ByVal Index As Object) As T
         If TypeOf Index Is String Then
-            Dim it As Item = Find(CStr(Index))
-            If it Is Nothing Then Throw New Exception("Item - Invalid item " & CStr(Index) & " (form " & _f.UniqueID & ")")
-            Return it
+            Dim x As T = Find(CStr(Index))
+            If x Is Nothing Then Throw New Exception(Missing(CStr(Index)))
+            Return x
         End If
         Return L(CInt(Index))
     End Function
+    Friend MustOverride Function Find(uid As String) As T
+    Friend MustOverride Function Missing(uid As String) As String
+    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+        Return L.GetEnumerator
+    End Function
+End Class
+
+Public Class Items
+    Inherits UidList(Of Item)
+    Private ReadOnly _f As Form
+    Friend Sub New(f As Form)
+        _f = f
+    End Sub
     Public Function Add(ByVal UniqueID As String, ByVal Type As BoFormItemTypes) As Item
         If Find(UniqueID) IsNot Nothing Then Throw New Exception("Item - Already exists " & UniqueID)
         Dim it As New Item(_f, UniqueID, Type)
         L.Add(it)
         Return it
     End Function
-    Friend Function Find(uid As String) As Item
+    Friend Overrides Function Find(uid As String) As Item
         Return L.FirstOrDefault(Function(i) i.UniqueID = uid)
     End Function
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return L.GetEnumerator
+    Friend Overrides Function Missing(uid As String) As String
+        Return "Item - Invalid item " & uid & " (form " & _f.UniqueID & ")"
     End Function
 End Class
 
@@ -316,32 +326,18 @@ Public Class DataSources
 End Class
 
 Public Class UserDataSources
-    Implements IEnumerable
-    Friend ReadOnly L As New List(Of UserDataSource)
-    Public ReadOnly Property Count As Integer
-        Get
-            Return L.Count
-        End Get
-    End Property
+    Inherits UidList(Of UserDataSource)
     Public Function Add(ByVal UID As String, ByVal DataType As BoDataType, Optional ByVal Length As Integer = 10) As UserDataSource
         If Find(UID) IsNot Nothing Then Throw New Exception("UserDataSource - Already exists " & UID)
         Dim u As New UserDataSource With {.UID = UID, .DataType = DataType, .Length = Length}
         L.Add(u)
         Return u
     End Function
-    Public Function Item(ByVal Index As Object) As UserDataSource
-        If TypeOf Index Is String Then
-            Dim u As UserDataSource = Find(CStr(Index))
-            If u Is Nothing Then Throw New Exception("UserDataSource - Invalid UID " & CStr(Index))
-            Return u
-        End If
-        Return L(CInt(Index))
-    End Function
-    Friend Function Find(uid As String) As UserDataSource
+    Friend Overrides Function Find(uid As String) As UserDataSource
         Return L.FirstOrDefault(Function(u) String.Equals(u.UID, uid, StringComparison.OrdinalIgnoreCase))
     End Function
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return L.GetEnumerator
+    Friend Overrides Function Missing(uid As String) As String
+        Return "UserDataSource - Invalid UID " & uid
     End Function
 End Class
 
@@ -370,61 +366,33 @@ Public Class UserDataSource
 End Class
 
 Public Class DataTables
-    Implements IEnumerable
-    Friend ReadOnly L As New List(Of DataTable)
-    Public ReadOnly Property Count As Integer
-        Get
-            Return L.Count
-        End Get
-    End Property
+    Inherits UidList(Of DataTable)
     Public Function Add(ByVal UID As String) As DataTable
         If Find(UID) IsNot Nothing Then Throw New Exception("DataTable - Already exists " & UID)
         Dim d As New DataTable With {.UniqueID = UID}
         L.Add(d)
         Return d
     End Function
-    Public Function Item(ByVal Index As Object) As DataTable
-        If TypeOf Index Is String Then
-            Dim d As DataTable = Find(CStr(Index))
-            If d Is Nothing Then Throw New Exception("DataTable - Invalid UID " & CStr(Index))
-            Return d
-        End If
-        Return L(CInt(Index))
-    End Function
-    Friend Function Find(uid As String) As DataTable
+    Friend Overrides Function Find(uid As String) As DataTable
         Return L.FirstOrDefault(Function(d) String.Equals(d.UniqueID, uid, StringComparison.OrdinalIgnoreCase))
     End Function
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return L.GetEnumerator
+    Friend Overrides Function Missing(uid As String) As String
+        Return "DataTable - Invalid UID " & uid
     End Function
 End Class
 
 Public Class DBDataSources
-    Implements IEnumerable
-    Friend ReadOnly L As New List(Of DBDataSource)
-    Public ReadOnly Property Count As Integer
-        Get
-            Return L.Count
-        End Get
-    End Property
+    Inherits UidList(Of DBDataSource)
     Public Function Add(ByVal TableName As String) As DBDataSource
         Dim d As DBDataSource = Find(TableName)
         If d Is Nothing Then d = New DBDataSource(TableName) : L.Add(d)
         Return d
     End Function
-    Public Function Item(ByVal Index As Object) As DBDataSource
-        If TypeOf Index Is String Then
-            Dim d As DBDataSource = Find(CStr(Index))
-            If d Is Nothing Then Throw New Exception("DBDataSource - Invalid table " & CStr(Index))
-            Return d
-        End If
-        Return L(CInt(Index))
-    End Function
-    Friend Function Find(t As String) As DBDataSource
+    Friend Overrides Function Find(t As String) As DBDataSource
         Return L.FirstOrDefault(Function(d) String.Equals(d.TableName, t, StringComparison.OrdinalIgnoreCase))
     End Function
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return L.GetEnumerator
+    Friend Overrides Function Missing(uid As String) As String
+        Return "DBDataSource - Invalid table " & uid
     End Function
 End Class
 
@@ -481,23 +449,12 @@ Public Class DBDataSource
 End Class
 
 Public Class ChooseFromListCollection
-    Implements IEnumerable
-    Friend ReadOnly L As New List(Of ChooseFromList)
-    Public ReadOnly Property Count As Integer
-        Get
-            Return L.Count
-        End Get
-    End Property
-    Public Function Item(ByVal Index As Object) As ChooseFromList
-        If TypeOf Index Is String Then
-            Dim c As ChooseFromList = L.FirstOrDefault(Function(x) x.UniqueID = CStr(Index))
-            If c Is Nothing Then Throw New Exception("ChooseFromList - Invalid UID " & CStr(Index))
-            Return c
-        End If
-        Return L(CInt(Index))
+    Inherits UidList(Of ChooseFromList)
+    Friend Overrides Function Find(uid As String) As ChooseFromList
+        Return L.FirstOrDefault(Function(x) x.UniqueID = uid)
     End Function
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return L.GetEnumerator
+    Friend Overrides Function Missing(uid As String) As String
+        Return "ChooseFromList - Invalid UID " & uid
     End Function
 End Class
 

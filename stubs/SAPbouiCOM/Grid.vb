@@ -462,25 +462,11 @@ Public Class Matrix
 End Class
 
 Public Class Columns
-    Implements IEnumerable
-    Friend ReadOnly L As New List(Of Column)
+    Inherits UidList(Of Column)
     Friend ReadOnly M As Matrix
     Friend Sub New(m As Matrix)
         Me.M = m
     End Sub
-    Public ReadOnly Property Count As Integer
-        Get
-            Return L.Count
-        End Get
-    End Property
-    Public Function Item(ByVal Index As Object) As Column
-        If TypeOf Index Is String Then
-            Dim c As Column = L.FirstOrDefault(Function(x) x.UniqueID = CStr(Index))
-            If c Is Nothing Then Throw New Exception("Matrix - Invalid column " & CStr(Index))
-            Return c
-        End If
-        Return L(CInt(Index))
-    End Function
     Public Function Add(ByVal UniqueID As String, ByVal Type As BoFormItemTypes) As Column
         Dim c As New Column(Me, UniqueID, Type)
         L.Add(c)
@@ -492,8 +478,11 @@ Public Class Columns
         Next
         Return Nothing
     End Function
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return L.GetEnumerator
+    Friend Overrides Function Find(uid As String) As Column
+        Return L.FirstOrDefault(Function(x) x.UniqueID = uid)
+    End Function
+    Friend Overrides Function Missing(uid As String) As String
+        Return "Matrix - Invalid column " & uid
     End Function
 End Class
 

@@ -1,25 +1,10 @@
 ' Stand-in for the ERP client's UI API: menu bar and context menus.
 Public Class Menus
-    Implements IEnumerable
-    Friend ReadOnly L As New List(Of MenuItem)
+    Inherits UidList(Of MenuItem)
     Friend ReadOnly Owner As MenuItem
     Friend Sub New(owner As MenuItem)
         Me.Owner = owner
     End Sub
-    Public ReadOnly Property Count As Integer
-        Get
-            Return L.Count
-        End Get
-    End Property
-    ' By position, or by UID (the application's menus find any entry of the tree).
-    Public Function Item(ByVal Index As Object) As MenuItem
-        If TypeOf Index Is String Then
-            Dim m As MenuItem = Find(CStr(Index))
-            If m Is Nothing Then Throw New Exception("Menu - Invalid UID " & CStr(Index))
-            Return m
-        End If
-        Return L(CInt(Index))
-    End Function
     Public Function Exists(ByVal UID As String) As Boolean
         Return Find(UID) IsNot Nothing
     End Function
@@ -43,7 +28,8 @@ Public Class Menus
         If m Is Nothing Then Throw New Exception("Menu - Invalid UID " & UID)
         m.Parent.L.Remove(m)
     End Sub
-    Friend Function Find(uid As String) As MenuItem
+    ' By UID, anywhere in the tree below (the application's menus find any entry).
+    Friend Overrides Function Find(uid As String) As MenuItem
         For Each m As MenuItem In L
             If m.UID = uid Then Return m
             Dim s As MenuItem = m.SubMenus.Find(uid)
@@ -57,8 +43,8 @@ Public Class Menus
             m.SubMenus.Print(ind & "  ")
         Next
     End Sub
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return L.GetEnumerator
+    Friend Overrides Function Missing(uid As String) As String
+        Return "Menu - Invalid UID " & uid
     End Function
 End Class
 
