@@ -40,7 +40,6 @@ Public Class Issue17Tests
         SAPbobsCOM.StandInDb.ConnectionString = Cs
         Connect()
         Scalar("DELETE FROM OCLG WHERE ClgCode > " & Base)
-        Host.Answers.Clear()
         Console.SetOut(_out)
         _before.AddRange(SBOTools.SBOapp.Forms.All)
     End Sub

@@ -40,7 +40,6 @@ Public Class Issue19Tests
                        "(2, 0, 0, '23', 'A0001', 'Four', 4, 4, 1000, 4000, 'O'), (3, 0, 0, '23', 'S0001', 'Étude', 3, 3, 65, 195, 'O'), (4, 0, 0, '23', 'S0002', 'Révision', 1, 1, 122, 122, 'O')"}
             Scalar(s)
         Next
-        Host.Answers.Clear()
         Console.SetOut(_out)
     End Sub
 

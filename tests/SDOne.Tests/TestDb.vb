@@ -76,6 +76,7 @@ Public Module TestDb
     Public Sub Connect(Optional user As String = "manager")
         Environment.SetEnvironmentVariable("SDONE_CONSOLE", "0")
         If SBOTools.SBOapp Is Nothing AndAlso Not SBOTools.Connect("", False) Then Throw New Exception("Connect")
+        SAPbouiCOM.Host.Answers.Clear() ' no answer left over from another test
         Dim c As New SAPbobsCOM.Company With {.UserName = user}
         If c.Connect() <> 0 Then Throw New Exception(c.GetLastErrorDescription)
         GetType(SBOTools).GetField("_comp", Any).SetValue(Nothing, c)
