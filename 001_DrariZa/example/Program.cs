@@ -9,7 +9,16 @@ class Program
             System.Console.WriteLine("usage: DrariZaExample host:port from to subject body [attachment] [cc]");
             return 2;
         }
-        var mail = new DrariZa.MailTools(args[1], args[2], args[3], args[4], args[0], pCopy: args.Length > 6 ? args[6] : null);
+        DrariZa.MailTools mail;
+        try
+        {
+            mail = new DrariZa.MailTools(args[1], args[2], args[3], args[4], args[0], pCopy: args.Length > 6 ? args[6] : null);
+        }
+        catch (System.Exception ex)
+        {
+            System.Console.WriteLine(ex.Message);
+            return 1;
+        }
         if (args.Length > 5 && args[5] != "" && !mail.Attach(args[5]))
         {
             System.Console.WriteLine(mail.LastErrorString);

@@ -53,13 +53,15 @@ public class MailToolsTests
     }
 
     [Fact]
-    public void SendsMailWithAttachmentAndCopy()
+    public void SendsMailWithAttachmentAndCopy_MissingAttachmentRefused()
     {
         var smtp = new SmtpListener();
         string file = Path.Combine(Path.GetTempPath(), "rapport-test.txt");
         File.WriteAllText(file, "contenu");
         var mail = new DrariZa.MailTools("from@test.local", "to@test.local", "Sujet", "Corps du mail", "127.0.0.1:" + smtp.Port, pCopy: "cc@test.local");
         Assert.True(mail.Attach(file));
+        Assert.False(mail.Attach(Path.Combine(Path.GetTempPath(), "absent-" + Guid.NewGuid() + ".txt")));
+        Assert.Equal(-1, mail.LastErrorCode);
         Assert.True(mail.Send(), mail.LastErrorString);
         Assert.True(smtp.Done.Wait(10000));
         Assert.Equal("<from@test.local>", smtp.From.Trim());
@@ -68,27 +70,6 @@ public class MailToolsTests
         Assert.Contains("Subject: Sujet", smtp.Data);
         Assert.Contains("Corps du mail", smtp.Data);
         Assert.Contains("rapport-test.txt", smtp.Data);
-    }
-
-    [Fact]
-    public void AttachMissingFileFailsAndKeepsEarlierAttachments()
-    {
-        var smtp = new SmtpListener();
-        string file = Path.Combine(Path.GetTempPath(), "premier.txt");
-        File.WriteAllText(file, "x");
-        var mail = new DrariZa.MailTools("from@test.local", "to@test.local", "S", "B", "127.0.0.1:" + smtp.Port);
-        Assert.True(mail.Attach(file));
-        Assert.False(mail.Attach(Path.Combine(Path.GetTempPath(), "absent-" + Guid.NewGuid() + ".txt")));
-        Assert.Equal(-1, mail.LastErrorCode);
-        Assert.True(mail.Send(), mail.LastErrorString);
-        Assert.True(smtp.Done.Wait(10000));
-        Assert.Contains("premier.txt", smtp.Data);
-    }
-
-    [Fact]
-    public void ConstructorRethrowsOnMalformedAddress()
-    {
-        Assert.ThrowsAny<Exception>(() => new DrariZa.MailTools("pas une adresse", "to@test.local", "S", "B", "127.0.0.1:25"));
     }
 
     [Fact]

@@ -1,4 +1,4 @@
-' The start (issue 11) through the add-on's own code on the stand-ins: install on an empty company, SQL objects,
+' The start through the add-on's own code on the stand-ins: install on an empty company, SQL objects,
 ' second start changes nothing, licence refused with its form open and no add-on menu, then InitMenu behind it.
 
 Public Class StartTests

@@ -1,4 +1,4 @@
-' Task settings (issue 15) through the add-on's menus and item events on the client stand-in: task list (FrmTaches),
+' Task settings through the add-on's menus and item events on the client stand-in: task list (FrmTaches),
 ' tasks per case-file type (FrmLiensTaches), free text editor (frmTexteLibre).
 Imports IXVINOR_SBOClass
 Imports SAPbouiCOM

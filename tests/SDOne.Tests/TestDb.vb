@@ -33,6 +33,10 @@ Public Module TestDb
             If p.ExitCode <> 0 Then Throw New Exception("stubs/db/start --fresh " & name & ": " & err)
         End Using
         SAPbobsCOM.StandInDb.ConnectionString = cs.ConnectionString
+        ' The user's local settings (ApplicationData, ~/.config under Mono) in a folder of this database's own.
+        Dim cfg As String = Path.Combine(Path.GetTempPath(), name & "_config")
+        If Directory.Exists(cfg) Then Directory.Delete(cfg, True)
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Directory.CreateDirectory(cfg).FullName)
         ' Databases of earlier runs whose process is gone are dropped.
         Dim old As New List(Of String)
         Using cn As MySqlConnector.MySqlConnection = SAPbobsCOM.StandInDb.Open(), cmd As New MySqlConnector.MySqlCommand("SHOW DATABASES LIKE 'sdone\_test\_%\_%'", cn), r = cmd.ExecuteReader
@@ -43,6 +47,7 @@ Public Module TestDb
         End Using
         For Each o In old
             Scalar("DROP DATABASE IF EXISTS `" & o & "`")
+            If Directory.Exists(Path.Combine(Path.GetTempPath(), o & "_config")) Then Directory.Delete(Path.Combine(Path.GetTempPath(), o & "_config"), True)
         Next
     End Sub
 

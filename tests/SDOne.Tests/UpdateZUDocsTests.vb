@@ -1,4 +1,4 @@
-' Issue 12: the document-line user-field extension (BrivaBex.clsUpdateZUDocs) as the add-on loads it, driven through the client.
+' The document-line user-field extension (BrivaBex.clsUpdateZUDocs) as the add-on loads it, driven through the client.
 Imports IXVINOR_SBOClass
 Imports SAPbouiCOM
 Imports Xunit

@@ -1,13 +1,13 @@
-' Issue 17: the activity-creation assistant (menu IXVINOR_AssCreaActivite, sales order 139 right-click), the change of
+' The activity-creation assistant (menu IXVINOR_AssCreaActivite, sales order 139 right-click), the change of
 ' assignment (menu IXVINOR_ChangAffActDoc) and the activity button of purchase order 142, on an installed test company.
 Imports IXVINOR_SBOClass
 Imports SAPbouiCOM
 Imports Xunit
 
-Public Class Issue17Fixture
+Public Class ActivitiesFixture
     Public Sub New()
         Fresh("sdone_test_j17")
-        Issue17Tests.Cs = SAPbobsCOM.StandInDb.ConnectionString
+        ActivitiesTests.Cs = SAPbobsCOM.StandInDb.ConnectionString
         Start("quit") ' the install as at a first start, every message answered 1
         Connect()
         For Each s In {"UPDATE OHEM SET U_IXVINOR_Taux = 50 WHERE empID = 1", "UPDATE OHEM SET U_IXVINOR_Taux = 40 WHERE empID = 2",
@@ -27,16 +27,16 @@ Public Class Issue17Fixture
         If md.Add() <> 0 Then Throw New Exception(SBOTools.SBOcomp.GetLastErrorDescription)
         Scalar("INSERT INTO ""@IXVINOR_OPTSAISIE"" (Code, Name, U_FieldID, U_Description, U_IsDisplayed) VALUES ('1', '1', 'Zone17', 'Zone', 'Y')")
         Run("InitMenu")
-        Issue17Tests.Base = CInt(Scalar("SELECT MAX(ClgCode) FROM OCLG"))
+        ActivitiesTests.Base = CInt(Scalar("SELECT MAX(ClgCode) FROM OCLG"))
     End Sub
 End Class
 
-Public Class Issue17Tests
-    Implements IClassFixture(Of Issue17Fixture), IDisposable
+Public Class ActivitiesTests
+    Implements IClassFixture(Of ActivitiesFixture), IDisposable
     Public Shared Cs As String, Base As Integer
     Private ReadOnly _out As New StringWriter, _before As New List(Of Form)
 
-    Public Sub New(f As Issue17Fixture)
+    Public Sub New(f As ActivitiesFixture)
         SAPbobsCOM.StandInDb.ConnectionString = Cs
         Connect()
         Scalar("DELETE FROM OCLG WHERE ClgCode > " & Base)

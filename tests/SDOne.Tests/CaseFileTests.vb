@@ -1,4 +1,4 @@
-' Issues 13/14: the case-file screen (frmDossier) from its menu, the record menus, its tabs and the document forms,
+' The case-file screen (frmDossier) from its menu, the record menus, its tabs and the document forms,
 ' driven through the client stand-in on an installed test company.
 Imports System.Reflection
 Imports System.Threading
@@ -6,11 +6,11 @@ Imports IXVINOR_SBOClass
 Imports SAPbouiCOM
 Imports Xunit
 
-Public Class Issue13Fixture
+Public Class CaseFileFixture
     Public Sub New()
         Fresh("sdone_test_j13")
         Start("quit")
-        Issue13Tests.Use()
+        CaseFileTests.Use()
         For Each s In {"INSERT INTO ""@IXVINOR_DOSSIERSTYPE"" (Code, Name) VALUES ('REG', 'Régie'), ('FOR', 'Forfait')",
                        "INSERT INTO ""@IXVINOR_FRAISTYPE"" (Code, Name, U_Description, U_PrixBase, U_Default) VALUES ('DEP', 'DEP', 'Déplacement', 35, 'Y'), ('REP', 'REP', 'Repas', 18, 'N')",
                        "UPDATE OUDP SET U_IXVINOR_Cpt = 3, U_IXVINOR_Next = '24007' WHERE Code = '1'",
@@ -49,8 +49,8 @@ Public Class Issue13Fixture
     End Sub
 End Class
 
-Public Class Issue13Tests
-    Implements IClassFixture(Of Issue13Fixture)
+Public Class CaseFileTests
+    Implements IClassFixture(Of CaseFileFixture)
     Private Shared _cs As String
     Private Const Any As BindingFlags = BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public
 
@@ -62,7 +62,7 @@ Public Class Issue13Tests
 
     Private ReadOnly _out As New IO.StringWriter
 
-    Public Sub New(f As Issue13Fixture)
+    Public Sub New(f As CaseFileFixture)
         Use()
         Scalar("UPDATE OUSR SET U_IXVINOR_AllDossier = 'Y'")
         Console.SetOut(_out)
@@ -326,6 +326,7 @@ Public Class Issue13Tests
     Public Sub Documents_FiltersDetailAndLink()
         Dim f = Ouvrir("D-1")
         Clic(f, "Fold3")
+        For Each c In {"chDocVtes", "cOpenDoc", "cClosedDoc"} : Saisir(f, c, "Y") : Next ' a new profile starts with no filter ticked
         Assert.Equal("2|200", Col(f, "ZeGridDoc", "N° Document") & "|" & Col(f, "ZeGridDoc", "Total"))
         Saisir(f, "cDetailDoc", "Y")
         Assert.Equal("A0001|2", Col(f, "ZeGridDoc", "Article") & "|" & Col(f, "ZeGridDoc", "Quantité"))

@@ -1,10 +1,10 @@
-' Issue 18: the service billing assistant (menu IXVINOR_AssFacturation), the closing of billed activities when its draft
+' The service billing assistant (menu IXVINOR_AssFacturation), the closing of billed activities when its draft
 ' is added as an invoice or delivery, and the purchase invoice assistant with scanned attachments (frmAssistantFactAchPJ).
 Imports IXVINOR_SBOClass
 Imports SAPbouiCOM
 Imports Xunit
 
-Public Class Issue18Tests
+Public Class BillingTests
     Private Shared _cs As String
     Private Shared ReadOnly Scans As String = Path.Combine(Path.GetTempPath(), "sdone_j18_scans")
     Private ReadOnly _out As New IO.StringWriter

@@ -1,11 +1,11 @@
-' Issue 19: the order-validation assistant (menu IXVINOR_SD-One_AssCom, button IXVINOR_Dos of the quotation form 149):
+' The order-validation assistant (menu IXVINOR_SD-One_AssCom, button IXVINOR_Dos of the quotation form 149):
 ' case file, tasks, fees and sales order from a quotation, on an installed test company.
 Imports SAPbouiCOM
 
-Public Class Issue19Fixture
+Public Class OrderValidationFixture
     Public Sub New()
         Fresh("sdone_test_j19")
-        Issue19Tests.Cs = SAPbobsCOM.StandInDb.ConnectionString
+        OrderValidationTests.Cs = SAPbobsCOM.StandInDb.ConnectionString
         Start("quit")
         Connect()
         For Each s In {"INSERT INTO ""@IXVINOR_DOSSIERSTYPE"" VALUES ('INST', 'Installation'), ('MAIN', 'Maintenance')",
@@ -18,13 +18,13 @@ Public Class Issue19Fixture
     End Sub
 End Class
 
-Public Class Issue19Tests
-    Implements IClassFixture(Of Issue19Fixture)
+Public Class OrderValidationTests
+    Implements IClassFixture(Of OrderValidationFixture)
     Public Shared Cs As String
     Private ReadOnly _out As New StringWriter
 
     ' Each test starts from three open quotations (2: C0001 for 4000, 3: the lead L0001, 4: C0002) and no case file.
-    Public Sub New(f As Issue19Fixture)
+    Public Sub New(f As OrderValidationFixture)
         SAPbobsCOM.StandInDb.ConnectionString = Cs
         Connect()
         For Each t In Scalar("SELECT GROUP_CONCAT(TABLE_NAME) FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE() AND COLUMN_NAME = 'CardCode'").ToString.Split(","c)

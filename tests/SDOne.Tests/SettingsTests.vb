@@ -1,9 +1,9 @@
-' Issue 20: general settings, case-file numbering, case-file user fields, case codes on document lines, item search,
+' General settings, case-file numbering, case-file user fields, case codes on document lines, item search,
 ' user-table menus and reinstall entries, driven through the client stand-in on an installed test company.
 Imports SAPbouiCOM
 Imports WF = System.Windows.Forms
 
-Public Class Issue20Fixture
+Public Class SettingsFixture
     Public ReadOnly Cs As String
     Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "sdone_test_j20_" & Process.GetCurrentProcess.Id)
 
@@ -20,12 +20,12 @@ Public Class Issue20Fixture
     End Sub
 End Class
 
-Public Class Issue20Tests
-    Implements IClassFixture(Of Issue20Fixture)
-    Private ReadOnly Fx As Issue20Fixture
+Public Class SettingsTests
+    Implements IClassFixture(Of SettingsFixture)
+    Private ReadOnly Fx As SettingsFixture
     Private ReadOnly Out As New StringWriter
 
-    Public Sub New(fx As Issue20Fixture)
+    Public Sub New(fx As SettingsFixture)
         Me.Fx = fx
         SAPbobsCOM.StandInDb.ConnectionString = fx.Cs
         Connect()

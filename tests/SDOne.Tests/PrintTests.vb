@@ -1,10 +1,10 @@
-' Issue 21: prints. The "Etats" menu (ClsImpressions), the print button of the case-file screen (frmSelectImpression)
+' Prints. The "Etats" menu (ClsImpressions), the print button of the case-file screen (frmSelectImpression)
 ' and the report parameters (frmAskForParams), with the standard reports of StdReports.zip and the renderer stand-in.
 Imports System.Reflection
 Imports IXVINOR_SBOClass
 Imports SAPbouiCOM
 
-Public Class Issue21Fixture
+Public Class PrintFixture
     Public ReadOnly Rpt As String = Path.Combine(Path.GetTempPath(), "sdone_test_j21_" & Process.GetCurrentProcess.Id)
     Public ReadOnly Cs As String
 
@@ -24,12 +24,12 @@ Public Class Issue21Fixture
     End Sub
 End Class
 
-Public Class Issue21Tests
-    Implements IClassFixture(Of Issue21Fixture)
-    Private ReadOnly Fx As Issue21Fixture
+Public Class PrintTests
+    Implements IClassFixture(Of PrintFixture)
+    Private ReadOnly Fx As PrintFixture
     Private ReadOnly Out As New StringWriter
 
-    Public Sub New(fx As Issue21Fixture)
+    Public Sub New(fx As PrintFixture)
         Me.Fx = fx
         SAPbobsCOM.StandInDb.ConnectionString = fx.Cs
         Connect()

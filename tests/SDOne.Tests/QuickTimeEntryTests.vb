@@ -1,14 +1,14 @@
-' Issue 16: quick time entry (menu IXVINOR_SD-One_SaisieTmp), the activity field options (menu IXVINOR_OptSaisie)
+' Quick time entry (menu IXVINOR_SD-One_SaisieTmp), the activity field options (menu IXVINOR_OptSaisie)
 ' and the duration on the host's activity form 651, driven through the client stand-in on an installed test company.
 Imports IXVINOR_SBOClass
 Imports SAPbouiCOM
 Imports Xunit
 
-Public Class Issue16Fixture
+Public Class QuickTimeEntryFixture
     Public Sub New()
         Fresh("sdone_test_j16")
         Start("quit")
-        Issue16Tests.Use()
+        QuickTimeEntryTests.Use()
         For Each s In {"UPDATE OHEM SET U_IXVINOR_Taux = 60 WHERE empID = 1", "UPDATE OHEM SET U_IXVINOR_Taux = 45 WHERE empID = 2",
                        "INSERT INTO ""@IXVINOR_DOSSIER"" (Code, Name, U_Libelle, U_CardCode, U_TypeDossier) VALUES ('D1', 'D1', 'Pose caisse', 'C0001', 'REG'), ('D2', 'D2', 'Révision', 'C0002', '')",
                        "INSERT INTO ""@IXVINOR_PARAMTEMPS"" (Code, Name, U_TypeDossier, U_Trajet, U_Effectif, U_Pause) VALUES ('1', '1', 'REG', 'N', 'Y', 'Y')"}
@@ -20,13 +20,13 @@ Public Class Issue16Fixture
         md.ValidValues.Value = "ATEL" : md.ValidValues.Description = "Atelier"
         If md.Add() <> 0 Then Throw New Exception(SBOTools.SBOcomp.GetLastErrorDescription)
         Run("InitMenu")
-        Issue16Tests.Base = CInt(Scalar("SELECT MAX(ClgCode) FROM OCLG"))
+        QuickTimeEntryTests.Base = CInt(Scalar("SELECT MAX(ClgCode) FROM OCLG"))
     End Sub
 
 End Class
 
-Public Class Issue16Tests
-    Implements IClassFixture(Of Issue16Fixture)
+Public Class QuickTimeEntryTests
+    Implements IClassFixture(Of QuickTimeEntryFixture)
     Private Shared _cs As String
     Public Shared Base As Integer ' activities before the tests
 
@@ -36,7 +36,7 @@ Public Class Issue16Tests
         Connect()
     End Sub
 
-    Public Sub New(f As Issue16Fixture)
+    Public Sub New(f As QuickTimeEntryFixture)
         Use()
         Scalar("DELETE FROM OCLG WHERE ClgCode > " & Base) : Scalar("UPDATE OHEM SET U_IXVINOR_ForTemps = 'Y'")
     End Sub
