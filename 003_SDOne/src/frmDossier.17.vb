@@ -572,27 +572,7 @@ Partial Public Class frmDossier
             SQL &= " ORDER BY """ & pSortCol.Replace("""", """""") & """"
 
             ' The grid's data table is filled from the parameterised query.
-            Dim Rs As ADODB.Recordset = QueryP(SQL, Valeurs.ToArray)
-            With ZeGridDoc.DataTable
-                .Clear()
-                For i As Integer = 0 To Rs.Fields.Count - 1
-                    Select Case Rs.Fields(i).Type
-                        Case ADODB.DataTypeEnum.adDBTimeStamp : .Columns.Add(Rs.Fields(i).Name, SAPbouiCOM.BoFieldsType.ft_Date)
-                        Case ADODB.DataTypeEnum.adInteger, ADODB.DataTypeEnum.adSmallInt, ADODB.DataTypeEnum.adBigInt : .Columns.Add(Rs.Fields(i).Name, SAPbouiCOM.BoFieldsType.ft_Integer)
-                        Case ADODB.DataTypeEnum.adDouble, ADODB.DataTypeEnum.adDecimal, ADODB.DataTypeEnum.adNumeric, ADODB.DataTypeEnum.adCurrency : .Columns.Add(Rs.Fields(i).Name, SAPbouiCOM.BoFieldsType.ft_Sum)
-                        Case Else : .Columns.Add(Rs.Fields(i).Name, SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
-                    End Select
-                Next
-                Dim Ligne As Integer = 0
-                Do Until Rs.EOF
-                    .Rows.Add()
-                    For i As Integer = 0 To Rs.Fields.Count - 1
-                        If Not IsDBNull(Rs.Fields(i).Value) Then .SetValue(i, Ligne, Rs.Fields(i).Value)
-                    Next
-                    Ligne += 1
-                    Rs.MoveNext()
-                Loop
-            End With
+            SBOTools.UI.Grid.LoadFromRecordset(ZeGridDoc.DataTable, QueryP(SQL, Valeurs.ToArray))
             ZeGridDoc.Columns.Item("Type Document").Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
             With CType(ZeGridDoc.Columns.Item("Type Document"), SAPbouiCOM.ComboBoxColumn)
                 .DisplayType = SAPbouiCOM.BoComboDisplayType.cdt_Description

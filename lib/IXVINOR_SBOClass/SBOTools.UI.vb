@@ -57,6 +57,30 @@ Partial Public Class SBOTools
                 End While
                 Return r
             End Function
+
+            ''' <summary>Fills the data table with the rows of pRs, a column per field typed from the field's type.</summary>
+            Public Shared Sub LoadFromRecordset(ByVal pDataTable As SAPbouiCOM.DataTable, ByVal pRs As ADODB.Recordset)
+                With pDataTable
+                    .Clear()
+                    For i As Integer = 0 To pRs.Fields.Count - 1
+                        Select Case pRs.Fields(i).Type
+                            Case ADODB.DataTypeEnum.adDBTimeStamp : .Columns.Add(pRs.Fields(i).Name, SAPbouiCOM.BoFieldsType.ft_Date)
+                            Case ADODB.DataTypeEnum.adInteger, ADODB.DataTypeEnum.adSmallInt, ADODB.DataTypeEnum.adBigInt : .Columns.Add(pRs.Fields(i).Name, SAPbouiCOM.BoFieldsType.ft_Integer)
+                            Case ADODB.DataTypeEnum.adDouble, ADODB.DataTypeEnum.adDecimal, ADODB.DataTypeEnum.adNumeric, ADODB.DataTypeEnum.adCurrency : .Columns.Add(pRs.Fields(i).Name, SAPbouiCOM.BoFieldsType.ft_Sum)
+                            Case Else : .Columns.Add(pRs.Fields(i).Name, SAPbouiCOM.BoFieldsType.ft_AlphaNumeric, 254)
+                        End Select
+                    Next
+                    Dim Ligne As Integer = 0
+                    Do Until pRs.EOF
+                        .Rows.Add()
+                        For i As Integer = 0 To pRs.Fields.Count - 1
+                            If Not IsDBNull(pRs.Fields(i).Value) Then .SetValue(i, Ligne, pRs.Fields(i).Value)
+                        Next
+                        Ligne += 1
+                        pRs.MoveNext()
+                    Loop
+                End With
+            End Sub
         End Class
 
         Public Class ComboBox

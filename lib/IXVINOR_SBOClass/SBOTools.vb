@@ -143,7 +143,7 @@ Partial Public Class SBOTools
     End Function
 
     ''' <summary>Runs pSql with its values as parameters (?) on the ADO connection of the tools.</summary>
-    Friend Shared Function Query(ByVal pSql As String, ByVal ParamArray pArgs() As Object) As ADODB.Recordset
+    Public Shared Function Query(ByVal pSql As String, ByVal ParamArray pArgs() As Object) As ADODB.Recordset
         Dim cmd As New ADODB.Command
         cmd.ActiveConnection = Cnx()
         cmd.CommandText = pSql
@@ -190,8 +190,11 @@ Partial Public Class SBOTools
         End Get
     End Property
 
+    ''' <summary>Starts a transaction on the company and on the ADO connection of the tools, ended together.</summary>
     Public Shared Sub StartTransaction()
-        If Not _comp.InTransaction Then _comp.StartTransaction()
+        If _comp.InTransaction Then Exit Sub
+        _comp.StartTransaction()
+        Cnx().BeginTrans()
     End Sub
 
     ''' <summary>Ends the open transaction, if any; on a roll-back pMessage goes to the status bar when pShowMessage.</summary>
@@ -199,6 +202,7 @@ Partial Public Class SBOTools
                                      Optional ByVal pSeconds As Integer = 3, Optional ByVal pIsError As Boolean = False, Optional ByVal pMessage As String = "")
         If Not _comp.InTransaction Then Exit Sub
         _comp.EndTransaction(pType)
+        If pType = SAPbobsCOM.BoWfTransOpt.wf_Commit Then Cnx().CommitTrans() Else Cnx().RollbackTrans()
         If pType = SAPbobsCOM.BoWfTransOpt.wf_RollBack AndAlso pShowMessage AndAlso pMessage <> "" Then SetStatusBarMessage(pMessage, pSeconds, pIsError)
     End Sub
 

@@ -1,4 +1,4 @@
-' Database access of the library: SQL on the connected company, each value bound as a literal of its own type.
+' Database access of the library: SQL on the connected company's ADO connection, each value a parameter (?).
 Friend Module Db
 
     Friend ReadOnly Property Comp As SAPbobsCOM.Company
@@ -7,33 +7,25 @@ Friend Module Db
         End Get
     End Property
 
-    ' {0}, {1}... in text take the values in order.
-    Friend Function Sql(text As String, ParamArray values() As Object) As String
-        If values Is Nothing OrElse values.Length = 0 Then Return text
-        Return String.Format(CultureInfo.InvariantCulture, text, values.Select(Function(v) CObj(Lit(v))).ToArray())
+    ' The ? in text take the values in order.
+    Friend Function Query(text As String, values() As Object) As ADODB.Recordset
+        Return IXVINOR_SBOClass.SBOTools.Query(text, values.Select(AddressOf Param).ToArray())
     End Function
 
     ' Nothing and dates before 1901 (the host's empty date) give NULL; Boolean gives 'Y'/'N'.
-    Friend Function Lit(v As Object) As String
-        If v Is Nothing OrElse TypeOf v Is DBNull Then Return "NULL"
-        If TypeOf v Is Date Then
-            If CDate(v).Year < 1901 Then Return "NULL"
-            Return "'" & CDate(v).ToString("yyyyMMdd", CultureInfo.InvariantCulture) & "'"
-        End If
-        If TypeOf v Is Boolean Then Return If(CBool(v), "'Y'", "'N'")
-        If TypeOf v Is TimeSpan Then Return "'" & CType(v, TimeSpan).ToString("hh\:mm\:ss") & "'"
-        If TypeOf v Is String OrElse TypeOf v Is Char Then Return "'" & v.ToString.Replace("'", "''") & "'"
-        Return Convert.ToDecimal(v, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture)
+    Friend Function Param(v As Object) As Object
+        If v Is Nothing OrElse TypeOf v Is DBNull OrElse (TypeOf v Is Date AndAlso CDate(v).Year < 1901) Then Return DBNull.Value
+        If TypeOf v Is Boolean Then Return If(CBool(v), "Y", "N")
+        Return v
     End Function
 
     Friend Function Rows(text As String, ParamArray values() As Object) As List(Of Dictionary(Of String, Object))
-        Dim rs As SAPbobsCOM.Recordset = Comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        rs.DoQuery(Sql(text, values))
+        Dim rs As ADODB.Recordset = Query(text, values)
         Dim l As New List(Of Dictionary(Of String, Object))
-        While Not rs.EoF
+        While Not rs.EOF
             Dim r As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
             For i As Integer = 0 To rs.Fields.Count - 1
-                r(rs.Fields.Item(i).Name) = rs.Fields.Item(i).Value
+                r(rs.Fields(i).Name) = rs.Fields(i).Value
             Next
             l.Add(r)
             rs.MoveNext()
@@ -48,13 +40,13 @@ Friend Module Db
     End Function
 
     Friend Sub Exec(text As String, ParamArray values() As Object)
-        Dim rs As SAPbobsCOM.Recordset = Comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        rs.DoQuery(Sql(text, values))
+        Query(text, values)
     End Sub
 
     ' Fills a grid's data table with the rows of the query.
     Friend Sub ToGrid(grid As SAPbouiCOM.Grid, text As String, ParamArray values() As Object)
-        grid.DataTable.ExecuteQuery(Sql(text, values))
+        IXVINOR_SBOClass.SBOTools.UI.Grid.LoadFromRecordset(grid.DataTable, Query(text, values))
+        If grid.DataTable.Rows.Count = 0 Then grid.DataTable.Rows.Add() ' as a query with no result leaves one empty row
     End Sub
 
     ' Next free numeric Code of a user table (1 when it is empty).
@@ -68,21 +60,23 @@ Friend Module Db
 
     ' Inserts a row: cols holds the column names and values in pairs.
     Friend Sub Insert(table As String, ParamArray cols() As Object)
-        Dim names As New List(Of String), vals As New List(Of String)
+        Dim names As New List(Of String), vals As New List(Of Object)
         For i As Integer = 0 To cols.Length - 1 Step 2
             names.Add("""" & CStr(cols(i)) & """")
-            vals.Add(Lit(cols(i + 1)))
+            vals.Add(cols(i + 1))
         Next
-        Exec("INSERT INTO """ & table & """ (" & String.Join(", ", names) & ") VALUES (" & String.Join(", ", vals) & ")")
+        Exec("INSERT INTO """ & table & """ (" & String.Join(", ", names) & ") VALUES (" & String.Join(", ", names.Select(Function(n) "?")) & ")", vals.ToArray())
     End Sub
 
     ' Updates the row of that Code: cols holds the column names and values in pairs.
     Friend Sub UpdateRow(table As String, code As String, cols As List(Of Object))
-        Dim sets As New List(Of String)
+        Dim sets As New List(Of String), vals As New List(Of Object)
         For i As Integer = 0 To cols.Count - 1 Step 2
-            sets.Add("""" & CStr(cols(i)) & """ = " & Lit(cols(i + 1)))
+            sets.Add("""" & CStr(cols(i)) & """ = ?")
+            vals.Add(cols(i + 1))
         Next
-        Exec("UPDATE """ & table & """ SET " & String.Join(", ", sets) & " WHERE ""Code"" = " & Lit(code))
+        vals.Add(code)
+        Exec("UPDATE """ & table & """ SET " & String.Join(", ", sets) & " WHERE ""Code"" = ?", vals.ToArray())
     End Sub
 
     Friend Function Txt(v As Object) As String

@@ -48,7 +48,7 @@ Public Class clsDossier
 
     ' Loads the case file; throws when it does not exist.
     Public Sub New(pCode As String)
-        Dim r = Row("SELECT * FROM """ & T & """ WHERE ""Code"" = {0}", pCode)
+        Dim r = Row("SELECT * FROM """ & T & """ WHERE ""Code"" = ?", pCode)
         If r Is Nothing Then Throw New Exception("Dossier " & pCode & " introuvable")
         Code = Txt(r("Code"))
         For Each k In r.Keys
@@ -109,18 +109,18 @@ Public Class clsDossier
     ' Lists the case files whose status is one of the keys of pStatus, optionally of one person in
     ' charge (empID) and one partner ("" = all).
     Public Shared Sub ToGrid(pGrid As SAPbouiCOM.Grid, pStatus As Dictionary(Of String, String), pResponsable As String, pCardCode As String)
-        Dim w As String = "1 = 1"
-        If pStatus IsNot Nothing AndAlso pStatus.Count > 0 Then w = "T0.""U_Status"" IN (" & String.Join(", ", pStatus.Keys.Select(Function(s) Lit(s))) & ")"
+        Dim w As String = "1 = 1", v As New List(Of Object)
+        If pStatus IsNot Nothing AndAlso pStatus.Count > 0 Then w = "T0.""U_Status"" IN (" & String.Join(", ", pStatus.Keys.Select(Function(s) "?")) & ")" : v.AddRange(pStatus.Keys)
         Dim resp As Integer
-        If Integer.TryParse(pResponsable, resp) Then w &= " AND T0.""U_Responsable"" = " & Lit(resp)
-        If pCardCode <> "" Then w &= " AND T0.""U_CardCode"" = " & Lit(pCardCode)
-        pGrid.DataTable.ExecuteQuery("SELECT T0.""Code"" AS ""Dossier"", T1.""CardName"" AS ""Nom"", T0.""U_Libelle"" AS ""Libelle"", " &
+        If Integer.TryParse(pResponsable, resp) Then w &= " AND T0.""U_Responsable"" = ?" : v.Add(resp)
+        If pCardCode <> "" Then w &= " AND T0.""U_CardCode"" = ?" : v.Add(pCardCode)
+        Db.ToGrid(pGrid, "SELECT T0.""Code"" AS ""Dossier"", T1.""CardName"" AS ""Nom"", T0.""U_Libelle"" AS ""Libelle"", " &
             "T0.""U_CardCode"" AS ""Partenaire"", T0.""U_Status"" AS ""Statut"", T0.""U_CodeProjet"" AS ""Code Projet"" " &
-            "FROM """ & T & """ T0 LEFT JOIN OCRD T1 ON T1.""CardCode"" = T0.""U_CardCode"" WHERE " & w & " ORDER BY T0.""Code""")
+            "FROM """ & T & """ T0 LEFT JOIN OCRD T1 ON T1.""CardCode"" = T0.""U_CardCode"" WHERE " & w & " ORDER BY T0.""Code""", v.ToArray())
     End Sub
 
     Public Shared Function GetLibelle(pCode As String) As String
-        Dim r = Row("SELECT ""U_Libelle"" FROM """ & T & """ WHERE ""Code"" = {0}", pCode)
+        Dim r = Row("SELECT ""U_Libelle"" FROM """ & T & """ WHERE ""Code"" = ?", pCode)
         Return If(r Is Nothing, "", Txt(r("U_Libelle")))
     End Function
 
@@ -128,7 +128,7 @@ Public Class clsDossier
     Public Shared Function GetListOfZuDossier() As Dictionary(Of Integer, ZuDossier)
         Dim d As New Dictionary(Of Integer, ZuDossier)
         For Each r In Rows("SELECT T0.""U_FieldID"", T0.""U_Description"", T0.""U_IsReadOnly"", T0.""U_DisplayType"", T1.""NotNull"" " &
-                           "FROM ""@IXVINOR_DOSSIERZU"" T0 INNER JOIN CUFD T1 ON T1.""TableID"" = {0} AND T1.""AliasID"" = T0.""U_FieldID"" " &
+                           "FROM ""@IXVINOR_DOSSIERZU"" T0 INNER JOIN CUFD T1 ON T1.""TableID"" = ? AND T1.""AliasID"" = T0.""U_FieldID"" " &
                            "WHERE T0.""U_IsDisplayed"" = 'Y' ORDER BY T0.""U_PosX"", T0.""Code""", T)
             d.Add(d.Count, New ZuDossier With {.Name = Txt(r("U_FieldID")), .Description = Txt(r("U_Description")),
                   .IsReadOnly = If(YN(r("U_IsReadOnly")), "Y", "N"), .NotNull = If(YN(r("NotNull")), "Y", "N"),
@@ -140,22 +140,22 @@ Public Class clsDossier
     ' Status of a case file; pStamp also records the change (UpdateDate/UpdateUser).
     Public Shared Sub UpdateInDBStatus(pCode As String, pStatus As String, pStamp As Boolean)
         If pStamp Then
-            Exec("UPDATE """ & T & """ SET ""U_Status"" = {0}, ""U_UpdateDate"" = {1}, ""U_UpdateUser"" = {2} WHERE ""Code"" = {3}", pStatus, Today, Comp.UserName, pCode)
+            Exec("UPDATE """ & T & """ SET ""U_Status"" = ?, ""U_UpdateDate"" = ?, ""U_UpdateUser"" = ? WHERE ""Code"" = ?", pStatus, Today, Comp.UserName, pCode)
         Else
-            Exec("UPDATE """ & T & """ SET ""U_Status"" = {0} WHERE ""Code"" = {1}", pStatus, pCode)
+            Exec("UPDATE """ & T & """ SET ""U_Status"" = ? WHERE ""Code"" = ?", pStatus, pCode)
         End If
     End Sub
 
     ' The case file takes the contact person of the quotation.
     Public Shared Sub UpdateInDBContactWithQUTDocEntry(pCode As String, pDocEntry As Integer)
-        Dim r = Row("SELECT T0.""CntctCode"", T1.""Name"" FROM OQUT T0 INNER JOIN OCPR T1 ON T1.""CntctCode"" = T0.""CntctCode"" WHERE T0.""DocEntry"" = {0}", pDocEntry)
+        Dim r = Row("SELECT T0.""CntctCode"", T1.""Name"" FROM OQUT T0 INNER JOIN OCPR T1 ON T1.""CntctCode"" = T0.""CntctCode"" WHERE T0.""DocEntry"" = ?", pDocEntry)
         If r Is Nothing Then Exit Sub
-        Exec("UPDATE """ & T & """ SET ""U_ContactCode"" = {0}, ""U_Contact"" = {1} WHERE ""Code"" = {2}", Txt(r("CntctCode")), Txt(r("Name")), pCode)
+        Exec("UPDATE """ & T & """ SET ""U_ContactCode"" = ?, ""U_Contact"" = ? WHERE ""Code"" = ?", Txt(r("CntctCode")), Txt(r("Name")), pCode)
     End Sub
 
     ' After a partner is recoded (lead turned customer), its case files and their tasks follow.
     Public Shared Sub ReplaceCardCodeInDB(pOldCardCode As String, pNewCardCode As String)
-        Exec("UPDATE """ & T & """ SET ""U_CardCode"" = {0} WHERE ""U_CardCode"" = {1}", pNewCardCode, pOldCardCode)
-        Exec("UPDATE ""@IXVINOR_SUIVITACHE"" SET ""U_CardCode"" = {0} WHERE ""U_CardCode"" = {1}", pNewCardCode, pOldCardCode)
+        Exec("UPDATE """ & T & """ SET ""U_CardCode"" = ? WHERE ""U_CardCode"" = ?", pNewCardCode, pOldCardCode)
+        Exec("UPDATE ""@IXVINOR_SUIVITACHE"" SET ""U_CardCode"" = ? WHERE ""U_CardCode"" = ?", pNewCardCode, pOldCardCode)
     End Sub
 End Class

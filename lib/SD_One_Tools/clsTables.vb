@@ -20,7 +20,7 @@ End Class
 Public Class clsDossierPJ
     Public Shared Sub ToGridSAP(pGrid As SAPbouiCOM.Grid, pDossier As String)
         ToGrid(pGrid, "SELECT ""Code"", ""Name"", ""U_Dossier"", ""U_FileName"" AS ""Nom Fichier"", ""U_FileExt"" AS ""Extension"", " &
-               """U_FileAccess"" AS ""Chemin"" FROM ""@IXVINOR_DOSSIER_PJ"" WHERE ""U_Dossier"" = {0} ORDER BY ""Code""", pDossier)
+               """U_FileAccess"" AS ""Chemin"" FROM ""@IXVINOR_DOSSIER_PJ"" WHERE ""U_Dossier"" = ? ORDER BY ""Code""", pDossier)
     End Sub
 
     Public Shared Function GetNextCode() As Integer
@@ -52,7 +52,7 @@ Public Class clsFrais
     Public Sub InsertInDB()
         Dim desc As String = Descriptif
         If desc = "" Then
-            Dim r = Row("SELECT ""U_Description"" FROM ""@IXVINOR_FRAISTYPE"" WHERE ""Code"" = {0}", Type)
+            Dim r = Row("SELECT ""U_Description"" FROM ""@IXVINOR_FRAISTYPE"" WHERE ""Code"" = ?", Type)
             If r IsNot Nothing Then desc = Txt(r("U_Description"))
         End If
         Dim c As String = NextCode(T).ToString
@@ -60,12 +60,12 @@ Public Class clsFrais
     End Sub
 
     Public Shared Sub DeleteForDossier(pDossier As String)
-        Exec("DELETE FROM """ & T & """ WHERE ""U_Dossier"" = {0}", pDossier)
+        Exec("DELETE FROM """ & T & """ WHERE ""U_Dossier"" = ?", pDossier)
     End Sub
 
     Public Shared Sub ToGridSAP(pGrid As SAPbouiCOM.Grid, pDossier As String)
         ToGrid(pGrid, "SELECT ""U_Type"" AS ""Type"", ""U_Descriptif"" AS ""Descriptif"", ""U_Date"" AS ""Date"", ""U_Prix"" AS ""Prix"" " &
-               "FROM """ & T & """ WHERE ""U_Dossier"" = {0} ORDER BY ""U_Date"", ""Code""", pDossier)
+               "FROM """ & T & """ WHERE ""U_Dossier"" = ? ORDER BY ""U_Date"", ""Code""", pDossier)
     End Sub
 End Class
 
@@ -75,11 +75,11 @@ Public Class clsSuiviTache
 
     ' Adds to the case file the default tasks of its type (@IXVINOR_TACHESDOSSIERS), after its existing ones.
     Public Shared Sub ImportTachesForDossierByType(pDossier As String, pTypeDossier As String)
-        Dim m = Row("SELECT COUNT(*) AS ""N"", MAX(""U_Ordre"") AS ""O"", MAX(""U_LineNum"") AS ""L"" FROM """ & T & """ WHERE ""U_Dossier"" = {0}", pDossier)
+        Dim m = Row("SELECT COUNT(*) AS ""N"", MAX(""U_Ordre"") AS ""O"", MAX(""U_LineNum"") AS ""L"" FROM """ & T & """ WHERE ""U_Dossier"" = ?", pDossier)
         Dim ordre As Integer = CInt(Num(m("O")))
         Dim line As Integer = If(Num(m("N")) = 0, 0, CInt(Num(m("L"))) + 1)
         For Each r In Rows("SELECT T0.""U_IdTache"" FROM ""@IXVINOR_TACHESDOSSIERS"" T0 INNER JOIN ""@IXVINOR_TACHE"" T1 ON T1.""Code"" = T0.""U_IdTache"" " &
-                           "WHERE T0.""U_TypeDossier"" = {0} ORDER BY T0.""U_Ordre"", T0.""Code""", pTypeDossier)
+                           "WHERE T0.""U_TypeDossier"" = ? ORDER BY T0.""U_Ordre"", T0.""Code""", pTypeDossier)
             Dim c As String = NextCode(T).ToString
             ordre += 10
             Insert(T, "Code", c, "Name", c, "U_Dossier", pDossier, "U_Tache", Txt(r("U_IdTache")), "U_DebDate", Today, "U_Ordre", ordre, "U_LineNum", line)
@@ -99,7 +99,7 @@ Public Class clsSuiviTache
         For Each r In todo
             Dim d As String = Txt(r("U_Dossier")), n As Integer = 0
             nexts.TryGetValue(d, n)
-            Exec("UPDATE """ & T & """ SET ""U_LineNum"" = {0} WHERE ""Code"" = {1}", n, Txt(r("Code")))
+            Exec("UPDATE """ & T & """ SET ""U_LineNum"" = ? WHERE ""Code"" = ?", n, Txt(r("Code")))
             nexts(d) = n + 1
         Next
     End Sub
@@ -149,7 +149,7 @@ Public Class clsParamHoraires
 
     ' Throws when the day has no row.
     Public Sub New(pJour As DayOfWeek)
-        Dim r = Row("SELECT * FROM ""@IXVINOR_PARAMHORAIRES"" WHERE ""Code"" = {0}", GetStrJourForParamsHoraires(pJour))
+        Dim r = Row("SELECT * FROM ""@IXVINOR_PARAMHORAIRES"" WHERE ""Code"" = ?", GetStrJourForParamsHoraires(pJour))
         If r Is Nothing Then Throw New Exception("Aucun horaire paramétré pour ce jour")
         HeureDebut = HHMM(r("U_HeureDebut")) : HeureFin = HHMM(r("U_HeureFin"))
         Effectif = Num(r("U_Effectif")) : Trajet = Num(r("U_Trajet")) : Pause = Num(r("U_Pause"))
@@ -184,7 +184,7 @@ Public Class clsParamTab
     ' Loads the definition; an unknown code gives an invisible one.
     Public Sub New(pCode As String)
         Code = pCode
-        Dim r = Row("SELECT * FROM """ & T & """ WHERE ""Code"" = {0}", pCode)
+        Dim r = Row("SELECT * FROM """ & T & """ WHERE ""Code"" = ?", pCode)
         If r Is Nothing Then Exit Sub
         Name = Txt(r("U_Name")) : DisplayName = Txt(r("U_DisplayName")) : Visible = YN(r("U_Visible"))
     End Sub
@@ -195,7 +195,7 @@ Public Class clsParamTab
 
     Public Sub Save()
         Dim l As New List(Of Object) From {"U_Name", Name, "U_DisplayName", DisplayName, "U_Visible", Visible}
-        If Row("SELECT ""Code"" FROM """ & T & """ WHERE ""Code"" = {0}", Code) Is Nothing Then
+        If Row("SELECT ""Code"" FROM """ & T & """ WHERE ""Code"" = ?", Code) Is Nothing Then
             l.InsertRange(0, {"Code", Code, "Name", Code})
             Insert(T, l.ToArray())
         Else
@@ -238,7 +238,7 @@ Public Class clsSDImpr
     End Sub
 
     Private Shared Function Find(pCode As String) As Dictionary(Of String, Object)
-        Dim r = Row("SELECT * FROM """ & T & """ WHERE ""Code"" = {0}", pCode)
+        Dim r = Row("SELECT * FROM """ & T & """ WHERE ""Code"" = ?", pCode)
         If r Is Nothing Then Throw New Exception("Impression " & pCode & " introuvable")
         Return r
     End Function
@@ -253,7 +253,7 @@ Public Class clsSDImpr
         Return d
     End Function
 
-    Private Const FormPrints As String = " WHERE ""U_Active"" = 'Y' AND ""U_IsMenu"" = 'N' AND ""U_FormType"" = {0} ORDER BY ""U_Ordre"", ""Code"""
+    Private Const FormPrints As String = " WHERE ""U_Active"" = 'Y' AND ""U_IsMenu"" = 'N' AND ""U_FormType"" = ? ORDER BY ""U_Ordre"", ""Code"""
 
     Public Shared Function isFormTypeExists(pFormType As String) As Boolean
         Return Rows("SELECT ""Code"" FROM """ & T & """" & FormPrints, pFormType).Count > 0

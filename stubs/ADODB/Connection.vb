@@ -63,6 +63,7 @@ End Enum
 
 Public Class Connection
     Private mCn As MySqlConnection
+    Private mTx As MySqlTransaction
     Private ReadOnly mLock As New Object
     Public Property ConnectionString As String = ""
     Public Property CommandTimeout As Integer = 30
@@ -86,6 +87,21 @@ Public Class Connection
         mCn = Nothing
     End Sub
 
+    Public Function BeginTrans() As Integer
+        mTx = mCn.BeginTransaction()
+        Return 1
+    End Function
+
+    Public Sub CommitTrans()
+        mTx.Commit()
+        mTx = Nothing
+    End Sub
+
+    Public Sub RollbackTrans()
+        mTx.Rollback()
+        mTx = Nothing
+    End Sub
+
     Public Function Execute(CommandText As String, Optional ByRef RecordsAffected As Object = Nothing, Optional Options As Integer = -1) As Recordset
         Return Run(CommandText, Nothing, CommandTimeout, RecordsAffected)
     End Function
@@ -95,6 +111,7 @@ Public Class Connection
         SyncLock mLock
             Using cmd As New MySqlCommand(SAPbobsCOM.StandInDb.Rewrite(sql), mCn)
                 cmd.CommandTimeout = timeout
+                cmd.Transaction = mTx
                 If params IsNot Nothing Then
                     For Each p As Parameter In params
                         cmd.Parameters.Add(New MySqlParameter With {.Value = If(p.Value Is Nothing, DBNull.Value, p.Value)})

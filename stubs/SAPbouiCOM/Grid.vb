@@ -3,7 +3,7 @@ Public Class DataTable
     Public Property UniqueID As String = ""
     Friend T As New System.Data.DataTable
     Friend Ver As Integer
-    Friend Q As Integer ' queries run: a new query gives the grid new columns (their type, values and settings go)
+    Friend Q As Integer ' queries run and clears: the grid gets new columns (their type, values and settings go)
     Public ReadOnly Property Columns As DataColumns
     Public ReadOnly Property Rows As DataRows
     Public Sub New()
@@ -18,7 +18,7 @@ Public Class DataTable
     End Sub
     Public Sub Clear()
         T = New System.Data.DataTable
-        Ver += 1
+        Ver += 1 : Q += 1
     End Sub
     Friend E As Boolean
     Public ReadOnly Property IsEmpty As Boolean

@@ -143,13 +143,15 @@ Public Class CaseFileTests
         Assert.Contains("MESSAGE: Veuillez renseigner une information dans le champ Type Dossier", _out.ToString)
         Host.Choose(f.Items.Item("tCodeCli"), {"C0001"}, -1, "")
         Assert.Equal("Boulangerie Durand|Boutique|1,2", T(f, "tLibCli") & "|" & T(f, "cAdresDos") & "|" & String.Join(",", CType(f.Items.Item("cContact").Specific, ComboBox).ValidValues.L.Select(Function(v) v.Value)))
-        For Each kv In {({"tLibDos", "Vitrine"}), ({"cTypeDoss", "REG"}), ({"cStatDos", "O"}), ({"cOwner", "1"}), ({"cComercial", "1"}), ({"cContact", "2"})}
+        For Each kv In {({"tLibDos", "Vitrine d'angle"}), ({"cTypeDoss", "REG"}), ({"cStatDos", "O"}), ({"cOwner", "1"}), ({"cComercial", "1"}), ({"cContact", "2"})}
             Saisir(f, kv(0), kv(1))
         Next
         Clic(f, "1")
         Assert.Equal(BoFormMode.fm_OK_MODE, f.Mode)
-        Assert.Equal("Vitrine|C0001|2|O|Boutique|REG", Q("SELECT CONCAT_WS('|', U_Libelle, U_CardCode, U_ContactCode, U_Status, U_CodeAdresse, U_TypeDossier) FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'ING24007'"))
+        Assert.Equal("Vitrine d'angle|C0001|2|O|Boutique|REG", Q("SELECT CONCAT_WS('|', U_Libelle, U_CardCode, U_ContactCode, U_Status, U_CodeAdresse, U_TypeDossier) FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'ING24007'"))
         Assert.Equal("24008|DEP:35", Q("SELECT U_IXVINOR_Next FROM OUDP WHERE Code = '1'") & "|" & Q("SELECT GROUP_CONCAT(CONCAT(U_Type, ':', U_Prix + 0e0)) FROM ""@IXVINOR_FRAIS"" WHERE U_Dossier = 'ING24007'"))
+        Menu(f, "1281") : Saisir(f, "tCodeDos", "ING24007") : Clic(f, "1") ' found again, the quote as typed
+        Assert.Equal("Vitrine d'angle", T(f, "tLibDos"))
         ' A code typed by hand leaves the counter as it is.
         Dim suivant = Q("SELECT U_IXVINOR_Next FROM OUDP WHERE Code = '2'")
         Menu(f, "1282")
