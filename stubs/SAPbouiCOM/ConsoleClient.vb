@@ -275,7 +275,7 @@ Friend Module ConsoleClient
                     If map(r).Dt < 0 Then
                         Host.Print("    [" & r & "]" & sel & " " & New String("+"c, map(r).Level + 1) & " " & g.DataTable.Text(map(r).Level, map(r).First))
                     Else
-                        Host.Print("    [" & r & "]" & sel & " " & String.Join(" | ", cols.Select(Function(c) Host.OneLine(c.Cell(rr)))))
+                        Host.Print("    [" & r & "]" & sel & " " & String.Join(" | ", cols.Select(Function(c) Host.OneLine(Shown(c, rr)))))
                     End If
                 Next
             ElseIf TypeOf o Is Matrix Then
@@ -291,4 +291,9 @@ Friend Module ConsoleClient
             End If
         Next
     End Sub
+    ' A grid cell as the client shows it: a combo column set to show descriptions shows the description of its value.
+    Private Function Shown(c As GridColumn, r As Integer) As String
+        Dim v As ValidValue = If(TypeOf c Is ComboBoxColumn AndAlso CType(c, ComboBoxColumn).DisplayType = BoComboDisplayType.cdt_Description, CType(c, ComboBoxColumn).ValidValues.Find(c.Cell(r)), Nothing)
+        Return If(v Is Nothing, c.Cell(r), v.Description)
+    End Function
 End Module

@@ -417,16 +417,24 @@ Public Class CaseFileTests
 
     <Fact>
     Public Sub Margins_BaseOrderGroupingAndActivityDetail()
+        ' 3 h billable at 100 on order 2's line (A0001, group 100), 2 h not billable and linked to no line; 60 an hour.
+        Scalar("INSERT INTO OCLG (ClgCode, CardCode, Action, U_IXVINOR_Dossier, U_IXVINOR_Effectif, U_IXVINOR_Taux, U_IXVINOR_FactuHT, U_IXVINOR_Facturabl, U_IXVINOR_LinkedObj, U_IXVINOR_LinkedOrder, U_IXVINOR_LinkOrdrL) VALUES " &
+               "(901, 'C0002', 'M', 'D-1', 3, 60, 100, 'Y', '17', '2', 0), (902, 'C0002', 'M', 'D-1', 2, 60, 100, 'N', '-', NULL, NULL)")
         Dim f = Ouvrir("D-1")
         Clic(f, "Fold9")
         Saisir(f, "cTyMargDoc", "17") : Saisir(f, "cRegMethod", "Aucun")
         Clic(f, "bDocMgEnt") : Host.Choose(f.Items.Item("bDocMgEnt"), {"2"}, -1, "")
         Assert.Equal("17|2", Q("SELECT CONCAT(U_DocType, '|', U_DocEntry) FROM ""@IXVINOR_MARGES_PARAMS"" WHERE U_Dossier = 'D-1'"))
-        Assert.Contains("A0001", Col(f, "ZeGridMarg", "Article"))
+        Assert.Equal("A0001,ZZ-ACT|0,300", Col(f, "ZeGridMarg", "Article") & "|" & Col(f, "ZeGridMarg", "Temps réalisé"))
         Saisir(f, "cRegMethod", "GrpArt") : Clic(f, "bActMarg")
         Assert.Equal("Groupe article", G(f, "ZeGridMarg").DataTable.Columns.Item(0).Name)
         Host.RightClick(f, "ZeGridMarg", 0, "Groupe article")
         Host.ClickMenu("IXVINOR_DetAct-" & f.UniqueID.Substring(11) & "-")
-        Assert.Equal("Détails de la marge des temps pour le dossier", Derniere("IXVINOR_Slctio").Title)
+        Dim s = Derniere("IXVINOR_Slctio")
+        Assert.Equal("Détails de la marge des temps pour le dossier", s.Title)
+        Assert.Equal("100,ZZ-ACT|200,0|1300,0|300,0|180,120", String.Join("|", {"Groupe article", "CA théorique", "Base marge théorique", "CA réalisé", "Achat réalisé"}.Select(Function(c) Col(s, "ZeGrid", c))))
+        Saisir(f, "cRegMethod", "Profit") : Clic(f, "bActMarg") ' the order line has no profit centre
+        Dim cb As ComboBoxColumn = G(f, "ZeGridMarg").Columns.Item("Centre de profit")
+        Assert.Equal("Non définis,Activités", String.Join(",", Enumerable.Range(0, 2).Select(Function(r) cb.GetSelectedValue(r).Description)))
     End Sub
 End Class
