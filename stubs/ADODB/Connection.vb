@@ -6,29 +6,6 @@ Public Enum ObjectStateEnum
     adStateOpen = 1
 End Enum
 
-Public Enum CursorTypeEnum
-    adOpenUnspecified = -1
-    adOpenForwardOnly = 0
-    adOpenKeyset = 1
-    adOpenDynamic = 2
-    adOpenStatic = 3
-End Enum
-
-Public Enum LockTypeEnum
-    adLockUnspecified = -1
-    adLockReadOnly = 1
-    adLockPessimistic = 2
-    adLockOptimistic = 3
-    adLockBatchOptimistic = 4
-End Enum
-
-Public Enum CommandTypeEnum
-    adCmdUnspecified = -1
-    adCmdText = 1
-    adCmdTable = 2
-    adCmdStoredProc = 4
-End Enum
-
 Public Enum ExecuteOptionEnum
     adOptionUnspecified = -1
     adExecuteNoRecords = 128
@@ -65,9 +42,7 @@ Public Class Connection
     Private mCn As MySqlConnection
     Private mTx As MySqlTransaction
     Private ReadOnly mLock As New Object
-    Public Property ConnectionString As String = ""
     Public Property CommandTimeout As Integer = 30
-    Public Property ConnectionTimeout As Integer = 15
 
     Public ReadOnly Property State As ObjectStateEnum
         Get
@@ -77,14 +52,8 @@ Public Class Connection
 
     ' The ADO connection string names the host's SQL server; the stand-in always opens the company database of the setting.
     Public Sub Open(Optional ConnectionString As String = "", Optional UserID As String = "", Optional Password As String = "", Optional Options As Integer = -1)
-        If ConnectionString <> "" Then Me.ConnectionString = ConnectionString
         If State = ObjectStateEnum.adStateOpen Then Throw New InvalidOperationException("Operation is not allowed when the object is open.")
         mCn = SAPbobsCOM.StandInDb.Open()
-    End Sub
-
-    Public Sub Close()
-        If mCn IsNot Nothing Then mCn.Dispose()
-        mCn = Nothing
     End Sub
 
     Public Function BeginTrans() As Integer
@@ -138,12 +107,11 @@ Public Class Command
     Public Property ActiveConnection As Connection
     Public Property CommandText As String = ""
     Public Property CommandTimeout As Integer = 30
-    Public Property CommandType As CommandTypeEnum = CommandTypeEnum.adCmdText
     Public Property Prepared As Boolean
     Public ReadOnly Property Parameters As New Parameters
 
     Public Function CreateParameter(Optional Name As String = "", Optional Type As DataTypeEnum = DataTypeEnum.adEmpty, Optional Direction As ParameterDirectionEnum = ParameterDirectionEnum.adParamInput, Optional Size As Integer = 0, Optional Value As Object = Nothing) As Parameter
-        Return New Parameter With {.Name = Name, .Type = Type, .Direction = Direction, .Size = Size, .Value = Value}
+        Return New Parameter With {.Name = Name, .Value = Value}
     End Function
 
     Public Function Execute(Optional ByRef RecordsAffected As Object = Nothing, Optional Parameters As Object = Nothing, Optional Options As Integer = -1) As Recordset
@@ -166,12 +134,6 @@ Public Class Parameters
         mList.Add(Parameter)
     End Sub
 
-    Public ReadOnly Property Count As Integer
-        Get
-            Return mList.Count
-        End Get
-    End Property
-
     Default Public ReadOnly Property Item(Index As Object) As Parameter
         Get
             If TypeOf Index Is String Then Return mList.First(Function(p) String.Equals(p.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
@@ -186,8 +148,5 @@ End Class
 
 Public Class Parameter
     Public Property Name As String
-    Public Property Type As DataTypeEnum
-    Public Property Direction As ParameterDirectionEnum
-    Public Property Size As Integer
     Public Property Value As Object
 End Class

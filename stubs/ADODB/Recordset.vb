@@ -23,12 +23,6 @@ Public Class Recordset
         mOpen = True
     End Sub
 
-    Public Sub Open(Optional Source As Object = Nothing, Optional ActiveConnection As Object = Nothing, Optional CursorType As CursorTypeEnum = CursorTypeEnum.adOpenUnspecified, Optional LockType As LockTypeEnum = LockTypeEnum.adLockUnspecified, Optional Options As Integer = -1)
-        Dim rs As Recordset = CType(ActiveConnection, Connection).Execute(CStr(Source))
-        Names = rs.Names : Types = rs.Types : Rows = rs.Rows : Pos = 0 : mFields = Nothing
-        mOpen = True
-    End Sub
-
     Public Sub Close()
         If Not mOpen Then Throw New InvalidOperationException("Operation is not allowed when the object is closed.")
         mOpen = False
@@ -52,16 +46,6 @@ Public Class Recordset
             Return Pos < 0 OrElse Rows.Count = 0
         End Get
     End Property
-
-    Public ReadOnly Property RecordCount As Integer
-        Get
-            Return Rows.Count
-        End Get
-    End Property
-
-    Public Sub MoveFirst()
-        Pos = 0
-    End Sub
 
     Public Sub MoveNext()
         If EOF Then Throw New InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.")

@@ -12,7 +12,6 @@ Public Class Company
     Public Property Server As String = ""
     Public Property CompanyDB As String = ""
     Public Property UserName As String = ""
-    Public Property Password As String = ""
     Public Property DbUserName As String = ""
     Public Property DbPassword As String = ""
     Public Property UseTrusted As Boolean

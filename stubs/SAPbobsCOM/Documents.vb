@@ -475,15 +475,6 @@ Public Class Document_Lines
         End Set
     End Property
 
-    Public Property ItemDescription As String
-        Get
-            Return CStr(L.R.Get("Dscription"))
-        End Get
-        Set(value As String)
-            L.R.Set("Dscription", value)
-        End Set
-    End Property
-
     Public Property Quantity As Double
         Get
             Return CDbl(L.R.Get("Quantity"))

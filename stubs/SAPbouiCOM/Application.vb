@@ -11,9 +11,6 @@ Public Class SboGuiApi
         Return _app
     End Function
 End Class
-Public Class SboGuiApiClass
-    Inherits SboGuiApi
-End Class
 
 Public Delegate Sub _IApplicationEvents_ItemEventEventHandler(ByVal FormUID As String, ByRef pVal As ItemEvent, ByRef BubbleEvent As Boolean)
 Public Delegate Sub _IApplicationEvents_MenuEventEventHandler(ByRef pVal As MenuEvent, ByRef BubbleEvent As Boolean)
@@ -63,9 +60,6 @@ Public Class Application
         Host.Stir()
         BatchXml.Load(Me, XmlStr)
     End Sub
-    Public Function GetLastBatchResults() As String
-        Return BatchXml.LastResult
-    End Function
 
     Public Function CreateObject(ByVal ObjectType As BoCreatableObjectType) As Object
         Select Case ObjectType
@@ -199,9 +193,6 @@ Public Class EventFilters
     Public Function Item(ByVal Index As Object) As EventFilter
         Return _l(CInt(Index))
     End Function
-    Public Sub Reset()
-        _l.Clear()
-    End Sub
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Return _l.GetEnumerator
     End Function
@@ -242,7 +233,6 @@ Public Class FormCreationParams
     Public Property XmlData As String
     Public Property UniqueID As String
     Public Property FormType As String
-    Public Property BorderStyle As BoFormTypes
 End Class
 
 Public Class MenuCreationParams

@@ -1,6 +1,5 @@
 ' Stand-in for the ERP client's UI API: LoadBatchActions, reading form XML (.srf) and menu XML.
 Friend Module BatchXml
-    Friend LastResult As String = ""
     Private _n As Integer
 
     Friend Function NextUid() As String
@@ -42,7 +41,6 @@ Friend Module BatchXml
                 End Select
             Next
         Next
-        LastResult = "<result><errors/></result>"
     End Sub
 
     ' Forms.AddEx and host forms: the forms of the XML, the first one returned.

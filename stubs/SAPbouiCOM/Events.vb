@@ -2,19 +2,11 @@
 Public Class ItemEvent
     Public Property FormUID As String = ""
     Public Property FormTypeEx As String = ""
-    Public Property FormTypeCount As Integer = 1
-    Public Property FormMode As Integer
     Public Property ItemUID As String = ""
     Public Property ColUID As String = ""
     Public Property Row As Integer = -1
     Public Property EventType As BoEventTypes
     Public Property BeforeAction As Boolean
-    Public Property InnerEvent As Boolean
-    Public Property ItemChanged As Boolean
-    Public Property ActionSuccess As Boolean = True
-    Public Property CharPressed As Integer
-    Public Property Modifiers As Integer
-    Public Property PopUpIndicator As Integer
     ' Filled on choose-from-list events only.
     Public Property SelectedObjects As DataTable
     Public ReadOnly Property Before_Action As Boolean
@@ -38,7 +30,6 @@ End Class
 Public Class MenuEvent
     Public Property MenuUID As String = ""
     Public Property BeforeAction As Boolean
-    Public Property InnerEvent As Boolean
 End Class
 
 Public Class ContextMenuInfo
@@ -48,7 +39,6 @@ Public Class ContextMenuInfo
     Public Property Row As Integer = -1
     Public Property EventType As BoEventTypes = BoEventTypes.et_RIGHT_CLICK
     Public Property BeforeAction As Boolean
-    Public Property ActionSuccess As Boolean = True
 End Class
 
 Public Class BusinessObjectInfo
@@ -58,5 +48,4 @@ Public Class BusinessObjectInfo
     Public Property ObjectKey As String = ""
     Public Property EventType As BoEventTypes
     Public Property BeforeAction As Boolean
-    Public Property ActionSuccess As Boolean = True
 End Class

@@ -72,8 +72,6 @@ Public Class Form
     Public Property SupportedModes As Integer = -1
     Public Property AutoManaged As Boolean
     Public Property Modal As Boolean
-    Public Property BorderStyle As BoFormTypes
-    Public Property DefButton As String = ""
     Public Property UDFFormUID As String = ""
     Public Property ObjectType As String = ""
     Friend KeyField As String = ""
@@ -84,7 +82,6 @@ Public Class Form
     Private _mode As BoFormMode = BoFormMode.fm_OK_MODE
     Private _pane As Integer
     Private _visible As Boolean
-    Private _freeze As Integer
 
     Friend Sub New(uid As String, type As String, Optional ds As DataSources = Nothing)
         UniqueID = uid : TypeEx = type
@@ -159,7 +156,6 @@ Public Class Form
         End Set
     End Property
     Public Sub Freeze(ByVal newVal As Boolean)
-        _freeze += If(newVal, 1, -1)
     End Sub
     Public Sub [Select]()
         If Closed Then Throw New Exception("Form - Invalid Form " & UniqueID)
@@ -168,9 +164,6 @@ Public Class Form
     Public Sub Refresh()
     End Sub
     Public Sub Update()
-    End Sub
-    Public Sub Resize(ByVal lWidth As Integer, ByVal lHeight As Integer)
-        Width += lWidth : Height += lHeight
     End Sub
     Public Sub EnableMenu(ByVal MenuUID As String, ByVal EnableFlag As Boolean)
         If EnableFlag Then MenusOff.Remove(MenuUID) Else MenusOff.Add(MenuUID)
@@ -436,9 +429,6 @@ Public Class DBDataSource
     Public Sub InsertRecord(ByVal RecordNumber As Integer)
         T.Rows.InsertAt(T.NewRow, Math.Min(RecordNumber, T.Rows.Count))
     End Sub
-    Public Sub RemoveRecord(ByVal RecordNumber As Integer)
-        T.Rows.RemoveAt(RecordNumber)
-    End Sub
     Friend Function IsDate(f As String) As Boolean
         Return T.Columns.Contains(f) AndAlso T.Columns(f).DataType Is GetType(DateTime)
     End Function
@@ -463,11 +453,6 @@ Public Class ChooseFromList
     Public Property ObjectType As String
     Public Property MultiSelection As Boolean
     Private _c As New Conditions
-    Public Function GetConditions() As Conditions
-        Dim c As New Conditions
-        c.L.AddRange(_c.L)
-        Return c
-    End Function
     Public Sub SetConditions(ByVal Conditions As Conditions)
         _c = If(Conditions, New Conditions)
     End Sub

@@ -11,21 +11,14 @@ Public Class DataTable
     End Sub
     Public Sub ExecuteQuery(ByVal SqlStatement As String)
         T = Db.Query(SqlStatement)
-        ' As on the host, a query with no result leaves one empty row (IsEmpty tells it).
-        E = T.Rows.Count = 0
-        If E Then T.Rows.Add(T.NewRow)
+        ' As on the host, a query with no result leaves one empty row.
+        If T.Rows.Count = 0 Then T.Rows.Add(T.NewRow)
         Ver += 1 : Q += 1
     End Sub
     Public Sub Clear()
         T = New System.Data.DataTable
         Ver += 1 : Q += 1
     End Sub
-    Friend E As Boolean
-    Public ReadOnly Property IsEmpty As Boolean
-        Get
-            Return T.Rows.Count = 0 OrElse E
-        End Get
-    End Property
     Public Function GetValue(ByVal Column As Object, ByVal rowIndex As Integer) As Object
         Dim o As Object = T.Rows(rowIndex)(Col(Column))
         If Not IsDBNull(o) Then Return o
@@ -37,7 +30,7 @@ Public Class DataTable
     End Function
     Public Sub SetValue(ByVal Column As Object, ByVal rowIndex As Integer, ByVal Value As Object)
         Dim c As Integer = Col(Column)
-        T.Rows(rowIndex)(c) = Conv.FromText(Value, T.Columns(c).DataType) : E = False
+        T.Rows(rowIndex)(c) = Conv.FromText(Value, T.Columns(c).DataType)
     End Sub
     Friend Function Col(c As Object) As Integer
         If TypeOf c Is String Then
@@ -100,11 +93,6 @@ Public Class DataColumn
             If _c.DataType Is GetType(Double) Then Return BoFieldsType.ft_Float
             If _c.DataType Is GetType(DateTime) Then Return BoFieldsType.ft_Date
             Return BoFieldsType.ft_AlphaNumeric
-        End Get
-    End Property
-    Public ReadOnly Property MaxLength As Integer
-        Get
-            Return Math.Max(_c.MaxLength, 0)
         End Get
     End Property
 End Class
@@ -216,12 +204,7 @@ Public Class GridRows
         Next
         Return -1
     End Function
-    Public Function IsExpanded(ByVal RowIndex As Integer) As Boolean
-        Return True
-    End Function
     Public Sub Expand(ByVal RowIndex As Integer)
-    End Sub
-    Public Sub Collapse(ByVal RowIndex As Integer)
     End Sub
     Public Sub ExpandAll()
     End Sub
@@ -305,7 +288,6 @@ End Class
 
 Public Class ColumnTitle
     Public Property Caption As String = ""
-    Public Property Sortable As Boolean
 End Class
 
 Public Class GridColumn
@@ -402,9 +384,7 @@ End Class
 Public Class Matrix
     Public ReadOnly Property Item As Item
     Public ReadOnly Property Columns As Columns
-    Public Property SelectionMode As BoMatrixSelect = BoMatrixSelect.ms_None
     Friend NRows As Integer
-    Friend ReadOnly Sel As New List(Of Integer)
     Friend Sub New(it As Item)
         Item = it : Columns = New Columns(Me)
     End Sub
@@ -421,44 +401,12 @@ Public Class Matrix
             Return RowCount + If(Item.Form.IsHost AndAlso Columns.Source IsNot Nothing, 1, 0)
         End Get
     End Property
-    Public Sub AddRow(Optional ByVal RowCount As Integer = 1, Optional ByVal Position As Integer = -1)
-        Dim d As DBDataSource = Columns.Source
-        For i As Integer = 1 To RowCount
-            If d IsNot Nothing Then d.InsertRecord(d.Size) Else NRows += 1
-        Next
-    End Sub
-    Public Sub DeleteRow(ByVal lRow As Integer)
-        Dim d As DBDataSource = Columns.Source
-        If d IsNot Nothing Then d.RemoveRecord(lRow - 1) : Return
-        For Each c As Column In Columns.L
-            If c.Vals.Count >= lRow Then c.Vals.RemoveAt(lRow - 1)
-        Next
-        NRows -= 1
-    End Sub
     Public Sub Clear()
         NRows = 0
         For Each c As Column In Columns.L
             c.Vals.Clear()
         Next
     End Sub
-    Public Sub LoadFromDataSource()
-    End Sub
-    Public Sub FlushToDataSource()
-    End Sub
-    Public Sub SelectRow(ByVal Row As Integer, ByVal [Select] As Boolean, ByVal MultiSelect As Boolean)
-        If Not MultiSelect Then Sel.Clear()
-        If [Select] Then Sel.Add(Row) Else Sel.Remove(Row)
-    End Sub
-    Public Function IsRowSelected(ByVal Row As Integer) As Boolean
-        Return Sel.Contains(Row)
-    End Function
-    Public Function GetNextSelectedRow(Optional ByVal StartingRow As Integer = 0, Optional ByVal OrderType As BoOrderType = BoOrderType.ot_SelectionOrder) As Integer
-        Dim n As Integer = Sel.Where(Function(r) r > StartingRow).DefaultIfEmpty(-1).Min
-        Return n
-    End Function
-    Public Function GetCellSpecific(ByVal ColumnUID As Object, ByVal RowNumber As Integer) As Object
-        Return Columns.Item(ColumnUID).Cells.Item(RowNumber).Specific
-    End Function
 End Class
 
 Public Class Columns

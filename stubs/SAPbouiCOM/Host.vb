@@ -115,7 +115,7 @@ Friend Module Host
         Return Fill(New ItemEvent, f, t, before, item, col, row)
     End Function
     Friend Function Fill(Of T As ItemEvent)(e As T, f As Form, ty As BoEventTypes, before As Boolean, item As String, col As String, row As Integer) As T
-        e.FormUID = f.UniqueID : e.FormTypeEx = f.TypeEx : e.FormTypeCount = f.TypeCount : e.FormMode = f.Mode
+        e.FormUID = f.UniqueID : e.FormTypeEx = f.TypeEx
         e.EventType = ty : e.BeforeAction = before : e.ItemUID = item : e.ColUID = col : e.Row = row
         Return e
     End Function
@@ -223,9 +223,6 @@ Friend Module Host
                 If g.SelectionMode <> BoMatrixSelect.ms_Extended Then g.Rows.SelectedRows.Clear()
                 g.Rows.SelectedRows.Add(row)
             End If
-        ElseIf TypeOf o Is Matrix AndAlso row >= 1 Then
-            Dim mx As Matrix = CType(o, Matrix)
-            If mx.SelectionMode <> BoMatrixSelect.ms_None Then mx.SelectRow(row, True, mx.SelectionMode = BoMatrixSelect.ms_Extended)
         End If
         Both(f, BoEventTypes.et_ITEM_PRESSED, it.UniqueID, col, row, Sub() Press(f, it, o, row, col))
     End Sub
@@ -279,11 +276,8 @@ Friend Module Host
             Dim changed As Boolean = e.String <> text
             e.String = text
             If changed Then Touch(f, it)
-            Dim ev As ItemEvent = ItemEv(f, BoEventTypes.et_VALIDATE, True, it.UniqueID)
-            ev.ItemChanged = changed
-            If App.RaiseItem(f.UniqueID, ev) Then
-                ev = ItemEv(f, BoEventTypes.et_VALIDATE, False, it.UniqueID) : ev.ItemChanged = changed
-                App.RaiseItem(f.UniqueID, ev)
+            If App.RaiseItem(f.UniqueID, ItemEv(f, BoEventTypes.et_VALIDATE, True, it.UniqueID)) Then
+                App.RaiseItem(f.UniqueID, ItemEv(f, BoEventTypes.et_VALIDATE, False, it.UniqueID))
             End If
         Else
             Throw New Exception("Item - Not an input field " & it.UniqueID)
@@ -334,11 +328,8 @@ Friend Module Host
         App.RaiseItem(f.UniqueID, ItemEv(f, BoEventTypes.et_LOST_FOCUS, False, it.UniqueID, col, row))
     End Sub
     Private Sub Validate(f As Form, it As Item, col As String, row As Integer)
-        Dim ev As ItemEvent = ItemEv(f, BoEventTypes.et_VALIDATE, True, it.UniqueID, col, row)
-        ev.ItemChanged = True
-        If App.RaiseItem(f.UniqueID, ev) Then
-            ev = ItemEv(f, BoEventTypes.et_VALIDATE, False, it.UniqueID, col, row) : ev.ItemChanged = True
-            App.RaiseItem(f.UniqueID, ev)
+        If App.RaiseItem(f.UniqueID, ItemEv(f, BoEventTypes.et_VALIDATE, True, it.UniqueID, col, row)) Then
+            App.RaiseItem(f.UniqueID, ItemEv(f, BoEventTypes.et_VALIDATE, False, it.UniqueID, col, row))
         End If
     End Sub
 
@@ -360,8 +351,7 @@ Friend Module Host
         ElseIf TypeOf o Is Matrix Then
             key = CType(o, Matrix).Columns.Item(col).GetCell(row)
         ElseIf TypeOf o Is LinkedButton Then
-            Dim lb As LinkedButton = CType(o, LinkedButton)
-            objType = If(lb.LinkedObjectType <> "", lb.LinkedObjectType, CInt(lb.LinkedObject).ToString)
+            objType = CType(o, LinkedButton).LinkedObjectType
             If it.LinkTo <> "" Then key = f.Items.Item(it.LinkTo).Text
         End If
         Both(f, If(TypeOf o Is LinkedButton, BoEventTypes.et_ITEM_PRESSED, BoEventTypes.et_MATRIX_LINK_PRESSED), it.UniqueID, col, row, Sub()

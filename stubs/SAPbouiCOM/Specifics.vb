@@ -32,9 +32,6 @@ Public Class EditText
     Public ReadOnly Property Item As Item
     Public Property ChooseFromListUID As String = ""
     Public Property ChooseFromListAlias As String = ""
-    Public Property Active As Boolean
-    Public Property TabOrder As Integer
-    Public Property IsPassword As Boolean
     Friend Sub New(it As Item, s As Slot)
         Item = it : Me.S = s
     End Sub
@@ -168,7 +165,6 @@ End Class
 
 Public Class OptionBtn
     Inherits CheckBox
-    Public Property GroupWith As String = ""
     Friend Sub New(it As Item, s As Slot)
         MyBase.New(it, s)
         ValOn = "1" : ValOff = "0"
@@ -186,7 +182,6 @@ End Class
 Public Class Folder
     Inherits CheckBox
     Public Property Pane As Integer
-    Public Property GroupWith As String = ""
     Friend Sub New(it As Item, s As Slot)
         MyBase.New(it, s)
     End Sub
@@ -200,7 +195,6 @@ Public Class Button
     Public Property Caption As String = ""
     Public Property ChooseFromListUID As String = ""
     Public Property ChooseFromListAlias As String = ""
-    Public Property Image As String = ""
     Friend Sub New(it As Item)
         Item = it
     End Sub
@@ -216,7 +210,6 @@ End Class
 
 Public Class LinkedButton
     Public ReadOnly Property Item As Item
-    Public Property LinkedObject As BoLinkedObject = BoLinkedObject.lf_None
     Public Property LinkedObjectType As String = ""
     Friend Sub New(it As Item)
         Item = it
@@ -225,7 +218,6 @@ End Class
 
 Public Class PictureBox
     Public ReadOnly Property Item As Item
-    Public Property Picture As String = ""
     Friend Sub New(it As Item)
         Item = it
     End Sub
