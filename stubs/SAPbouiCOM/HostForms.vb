@@ -171,6 +171,14 @@ Friend Module HostForms
         If add AndAlso key = "" AndAlso m.T.Columns(f.KeyField).DataType IsNot GetType(String) Then key = nx(f.KeyField) : m.SetValue(f.KeyField, 0, key)
         If add AndAlso m.T.Columns.Contains("DocNum") AndAlso m.GetValue("DocNum", 0) = "" Then m.SetValue("DocNum", 0, nx("DocNum"))
         If add AndAlso m.T.Columns.Contains("ObjType") Then m.SetValue("ObjType", 0, f.ObjectType)
+        ' A new document gets what the client fills itself: the day, the partner's name, the total of its lines.
+        If add AndAlso m.T.Columns.Contains("DocTotal") Then
+            If m.GetValue("DocDate", 0) = "" Then m.SetValue("DocDate", 0, Date.Today.ToString("yyyyMMdd"))
+            Dim n As System.Data.DataTable = Db.Query("SELECT CardName FROM OCRD WHERE CardCode = @c0", New List(Of Object) From {m.GetValue("CardCode", 0)})
+            If m.GetValue("CardName", 0) = "" AndAlso n.Rows.Count > 0 Then m.SetValue("CardName", 0, Conv.ToText(n.Rows(0)(0)))
+            Dim l As DBDataSource = f.DataSources.DBDataSources.Find(m.TableName.Substring(1) & "1")
+            m.SetValue("DocTotal", 0, Enumerable.Range(0, If(l Is Nothing, 0, l.Size)).Sum(Function(r) If(l.GetValue("LineTotal", r) <> "", Val(l.GetValue("LineTotal", r)), Val(l.GetValue("Quantity", r)) * Val(l.GetValue("Price", r)))).ToString(Globalization.CultureInfo.InvariantCulture))
+        End If
         Dim tk As String() = TableOf(f.ObjectType)
         Dim ok As String = "<?xml version=""1.0"" encoding=""UTF-16"" ?><" & tk(2) & "><" & tk(3) & ">" & Security.SecurityElement.Escape(key) & "</" & tk(3) & "></" & tk(2) & ">"
         DataEvent(f, If(add, BoEventTypes.et_FORM_DATA_ADD, BoEventTypes.et_FORM_DATA_UPDATE), ok, Sub()

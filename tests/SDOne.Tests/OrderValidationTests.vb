@@ -99,10 +99,15 @@ Public Class OrderValidationTests
 
     <Fact>
     Public Sub QuotationForm_WaitingCaseThenOrder()
-        Dim d = HostForms.Open("149", "4")
+        Dim d = HostForms.Open("149", Nothing) ' a quotation added through the client
+        Host.TypeInto(d.Items.Item("4"), "C0002")
+        Host.TypeCell(d.Items.Item("38"), "1", 1, "S0002") : Host.TypeCell(d.Items.Item("38"), "11", 1, "2") : Host.TypeCell(d.Items.Item("38"), "14", 1, "61")
+        Click(d, "1")
+        d = HostForms.Open("149", "5")
         Click(d, "IXVINOR_Dos")
         Dim f = Last("IXVINOR_AsValCom")
-        Assert.Equal("4", Conv.ToText(CType(f.Items.Item("ZeGrid").Specific, Grid).DataTable.GetValue(">", CType(f.Items.Item("ZeGrid").Specific, Grid).Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder))))
+        Dim g = CType(f.Items.Item("ZeGrid").Specific, Grid), r = g.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)
+        Assert.Equal("5|122|" & Date.Today.ToString("yyyyMMdd") & "|Garage Moreau", String.Join("|", {">", "Total doc.", "Date", "Nom Client"}.Select(Function(c) Conv.ToText(g.DataTable.GetValue(c, r)))))
         Ok(f, "tLibDos=Révision;cTypeDoss=MAIN", 2) ' not accepted yet: no series needed, no order
         Assert.Equal("ADM00000|Révision|W|C0002|MAIN||3", Dossiers())
         Assert.Equal("0", Q("SELECT COUNT(*) FROM ORDR WHERE DocEntry > 1"))
