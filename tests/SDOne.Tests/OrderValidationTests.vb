@@ -78,6 +78,7 @@ Public Class OrderValidationTests
 
     <Fact>
     Public Sub Menu_CaseFileTasksFeesAndOrder()
+        HostForms.Open("139", "1") ' the case screen opens over an active window
         Dim f = Assistant()
         Assert.Equal("2,3,4", Rows(f)) ' open quotations only
         Click(f, "ZeGrid", -1, "Code Client")
