@@ -77,6 +77,7 @@ Public Module TestDb
         Return out.ToString
     End Function
 
+    Private _company As String
     ' Connects the add-on's code to the current database as user, and sets what Sub Main sets.
     Public Sub Connect(Optional user As String = "manager")
         Environment.SetEnvironmentVariable("SDONE_CONSOLE", "0")
@@ -84,6 +85,11 @@ Public Module TestDb
         SAPbouiCOM.Host.Answers.Clear() ' no answer left over from another test
         Dim c As New SAPbobsCOM.Company With {.UserName = user}
         If c.Connect() <> 0 Then Throw New Exception(c.GetLastErrorDescription)
+        ' The client lists the user tables of the company it is on: another company refreshes its metadata (and closes the other's windows).
+        If _company <> SAPbobsCOM.StandInDb.ConnectionString Then
+            SBOTools.SBOapp.MetadataAutoRefresh = False : SBOTools.SBOapp.MetadataAutoRefresh = True
+            _company = SAPbobsCOM.StandInDb.ConnectionString
+        End If
         GetType(SBOTools).GetField("_comp", Any).SetValue(Nothing, c)
         GetType(SBOTools).GetField("_cn", Any).SetValue(Nothing, Nothing)
         Dim ado As ADODB.Connection = SBOTools.GetADOcnx()
