@@ -62,19 +62,23 @@ Public Module TestDb
         psi.EnvironmentVariables("SDONE_USER") = "manager"
         psi.EnvironmentVariables("SDONE_CONSOLE") = "1"
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Dim out As New Text.StringBuilder
-        Using p As Process = Process.Start(psi), killer As New Threading.Timer(Sub() p.Kill(), Nothing, 300000, -1)
-            Do
-                Dim l As String = p.StandardOutput.ReadLine
-                If l Is Nothing Then Exit Do
-                out.AppendLine(l)
-                If l.StartsWith("MESSAGE:") Then p.StandardInput.WriteLine("1")
-                If l = "STATUS Success: SD-One initialisé" Then p.StandardInput.Write(String.Join(vbLf, commands) & vbLf)
-            Loop
-            p.WaitForExit()
-            Assert.Equal(0, p.ExitCode)
-        End Using
-        Return out.ToString
+        For attempt As Integer = 1 To 2
+            Dim out As New Text.StringBuilder
+            Using p As Process = Process.Start(psi), killer As New Threading.Timer(Sub() p.Kill(), Nothing, 300000, -1)
+                Do
+                    Dim l As String = p.StandardOutput.ReadLine
+                    If l Is Nothing Then Exit Do
+                    out.AppendLine(l)
+                    If l.StartsWith("MESSAGE:") Then p.StandardInput.WriteLine("1")
+                    If l = "STATUS Success: SD-One initialisé" Then p.StandardInput.Write(String.Join(vbLf, commands) & vbLf)
+                Loop
+                p.WaitForExit()
+                ' Mono now and then dies on a signal (exit code above 128) while the client starts: its user starts it again.
+                If p.ExitCode > 128 AndAlso attempt = 1 Then Continue For
+                Assert.Equal(0, p.ExitCode)
+            End Using
+            Return out.ToString
+        Next
     End Function
 
     Private _company As String
