@@ -174,8 +174,10 @@ Friend Module HostForms
         ' A new document gets what the client fills itself: the day, the partner's name, the total of its lines.
         If add AndAlso m.T.Columns.Contains("DocTotal") Then
             If m.GetValue("DocDate", 0) = "" Then m.SetValue("DocDate", 0, Date.Today.ToString("yyyyMMdd"))
-            Dim n As System.Data.DataTable = Db.Query("SELECT CardName FROM OCRD WHERE CardCode = @c0", New List(Of Object) From {m.GetValue("CardCode", 0)})
-            If m.GetValue("CardName", 0) = "" AndAlso n.Rows.Count > 0 Then m.SetValue("CardName", 0, Conv.ToText(n.Rows(0)(0)))
+            If m.GetValue("CardName", 0) = "" Then
+                Dim n As System.Data.DataTable = Db.Query("SELECT CardName FROM OCRD WHERE CardCode = @c0", New List(Of Object) From {m.GetValue("CardCode", 0)})
+                If n.Rows.Count > 0 Then m.SetValue("CardName", 0, Conv.ToText(n.Rows(0)(0)))
+            End If
             Dim l As DBDataSource = f.DataSources.DBDataSources.Find(m.TableName.Substring(1) & "1")
             m.SetValue("DocTotal", 0, Enumerable.Range(0, If(l Is Nothing, 0, l.Size)).Sum(Function(r) If(l.GetValue("LineTotal", r) <> "", Val(l.GetValue("LineTotal", r)), Val(l.GetValue("Quantity", r)) * Val(l.GetValue("Price", r)))).ToString(Globalization.CultureInfo.InvariantCulture))
         End If
