@@ -33,11 +33,11 @@ INSERT INTO CRD1 VALUES ('C0001', 'Siège', 'B', '12 rue du Four', NULL, '69001'
 
 INSERT INTO OITB VALUES (100, 'Matériel'), (101, 'Main d''oeuvre'), (102, 'Frais');
 INSERT INTO OMRC VALUES (-1, '- Aucun fabricant -'), (1, 'Informatech');
-INSERT INTO OITM (ItemCode, ItemName, ItmsGrpCod, FirmCode, InvntItem, OnHand, LstEvlPric, LastPurPrc, AvgPrice, VatGourpSa) VALUES
-  ('A0001', 'Ordinateur portable', 100, 1, 'Y', 12, 650, 640, 650, 'C1'),
-  ('A0002', 'Écran 24 pouces', 100, 1, 'Y', 30, 120, 118, 120, 'C1'),
-  ('S0001', 'Heure de main d''oeuvre', 101, -1, 'N', 0, 35, 0, 0, 'C1'),
-  ('S0002', 'Déplacement', 102, -1, 'N', 0, 20, 0, 0, 'C1');
+INSERT INTO OITM (ItemCode, ItemName, ItmsGrpCod, FirmCode, InvntItem, OnHand, LstEvlPric, LastPurPrc, AvgPrice, VatGourpSa, CardCode) VALUES
+  ('A0001', 'Ordinateur portable', 100, 1, 'Y', 12, 650, 640, 650, 'C1', 'F0001'),
+  ('A0002', 'Écran 24 pouces', 100, 1, 'Y', 30, 120, 118, 120, 'C1', 'F0001'),
+  ('S0001', 'Heure de main d''oeuvre', 101, -1, 'N', 0, 35, 0, 0, 'C1', NULL),
+  ('S0002', 'Déplacement', 102, -1, 'N', 0, 20, 0, 0, 'C1', NULL);
 INSERT INTO OPLN VALUES (1, 'Prix de vente'), (2, 'Prix d''achat');
 INSERT INTO ITM1 VALUES ('A0001', 1, 899, 'EUR'), ('A0001', 2, 640, 'EUR'), ('A0002', 1, 189, 'EUR'), ('A0002', 2, 118, 'EUR'),
   ('S0001', 1, 65, 'EUR'), ('S0001', 2, 35, 'EUR'), ('S0002', 1, 45, 'EUR'), ('S0002', 2, 20, 'EUR');

@@ -416,25 +416,49 @@ Public Class CaseFileTests
     End Sub
 
     <Fact>
-    Public Sub Margins_BaseOrderGroupingAndActivityDetail()
-        ' 3 h billable at 100 on order 2's line (A0001, group 100), 2 h not billable and linked to no line; 60 an hour.
-        Scalar("INSERT INTO OCLG (ClgCode, CardCode, Action, U_IXVINOR_Dossier, U_IXVINOR_Effectif, U_IXVINOR_Taux, U_IXVINOR_FactuHT, U_IXVINOR_Facturabl, U_IXVINOR_LinkedObj, U_IXVINOR_LinkedOrder, U_IXVINOR_LinkOrdrL) VALUES " &
-               "(901, 'C0002', 'M', 'D-1', 3, 60, 100, 'Y', '17', '2', 0), (902, 'C0002', 'M', 'D-1', 2, 60, 100, 'N', '-', NULL, NULL)")
-        Dim f = Ouvrir("D-1")
+    Public Sub Margins_BaseDocumentsActivityOptionsGroupingsAndDetail()
+        ' Case M-1: order 31 (A0001 900, S0001 130), order 32 (A0002 189), quotation 31 (A0002 378); the items A0001 and A0002 come from F0001.
+        ' Activity 911 open, 3 h billable at 100 on order 31's first line; 912 closed, 2 h not billable, on no line; 60 an hour.
+        Dossier("M-1", card:="C0002")
+        For Each d In {({"ORDR", "RDR1", "31", "0", "A0001", "1", "900"}), ({"ORDR", "RDR1", "31", "1", "S0001", "2", "130"}), ({"ORDR", "RDR1", "32", "0", "A0002", "1", "189"}), ({"OQUT", "QUT1", "31", "0", "A0002", "2", "378"})}
+            Scalar("INSERT IGNORE INTO " & d(0) & " (DocEntry, DocNum, DocStatus, CardCode, U_IXVINOR_Dossier) VALUES (" & d(2) & ", " & d(2) & ", 'O', 'C0002', 'M-1'); " &
+                   "INSERT INTO " & d(1) & " (DocEntry, LineNum, ItemCode, Quantity, LineTotal, U_IXVINOR_Dossier) VALUES (" & d(2) & ", " & d(3) & ", '" & d(4) & "', " & d(5) & ", " & d(6) & ", 'M-1')")
+        Next
+        Scalar("INSERT INTO OCLG (ClgCode, CardCode, Action, Closed, U_IXVINOR_Dossier, U_IXVINOR_Effectif, U_IXVINOR_Taux, U_IXVINOR_FactuHT, U_IXVINOR_Facturabl, U_IXVINOR_LinkedObj, U_IXVINOR_LinkedOrder, U_IXVINOR_LinkOrdrL) VALUES " &
+               "(911, 'C0002', 'M', 'N', 'M-1', 3, 60, 100, 'Y', '17', '31', 0), (912, 'C0002', 'M', 'Y', 'M-1', 2, 60, 100, 'N', '-', NULL, NULL)")
+        Dim f = Ouvrir("M-1")
+        Clic(f, "Fold7") : Saisir(f, "cActEnCour", "Y") : Saisir(f, "cActClot", "Y")
         Clic(f, "Fold9")
         Saisir(f, "cTyMargDoc", "17") : Saisir(f, "cRegMethod", "Aucun")
-        Clic(f, "bDocMgEnt") : Host.Choose(f.Items.Item("bDocMgEnt"), {"2"}, -1, "")
-        Assert.Equal("17|2", Q("SELECT CONCAT(U_DocType, '|', U_DocEntry) FROM ""@IXVINOR_MARGES_PARAMS"" WHERE U_Dossier = 'D-1'"))
-        Assert.Equal("A0001,ZZ-ACT|0,300", Col(f, "ZeGridMarg", "Article") & "|" & Col(f, "ZeGridMarg", "Temps réalisé"))
+        Clic(f, "bDocMgEnt") : Host.Choose(f.Items.Item("bDocMgEnt"), {"31"}, -1, "")
+        Assert.Equal("17|31", Q("SELECT CONCAT(U_DocType, '|', U_DocEntry) FROM ""@IXVINOR_MARGES_PARAMS"" WHERE U_Dossier = 'M-1'"))
+        Dim grille = Function(g As Form, item As String, cols As String()) String.Join("|", cols.Select(Function(c) Col(g, item, c)))
+        Assert.Equal("A0001,S0001,ZZ-ACT|900,130,0|650,70,0|0,0,300", grille(f, "ZeGridMarg", {"Article", "CA théorique", "Base marge théorique", "Temps réalisé"}))
         Saisir(f, "cRegMethod", "GrpArt") : Clic(f, "bActMarg")
         Assert.Equal("Groupe article", G(f, "ZeGridMarg").DataTable.Columns.Item(0).Name)
         Host.RightClick(f, "ZeGridMarg", 0, "Groupe article")
         Host.ClickMenu("IXVINOR_DetAct-" & f.UniqueID.Substring(11) & "-")
         Dim s = Derniere("IXVINOR_Slctio")
         Assert.Equal("Détails de la marge des temps pour le dossier", s.Title)
-        Assert.Equal("100,ZZ-ACT|200,0|1300,0|300,0|180,120", String.Join("|", {"Groupe article", "CA théorique", "Base marge théorique", "CA réalisé", "Achat réalisé"}.Select(Function(c) Col(s, "ZeGrid", c))))
-        Saisir(f, "cRegMethod", "Profit") : Clic(f, "bActMarg") ' the order line has no profit centre
-        Dim cb As ComboBoxColumn = G(f, "ZeGridMarg").Columns.Item("Centre de profit")
-        Assert.Equal("Non définis,Activités", String.Join(",", Enumerable.Range(0, 2).Select(Function(r) cb.GetSelectedValue(r).Description)))
+        Assert.Equal("100,ZZ-ACT|900,0|650,0|300,0|180,120", grille(s, "ZeGrid", {"Groupe article", "CA théorique", "Base marge théorique", "CA réalisé", "Achat réalisé"}))
+        Saisir(f, "cRegMethod", "Four") ' the supplier's code, under its name; S0001 has no supplier
+        Dim cb As ComboBoxColumn = G(f, "ZeGridMarg").Columns.Item("Fournisseur")
+        Assert.Equal("F0001,ZZ-#N/A,ZZ-ACT|Fournitures Lambert,Non définis,Activités", Col(f, "ZeGridMarg", "Fournisseur") & "|" & String.Join(",", Enumerable.Range(0, 3).Select(Function(r) cb.GetSelectedValue(r).Description)))
+        ' The specific grouping: a field of the document lines, named in the general settings; the SQL procedures installed again.
+        For Each lignes In {"RDR1", "WTR1", "IGN1", "IGE1"}
+            Dim md As SAPbobsCOM.UserFieldsMD = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+            md.TableName = lignes : md.Name = "RegrSpec" : md.Description = "Lot" : md.Size = 20 : md.EditSize = 20
+            If md.Add() <> 0 Then Throw New Exception(SBOTools.SBOcomp.GetLastErrorDescription)
+        Next
+        Scalar("UPDATE RDR1 SET U_RegrSpec = IF(LineNum = 0, 'LOT1', 'LOT2') WHERE DocEntry = 31; UPDATE QUT1 SET U_RegrSpec = 'LOT3' WHERE DocEntry = 31; INSERT INTO ""@IXVINOR_PARAMGENERAUX"" (Code, Name, U_SpecRegrActif, U_SpecRegrZU) VALUES ('1', '1', 'Y', 'REGRSPEC')")
+        Host.Answers.Enqueue(1)
+        Beside(SqlScripts, Sub() Host.ClickMenu("IXVINOR_SD1-SQL-Install"))
+        Saisir(f, "cRegMethod", "Spec")
+        Assert.Equal("LOT1,LOT2,ZZ-ACT", Col(f, "ZeGridMarg", "Spécifique"))
+        Clic(f, "Fold7") : Saisir(f, "cActClot", "N") : Clic(f, "Fold9") : Clic(f, "bActMarg") ' only the open activity
+        Assert.Equal("0,0,180", Col(f, "ZeGridMarg", "Temps réalisé"))
+        Saisir(f, "cTyMargDoc", "23") : Clic(f, "bDocMgEnt") : Host.Choose(f.Items.Item("bDocMgEnt"), {"31"}, -1, "")
+        Assert.Equal("LOT3,ZZ-ACT|378,0|240,0", grille(f, "ZeGridMarg", {"Spécifique", "CA théorique", "Base marge théorique"}))
+        Scalar("DELETE FROM ""@IXVINOR_PARAMGENERAUX""") ' the other tests run without general settings
     End Sub
 End Class

@@ -83,20 +83,6 @@ Public Class SettingsTests
         Next
     End Sub
 
-    ' Files the add-on reads beside its exe (in a test, the test host's folder) are put there for the call.
-    Private Shared Sub Beside(names As String(), a As Action)
-        Dim put As New List(Of String)
-        For Each n In names
-            Dim t = Path.Combine(WF.Application.StartupPath, n)
-            If Not File.Exists(t) Then File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, n), t) : put.Add(t)
-        Next
-        Try
-            a()
-        Finally
-            put.ForEach(AddressOf File.Delete)
-        End Try
-    End Sub
-
     <Fact>
     Public Sub Settings_FirstSaveImportsStandardReports()
         Dim d = Path.Combine(Fx.Dir, "first")
@@ -300,8 +286,7 @@ Public Class SettingsTests
         Host.ClickMenu("IXVINOR_SD1-SQL-Install")
         Assert.Equal(before, made())
         Host.Answers.Enqueue(1)
-        Beside({"IXVINOR_SDOne_ValConso.sql", "IXVINOR_VentileFrets.sql", "IXVINOR_SDONE_MARGE.sql", "IXVINOR_SDOne_ReqTimeLine.sql", "IXVINOR_ListeDoc_Dossier.txt", "IXVINOR_ListeDoc_Dossier8_81.txt"},
-               Sub() Host.ClickMenu("IXVINOR_SD1-SQL-Install"))
+        Beside(SqlScripts, Sub() Host.ClickMenu("IXVINOR_SD1-SQL-Install"))
         Assert.Contains("STATUS Warning: SD-One : Procédures SQL ré-installées", Out.ToString)
         Assert.NotEqual(before, made())
         Dim fms = Q("SELECT QString FROM OUQR WHERE QName = 'Recherche_Dossiers'")

@@ -17,6 +17,23 @@ Public Module TestDb
         End Try
     End Function
 
+    ' Files the add-on reads beside its exe (in a test, the test host's folder) are put there for the call.
+    Public Sub Beside(names As String(), a As Action)
+        Dim put As New List(Of String)
+        For Each n In names
+            Dim t = IO.Path.Combine(Windows.Forms.Application.StartupPath, n)
+            If Not IO.File.Exists(t) Then IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, n), t) : put.Add(t)
+        Next
+        Try
+            a()
+        Finally
+            put.ForEach(AddressOf IO.File.Delete)
+        End Try
+    End Sub
+
+    ' The scripts the SQL install reads beside the exe.
+    Public ReadOnly SqlScripts As String() = {"IXVINOR_SDOne_ValConso.sql", "IXVINOR_VentileFrets.sql", "IXVINOR_SDONE_MARGE.sql", "IXVINOR_SDOne_ReqTimeLine.sql", "IXVINOR_ListeDoc_Dossier.txt", "IXVINOR_ListeDoc_Dossier8_81.txt"}
+
     ' Creates database name_<process id> fresh from stubs/db/*.sql (parallel runs don't meet) and points every stand-in at it.
     Public Sub Fresh(name As String)
         name &= "_" & Process.GetCurrentProcess.Id
