@@ -66,12 +66,6 @@ Public Class ActivitiesTests
     Private Shared Function Col(f As Form, grid As String, c As String) As String
         Return String.Join(",", Enumerable.Range(0, G(f, grid).DataTable.Rows.Count).Select(Function(r) Row(f, grid, r, c)))
     End Function
-    Private Shared Sub Click(f As Form, item As String, Optional r As Integer = -1, Optional c As String = "")
-        Host.ClickItem(f.Items.Item(item), r, c)
-    End Sub
-    Private Shared Sub Cell(f As Form, grid As String, c As String, r As Integer, v As String)
-        Host.TypeCell(f.Items.Item(grid), c, r, v)
-    End Sub
     Private Shared Sub Ask(ParamArray a As Integer())
         For Each x In a
             Host.Answers.Enqueue(x)

@@ -53,9 +53,6 @@ Public Class BillingTests
     Private Shared Function Sorted(csv As String) As String
         Return String.Join(",", csv.Split(","c).OrderBy(Function(x) x))
     End Function
-    Private Shared Function Q(sql As String) As String
-        Return Convert.ToString(Scalar(sql))
-    End Function
 
     <Fact>
     Public Sub Billing_ListsEditsAndBillsActivities_AddedInvoiceClosesThem()

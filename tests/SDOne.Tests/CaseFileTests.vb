@@ -97,9 +97,6 @@ Public Class CaseFileTests
     Private Shared Sub Saisir(f As Form, item As String, text As String)
         Host.TypeInto(f.Items.Item(item), text)
     End Sub
-    Private Shared Sub Clic(f As Form, item As String, Optional row As Integer = -1, Optional col As String = "")
-        Host.ClickItem(f.Items.Item(item), row, col)
-    End Sub
     Private Shared Function T(f As Form, item As String) As String
         Dim o As Object = f.Items.Item(item).Specific
         If TypeOf o Is ComboBox Then Return If(CType(o, ComboBox).Selected Is Nothing, "", CType(o, ComboBox).Selected.Value)
@@ -116,9 +113,6 @@ Public Class CaseFileTests
     ' The grid row showing row dt of its data table.
     Private Shared Function Ligne(f As Form, item As String, dt As Integer) As Integer
         Return Enumerable.Range(0, G(f, item).Rows.Count).First(Function(i) G(f, item).GetDataTableRowIndex(i) = dt)
-    End Function
-    Private Shared Function Q(sql As String) As String
-        Return Convert.ToString(Scalar(sql))
     End Function
 
     <Fact>
@@ -139,18 +133,18 @@ Public Class CaseFileTests
         Assert.Equal(BoFormMode.fm_ADD_MODE, f.Mode)
         Saisir(f, "cService", "1")
         Assert.Equal("ING24007", T(f, "tNewDos"))
-        Clic(f, "1")
+        Click(f, "1")
         Assert.Contains("MESSAGE: Veuillez renseigner une information dans le champ Type Dossier", _out.ToString)
         Host.Choose(f.Items.Item("tCodeCli"), {"C0001"}, -1, "")
         Assert.Equal("Boulangerie Durand|Boutique|1,2", T(f, "tLibCli") & "|" & T(f, "cAdresDos") & "|" & String.Join(",", CType(f.Items.Item("cContact").Specific, ComboBox).ValidValues.L.Select(Function(v) v.Value)))
         For Each kv In {({"tLibDos", "Vitrine d'angle"}), ({"cTypeDoss", "REG"}), ({"cStatDos", "O"}), ({"cOwner", "1"}), ({"cComercial", "1"}), ({"cContact", "2"})}
             Saisir(f, kv(0), kv(1))
         Next
-        Clic(f, "1")
+        Click(f, "1")
         Assert.Equal(BoFormMode.fm_OK_MODE, f.Mode)
         Assert.Equal("Vitrine d'angle|C0001|2|O|Boutique|REG", Q("SELECT CONCAT_WS('|', U_Libelle, U_CardCode, U_ContactCode, U_Status, U_CodeAdresse, U_TypeDossier) FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'ING24007'"))
         Assert.Equal("24008|DEP:35", Q("SELECT U_IXVINOR_Next FROM OUDP WHERE Code = '1'") & "|" & Q("SELECT GROUP_CONCAT(CONCAT(U_Type, ':', U_Prix + 0e0)) FROM ""@IXVINOR_FRAIS"" WHERE U_Dossier = 'ING24007'"))
-        Menu(f, "1281") : Saisir(f, "tCodeDos", "ING24007") : Clic(f, "1") ' found again, the quote as typed
+        Menu(f, "1281") : Saisir(f, "tCodeDos", "ING24007") : Click(f, "1") ' found again, the quote as typed
         Assert.Equal("Vitrine d'angle", T(f, "tLibDos"))
         ' A code typed by hand leaves the counter as it is.
         Dim suivant = Q("SELECT U_IXVINOR_Next FROM OUDP WHERE Code = '2'")
@@ -160,7 +154,7 @@ Public Class CaseFileTests
         For Each kv In {({"tLibDos", "Audit"}), ({"cTypeDoss", "FOR"}), ({"cStatDos", "W"}), ({"cService", "2"}), ({"cOwner", "2"}), ({"cComercial", "1"})}
             Saisir(f, kv(0), kv(1))
         Next
-        Clic(f, "1")
+        Click(f, "1")
         Assert.Equal("L0001|" & suivant, Q("SELECT U_CardCode FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'SPE-1'") & "|" & Q("SELECT U_IXVINOR_Next FROM OUDP WHERE Code = '2'"))
     End Sub
 
@@ -168,21 +162,21 @@ Public Class CaseFileTests
     Public Sub Find_ByCodeAndThroughThePickerList()
         Dossier("F-1") : Dossier("F-2", 2, "W", "C0002")
         Dim f = Ouvrir()
-        Saisir(f, "tCodeDos", "F-1") : Clic(f, "1")
+        Saisir(f, "tCodeDos", "F-1") : Click(f, "1")
         Assert.Equal("F-1|Lib F-1|Boulangerie Durand", T(f, "tCodeDos") & "|" & T(f, "tLibDos") & "|" & T(f, "tLibCli"))
         Menu(f, "1281")
-        Saisir(f, "tCodeDos", "NOPE") : Clic(f, "1")
+        Saisir(f, "tCodeDos", "NOPE") : Click(f, "1")
         Assert.Equal(BoFormMode.fm_FIND_MODE, f.Mode)
         Host.Picker(f.Items.Item("tCodeDos"))
         Dim s = Derniere("IXVINOR_Select")
         Dim i = Col(s, "ZeGrid", "Code").Split(","c).ToList.IndexOf("F-2")
-        Clic(s, "ZeGrid", i, "Code") : Clic(s, "bOK")
+        Click(s, "ZeGrid", i, "Code") : Click(s, "bOK")
         Assert.Equal("F-2|C0002|W", T(f, "tCodeDos") & "|" & T(f, "tCodeCli") & "|" & T(f, "cStatDos"))
         ' The list's second button opens the choice in a window of its own.
         Menu(f, "1281")
         Host.Picker(f.Items.Item("tCodeDos"))
         s = Derniere("IXVINOR_Select")
-        Clic(s, "ZeGrid", Col(s, "ZeGrid", "Code").Split(","c).ToList.IndexOf("F-1"), "Code") : Clic(s, "bCont")
+        Click(s, "ZeGrid", Col(s, "ZeGrid", "Code").Split(","c).ToList.IndexOf("F-1"), "Code") : Click(s, "bCont")
         Attendre()
         Assert.NotSame(f, Derniere("IXVINOR_Dossier"))
         Assert.Equal("F-1", T(Derniere("IXVINOR_Dossier"), "tCodeDos"))
@@ -236,9 +230,9 @@ Public Class CaseFileTests
     Public Sub UserFields_LaidOutSavedAndReloaded()
         Dossier("Z-1")
         Dim f = Ouvrir("Z-1")
-        Clic(f, "Fold8")
+        Click(f, "Fold8")
         Saisir(f, "EDITChanti", "Rue Neuve") : Saisir(f, "EDITVisite", "20/12/2026")
-        Clic(f, "1")
+        Click(f, "1")
         Assert.Equal("Rue Neuve|2026-12-20", Q("SELECT CONCAT(U_Chantier, '|', DATE(U_Visite)) FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'Z-1'"))
         f = Ouvrir("Z-1")
         Assert.Equal("Rue Neuve|20/12/2026", T(f, "EDITChanti") & "|" & CType(f.Items.Item("EDITVisite").Specific, EditText).String)
@@ -250,11 +244,11 @@ Public Class CaseFileTests
         Dim f = Ouvrir("X-1")
         Menu(f, "IXVINOR_TB-" & f.UniqueID.Substring(11) & "-T1")
         Dim t = Derniere("IXVINOR_TabIXVINOR_INTERV")
-        Clic(t, "bAdd")
+        Click(t, "bAdd")
         Host.TypeCell(t.Items.Item("ZeGrid"), "U_Nom", 0, "Paul") : Host.TypeCell(t.Items.Item("ZeGrid"), "U_Nom", 1, "Jacques")
-        Clic(t, "1")
+        Click(t, "1")
         Assert.Equal("Jacques,Paul", Q("SELECT GROUP_CONCAT(U_Nom ORDER BY U_Nom) FROM ""@IXVINOR_INTERV"" WHERE U_IXVINOR_Dossier = 'X-1'"))
-        Clic(t, "ZeGrid", 0, "U_Nom") : Clic(t, "bRemove") : Clic(t, "1")
+        Click(t, "ZeGrid", 0, "U_Nom") : Click(t, "bRemove") : Click(t, "1")
         Assert.Equal("Jacques", Q("SELECT GROUP_CONCAT(U_Nom) FROM ""@IXVINOR_INTERV"" WHERE U_IXVINOR_Dossier = 'X-1'"))
     End Sub
 
@@ -269,7 +263,7 @@ Public Class CaseFileTests
         Assert.Equal(BoFormMode.fm_ADD_MODE, f.Mode)
         Assert.Equal("C0001|1|O|1|REG", String.Join("|", {"tCodeCli", "cContact", "cStatDos", "cComercial", "cTypeDoss"}.Select(Function(i) T(f, i))))
         Saisir(f, "cService", "2") : Saisir(f, "cOwner", "1") : Saisir(f, "tLibDos", "Commande Durand")
-        Clic(f, "1")
+        Click(f, "1")
         Dim code = T(f, "tCodeDos")
         Assert.StartsWith("MAI", code)
         Assert.Equal(code & "|" & code, Q("SELECT CONCAT(U_IXVINOR_Dossier, '|', (SELECT GROUP_CONCAT(DISTINCT U_IXVINOR_Dossier) FROM RDR1 WHERE DocEntry = 1)) FROM ORDR WHERE DocEntry = 1"))
@@ -280,7 +274,7 @@ Public Class CaseFileTests
         Assert.Equal(code, T(Derniere("IXVINOR_Dossier"), "tCodeDos"))
         ' A sales document naming an unknown case is not saved.
         Saisir(o, "16", "Urgent") : Saisir(SBOTools.SBOapp.Forms.Item(o.UDFFormUID), "U_IXVINOR_Dossier", "NOPE")
-        Clic(o, "1")
+        Click(o, "1")
         Assert.Contains("MESSAGE: Le dossier NOPE n'existe pas.", _out.ToString)
         Assert.Equal(code, Q("SELECT U_IXVINOR_Dossier FROM ORDR WHERE DocEntry = 1"))
     End Sub
@@ -288,12 +282,12 @@ Public Class CaseFileTests
     Public Sub Tasks_PickerGroupsSubTasksEditsDeleteNewTaskLateView()
         Dossier("T-1")
         Dim f = Ouvrir("T-1")
-        Clic(f, "Fold2")
+        Click(f, "Fold2")
         Saisir(f, "cSousTache", "N") ' the groups
-        Clic(f, "bAddTache")
+        Click(f, "bAddTache")
         Dim s = Derniere("IXVINOR_SelTache")
         Assert.Equal("ETU,TRA", Col(s, "ZeGrid", "Code"))
-        Clic(s, "ZeGrid", 0, "Code") : Clic(s, "bSelect") ' with its sub-tasks (Oui)
+        Click(s, "ZeGrid", 0, "Code") : Click(s, "bSelect") ' with its sub-tasks (Oui)
         Assert.Equal("ETU", Col(f, "ZeGridSui", "Groupe de taches"))
         Assert.Equal("ETU,ETU1,ETU2", Q("SELECT GROUP_CONCAT(U_Tache ORDER BY U_Tache) FROM ""@IXVINOR_SUIVITACHE"" WHERE U_Dossier = 'T-1'"))
         Saisir(f, "cSousTache", "Y")
@@ -304,39 +298,39 @@ Public Class CaseFileTests
         Host.Choose(f.Items.Item("ZeGridSui"), {"C0002"}, r, "Partenaire")
         Host.TypeCell(f.Items.Item("ZeGridSui"), "Statut", r, "TE") ' a status that ends the task dates it
         Assert.Equal("Garage Moreau", Conv.ToText(G(f, "ZeGridSui").DataTable.GetValue("Nom Partenaire", 1)))
-        Clic(f, "1")
+        Click(f, "1")
         Assert.Equal("Plans|C0002|TE|" & Today.ToString("yyyy-MM-dd"), Q("SELECT CONCAT_WS('|', U_ShortDesc, U_CardCode, U_Status, DATE(U_FinDate)) FROM ""@IXVINOR_SUIVITACHE"" WHERE U_Dossier = 'T-1' AND U_Tache = 'ETU2'"))
-        Clic(f, "ZeGridSui", r - 1, "Tache") : Menu(f, "1293")
+        Click(f, "ZeGridSui", r - 1, "Tache") : Menu(f, "1293")
         Assert.Equal("ETU,ETU2", Q("SELECT GROUP_CONCAT(U_Tache ORDER BY U_Tache) FROM ""@IXVINOR_SUIVITACHE"" WHERE U_Dossier = 'T-1'"))
         ' A new task of the group, planned long ago: the late view shows it.
-        Clic(f, "bCreaTache")
+        Click(f, "bCreaTache")
         Dim c = Derniere("IXVINOR_CTD")
         For Each kv In {({"cTacheSup", "ETU"}), ({"tIdTache", "ETU9"}), ({"tLibTache", "Métré"}), ({"cbStatus", "AF"}), ({"tDateDeb", "06/01/2020"}), ({"tDateFinPr", "10/01/2020"})}
             Saisir(c, kv(0), kv(1))
         Next
-        Clic(c, "1")
+        Click(c, "1")
         Assert.Equal("ETU|AF", Q("SELECT CONCAT(T.U_TacheSup, '|', S.U_Status) FROM ""@IXVINOR_TACHE"" T JOIN ""@IXVINOR_SUIVITACHE"" S ON S.U_Tache = T.Code WHERE T.Code = 'ETU9' AND S.U_Dossier = 'T-1'"))
         Saisir(f, "cRetard", "Y")
         Assert.Equal("ETU9", Col(f, "ZeGridSui", "CodeTache"))
         ' Deleting a group deletes its sub-tasks (confirmed).
         Saisir(f, "cRetard", "N") : Saisir(f, "cSousTache", "N")
-        Clic(f, "ZeGridSui", Ligne(f, "ZeGridSui", 0), "Groupe de taches") : Menu(f, "1293")
+        Click(f, "ZeGridSui", Ligne(f, "ZeGridSui", 0), "Groupe de taches") : Menu(f, "1293")
         Assert.Equal("0", Q("SELECT COUNT(*) FROM ""@IXVINOR_SUIVITACHE"" WHERE U_Dossier = 'T-1'"))
     End Sub
 
     <Fact>
     Public Sub Documents_FiltersDetailAndLink()
         Dim f = Ouvrir("D-1")
-        Clic(f, "Fold3")
+        Click(f, "Fold3")
         For Each c In {"chDocVtes", "cOpenDoc", "cClosedDoc"} : Saisir(f, c, "Y") : Next ' a new profile starts with no filter ticked
         Assert.Equal("2|200", Col(f, "ZeGridDoc", "N° Document") & "|" & Col(f, "ZeGridDoc", "Total"))
         Saisir(f, "cDetailDoc", "Y")
         Assert.Equal("A0001|2", Col(f, "ZeGridDoc", "Article") & "|" & Col(f, "ZeGridDoc", "Quantité"))
         Saisir(f, "cTypeDoc", "23")
         Assert.Equal(0, G(f, "ZeGridDoc").Rows.Count)
-        Saisir(f, "cTypeDoc", "17") : Saisir(f, "tFinDoc", "01/01/2020") : Clic(f, "bActualise")
+        Saisir(f, "cTypeDoc", "17") : Saisir(f, "tFinDoc", "01/01/2020") : Click(f, "bActualise")
         Assert.Equal(0, G(f, "ZeGridDoc").Rows.Count)
-        Saisir(f, "tFinDoc", "") : Clic(f, "bActualise")
+        Saisir(f, "tFinDoc", "") : Click(f, "bActualise")
         Host.Link(f.Items.Item("ZeGridDoc"), 0, ">")
         Assert.Equal("2", CType(Derniere("139").Items.Item("8").Specific, EditText).Value)
     End Sub
@@ -345,16 +339,16 @@ Public Class CaseFileTests
     Public Sub Activity_FromTheCase_ThenTheTimesTab()
         Dossier("A-1")
         Dim f = Ouvrir("A-1")
-        Clic(f, "bActCli")
+        Click(f, "bActCli")
         Dim k = Q("SELECT MAX(ClgCode) FROM OCLG")
         Assert.Equal(k, CType(Derniere("651").Items.Item("5").Specific, EditText).Value)
         Assert.Equal("C0001|N|40 cours Gambetta|Lyon|60|900", Q("SELECT CONCAT_WS('|', CardCode, Personal, Street, City, U_IXVINOR_Taux + 0e0, BeginTime) FROM OCLG WHERE ClgCode = " & k))
-        Clic(f, "bNewAct")
+        Click(f, "bNewAct")
         Assert.Equal("Y|", Q("SELECT CONCAT(Personal, '|', COALESCE(CardCode, '')) FROM OCLG WHERE ClgCode = " & k & " + 1"))
-        Clic(f, "Fold4")
+        Click(f, "Fold4")
         For i = 1 To 3 : Saisir(f, "cTmpG" & i, "") : Next ' the last grouping chosen is kept in the local settings
         Assert.Equal(2, Col(f, "ZeGridTemp", "Activité").Split(","c).Length)
-        Clic(f, "ZeGridTemp", -1, "Partenaire") ' sorted on the clicked column
+        Click(f, "ZeGridTemp", -1, "Partenaire") ' sorted on the clicked column
         Assert.Equal("C0001,Non définis", Col(f, "ZeGridTemp", "Partenaire"))
         Saisir(f, "cTmpG1", "Salarie")
         Assert.Equal("Salarié", G(f, "ZeGridTemp").DataTable.Columns.Item(0).Name)
@@ -364,18 +358,18 @@ Public Class CaseFileTests
     Public Sub Fees_TypeGivesThePrice_AddDeleteSave()
         Dossier("R-1")
         Dim f = Ouvrir("R-1")
-        Clic(f, "Fold5")
+        Click(f, "Fold5")
         Dim gi = f.Items.Item("ZeGridFrai")
         Host.TypeCell(gi, "Type", 0, "REP") : Host.TypeCell(gi, "Descriptif", 0, "Repas")
         Menu(f, "1292")
         Host.TypeCell(gi, "Type", 1, "DEP") : Host.TypeCell(gi, "Descriptif", 1, "Trajet")
         Assert.Equal("18,35", Col(f, "ZeGridFrai", "Prix"))
         Menu(f, "1292") ' an empty row is not kept
-        Clic(f, "1")
+        Click(f, "1")
         Assert.Equal("DEP:35,REP:18", Q("SELECT GROUP_CONCAT(CONCAT(U_Type, ':', U_Prix + 0e0) ORDER BY U_Type) FROM ""@IXVINOR_FRAIS"" WHERE U_Dossier = 'R-1'"))
-        Clic(f, "ZeGridFrai", 0, "Type") : Menu(f, "1293") : Clic(f, "1")
+        Click(f, "ZeGridFrai", 0, "Type") : Menu(f, "1293") : Click(f, "1")
         ' A save from another tab keeps the fees.
-        Clic(f, "Fold1") : Saisir(f, "tLibDos", "Autre") : Clic(f, "1")
+        Click(f, "Fold1") : Saisir(f, "tLibDos", "Autre") : Click(f, "1")
         Assert.Equal("DEP", Q("SELECT GROUP_CONCAT(U_Type) FROM ""@IXVINOR_FRAIS"" WHERE U_Dossier = 'R-1'"))
     End Sub
 
@@ -388,30 +382,30 @@ Public Class CaseFileTests
         IO.File.WriteAllText(fic, "note")
         Scalar("INSERT INTO ""@IXVINOR_DOSSIER_PJ"" (Code, Name, U_Dossier, U_FileName, U_FileExt, U_FileAccess) VALUES ('901', '901', 'P-1', 'note.txt', 'txt', '" & fic & "')")
         Dim f = Ouvrir("P-1")
-        Clic(f, "Fold6")
+        Click(f, "Fold6")
         Assert.Equal("note.txt", Col(f, "ZeGridPJ", "Nom Fichier"))
         f.Mode = BoFormMode.fm_VIEW_MODE
-        Clic(f, "ZeGridPJ", 0, "Nom Fichier")
+        Click(f, "ZeGridPJ", 0, "Nom Fichier")
         Assert.False(f.Items.Item("bDeletePJ").Enabled)
         f.Mode = BoFormMode.fm_OK_MODE
-        Clic(f, "ZeGridPJ", 0, "Nom Fichier")
+        Click(f, "ZeGridPJ", 0, "Nom Fichier")
         Assert.True(f.Items.Item("bDeletePJ").Enabled)
-        Clic(f, "bDeletePJ")
+        Click(f, "bDeletePJ")
         Assert.Equal("0|False", Q("SELECT COUNT(*) FROM ""@IXVINOR_DOSSIER_PJ"" WHERE U_Dossier = 'P-1'") & "|" & IO.File.Exists(fic))
     End Sub
 
     <Fact>
     Public Sub Summary_FiguresAndDocumentLists()
         Dim f = Ouvrir("D-1")
-        Clic(f, "Fold7") : Clic(f, "bCalSynt")
+        Click(f, "Fold7") : Click(f, "bCalSynt")
         Assert.StartsWith("200", T(f, "tCommande"))
         Assert.StartsWith("200", T(f, "tResult"))
-        Clic(f, "LnkCdes")
+        Click(f, "LnkCdes")
         Dim s = Derniere("IXVINOR_Slctio")
         Assert.Equal("2", Col(s, "ZeGrid", "N° Document"))
         Host.Link(s.Items.Item("ZeGrid"), 0, ">")
         Assert.Equal("2", CType(Derniere("139").Items.Item("8").Specific, EditText).Value)
-        Clic(f, "LnkFacture") ' no invoice: no list
+        Click(f, "LnkFacture") ' no invoice: no list
         Assert.Same(s, Derniere("IXVINOR_Slctio"))
     End Sub
 
@@ -427,14 +421,14 @@ Public Class CaseFileTests
         Scalar("INSERT INTO OCLG (ClgCode, CardCode, Action, Closed, U_IXVINOR_Dossier, U_IXVINOR_Effectif, U_IXVINOR_Taux, U_IXVINOR_FactuHT, U_IXVINOR_Facturabl, U_IXVINOR_LinkedObj, U_IXVINOR_LinkedOrder, U_IXVINOR_LinkOrdrL) VALUES " &
                "(911, 'C0002', 'M', 'N', 'M-1', 3, 60, 100, 'Y', '17', '31', 0), (912, 'C0002', 'M', 'Y', 'M-1', 2, 60, 100, 'N', '-', NULL, NULL)")
         Dim f = Ouvrir("M-1")
-        Clic(f, "Fold7") : Saisir(f, "cActEnCour", "Y") : Saisir(f, "cActClot", "Y")
-        Clic(f, "Fold9")
+        Click(f, "Fold7") : Saisir(f, "cActEnCour", "Y") : Saisir(f, "cActClot", "Y")
+        Click(f, "Fold9")
         Saisir(f, "cTyMargDoc", "17") : Saisir(f, "cRegMethod", "Aucun")
-        Clic(f, "bDocMgEnt") : Host.Choose(f.Items.Item("bDocMgEnt"), {"31"}, -1, "")
+        Click(f, "bDocMgEnt") : Host.Choose(f.Items.Item("bDocMgEnt"), {"31"}, -1, "")
         Assert.Equal("17|31", Q("SELECT CONCAT(U_DocType, '|', U_DocEntry) FROM ""@IXVINOR_MARGES_PARAMS"" WHERE U_Dossier = 'M-1'"))
         Dim grille = Function(g As Form, item As String, cols As String()) String.Join("|", cols.Select(Function(c) Col(g, item, c)))
         Assert.Equal("A0001,S0001,ZZ-ACT|900,130,0|650,70,0|0,0,300", grille(f, "ZeGridMarg", {"Article", "CA théorique", "Base marge théorique", "Temps réalisé"}))
-        Saisir(f, "cRegMethod", "GrpArt") : Clic(f, "bActMarg")
+        Saisir(f, "cRegMethod", "GrpArt") : Click(f, "bActMarg")
         Assert.Equal("Groupe article", G(f, "ZeGridMarg").DataTable.Columns.Item(0).Name)
         Host.RightClick(f, "ZeGridMarg", 0, "Groupe article")
         Host.ClickMenu("IXVINOR_DetAct-" & f.UniqueID.Substring(11) & "-")
@@ -455,9 +449,9 @@ Public Class CaseFileTests
         Beside(SqlScripts, Sub() Host.ClickMenu("IXVINOR_SD1-SQL-Install"))
         Saisir(f, "cRegMethod", "Spec")
         Assert.Equal("LOT1,LOT2,ZZ-ACT", Col(f, "ZeGridMarg", "Spécifique"))
-        Clic(f, "Fold7") : Saisir(f, "cActClot", "N") : Clic(f, "Fold9") : Clic(f, "bActMarg") ' only the open activity
+        Click(f, "Fold7") : Saisir(f, "cActClot", "N") : Click(f, "Fold9") : Click(f, "bActMarg") ' only the open activity
         Assert.Equal("0,0,180", Col(f, "ZeGridMarg", "Temps réalisé"))
-        Saisir(f, "cTyMargDoc", "23") : Clic(f, "bDocMgEnt") : Host.Choose(f.Items.Item("bDocMgEnt"), {"31"}, -1, "")
+        Saisir(f, "cTyMargDoc", "23") : Click(f, "bDocMgEnt") : Host.Choose(f.Items.Item("bDocMgEnt"), {"31"}, -1, "")
         Assert.Equal("LOT3,ZZ-ACT|378,0|240,0", grille(f, "ZeGridMarg", {"Spécifique", "CA théorique", "Base marge théorique"}))
         Scalar("DELETE FROM ""@IXVINOR_PARAMGENERAUX""") ' the other tests run without general settings
     End Sub

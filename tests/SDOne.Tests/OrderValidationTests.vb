@@ -47,9 +47,6 @@ Public Class OrderValidationTests
         Host.ClickMenu("IXVINOR_SD-One_AssCom")
         Return Last("IXVINOR_AsValCom")
     End Function
-    Private Shared Sub Click(f As Form, item As String, Optional r As Integer = -1, Optional c As String = "")
-        Host.ClickItem(f.Items.Item(item), r, c)
-    End Sub
     ' Fills the case fields (label, type, series), answers the message boxes ahead and presses bOk.
     Private Shared Sub Ok(f As Form, fields As String, ParamArray answers As Integer())
         For Each kv In fields.Split(";"c).Where(Function(x) x <> "").Select(Function(x) x.Split("="c))
@@ -62,9 +59,6 @@ Public Class OrderValidationTests
         Dim t As Thread = GetType(SD_One.frmDossier).GetField("T", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
         If t IsNot Nothing Then t.Join()
     End Sub
-    Private Shared Function Q(sql As String) As String
-        Return Convert.ToString(Scalar(sql))
-    End Function
     Private Shared Function Rows(f As Form) As String
         Dim dt = CType(f.Items.Item("ZeGrid").Specific, Grid).DataTable
         Return String.Join(",", Enumerable.Range(0, dt.Rows.Count).Select(Function(r) Conv.ToText(dt.GetValue(">", r))))

@@ -48,9 +48,6 @@ Public Class PrintTests
             CType(GetType(SD_One.ClsImpressions).GetField(n, BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Hashtable).Clear()
         Next
     End Sub
-    Private Shared Sub Press(f As Form, item As String)
-        Host.ClickItem(f.Items.Item(item), -1, "")
-    End Sub
     ' The text output of the report once its print thread has written it.
     Private Function Preview(name As String) As String
         Dim p = Path.Combine(Fx.Rpt, name & ".preview.txt")
@@ -91,12 +88,12 @@ Public Class PrintTests
         Assert.Equal("1:Marie Martin|2:Jean Dupont", String.Join("|", Enumerable.Range(0, users.ValidValues.Count).Select(Function(i) users.ValidValues.Item(i).Value & ":" & users.ValidValues.Item(i).Description)))
         Host.TypeInto(f.Items.Item("P1"), "01/11/2026") : Host.TypeInto(f.Items.Item("P2"), "30/11/2026") : Host.TypeInto(f.Items.Item("P3"), "1")
         Host.Answers.Enqueue(2) ' "Objet" left empty: the print is not confirmed
-        Press(f, "bImprime")
+        Click(f, "bImprime")
         Assert.Contains("MESSAGE: Attention, tous les paramètres ne sont pas renseigné", Out.ToString)
         Assert.False(f.Closed)
         Assert.False(File.Exists(Path.Combine(Fx.Rpt, "ActivitesPeriode.preview.txt")))
         Host.TypeInto(f.Items.Item("P4"), "Réunion")
-        Press(f, "bImprime")
+        Click(f, "bImprime")
         Assert.True(f.Closed)
         Dim t = Preview("ActivitesPeriode")
         Assert.Contains("PARAM: DateDeb = 2026-11-01" & vbLf & "PARAM: DateFin = 2026-11-30" & vbLf & "PARAM: Utilisateur = 1" & vbLf & "PARAM: Objet = Réunion", t)
@@ -126,26 +123,26 @@ Public Class PrintTests
     <Fact>
     Public Sub PrintButton_SeveralReports_PickOne_CaseCodePassed()
         Dim d = CaseFile("D2")
-        Press(d, "IXVINOR_bImpr")
+        Click(d, "IXVINOR_bImpr")
         Dim s = Last("IXVINOR_SelImpr")
         Dim g As Grid = s.Items.Item("ZeGrid").Specific
         Assert.Equal("Fiche dossier|Activités du dossier", String.Join("|", Enumerable.Range(0, g.Rows.Count).Select(Function(i) g.DataTable.GetValue("Impression", i))))
-        Press(s, "bImprime") ' no row picked
+        Click(s, "bImprime") ' no row picked
         Assert.Contains("MESSAGE: Veuillez sélectionner une impression.", Out.ToString)
         Host.ClickItem(s.Items.Item("ZeGrid"), 1, "Impression")
-        Press(s, "bImprime")
+        Click(s, "bImprime")
         Assert.True(s.Closed)
         Dim f = Last("IXVINOR_AskParams")
         Assert.Equal("Activités du dossier", f.Title)
         Assert.Equal("D2", f.DataSources.UserDataSources.Item("P1").ValueEx)
-        Press(f, "bImprime")
+        Click(f, "bImprime")
         Dim t = Preview("ActivitesDossier")
         Assert.Contains("PARAM: CodeDos = D2", t)
         Assert.Contains("Réunion chantier", t) : Assert.Contains("Réunion de suivi", t) : Assert.Contains("ROWS: 2", t)
         ' A double-click on a row prints that report.
-        Press(d, "IXVINOR_bImpr")
+        Click(d, "IXVINOR_bImpr")
         Host.DoubleClick(Last("IXVINOR_SelImpr").Items.Item("ZeGrid"), 0, "Impression")
-        Press(Last("IXVINOR_AskParams"), "bImprime")
+        Click(Last("IXVINOR_AskParams"), "bImprime")
         Assert.Contains("ROW: D2 | Révision | C0002 | Garage Moreau | O", Preview("FicheDossier"))
     End Sub
 
@@ -153,11 +150,11 @@ Public Class PrintTests
     Public Sub PrintButton_OneReport_AsksItsParametersAtOnce()
         Scalar("UPDATE ""@IXVINOR_SD_IMPR"" SET U_Active = 'N' WHERE Code = '4'")
         Dim d = CaseFile("D1"), n = SBOTools.SBOapp.Forms.Count
-        Press(d, "IXVINOR_bImpr")
+        Click(d, "IXVINOR_bImpr")
         Assert.Equal(n + 1, SBOTools.SBOapp.Forms.Count) ' no list of reports
         Dim f = Last("IXVINOR_AskParams")
         Assert.Equal("Fiche dossier|D1", f.Title & "|" & f.DataSources.UserDataSources.Item("P1").ValueEx)
-        Press(f, "bImprime")
+        Click(f, "bImprime")
         Assert.Contains("ROW: D1 | Pose cuisine | C0001 | Boulangerie Durand | O", Preview("FicheDossier"))
     End Sub
 End Class

@@ -17,6 +17,21 @@ Public Module TestDb
         End Try
     End Function
 
+    ' The first column of the first row of a query, as text.
+    Public Function Q(sql As String) As String
+        Return Convert.ToString(Scalar(sql))
+    End Function
+
+    ' The user presses an item (a grid or matrix cell with row and column).
+    Public Sub Click(f As SAPbouiCOM.Form, item As String, Optional row As Integer = -1, Optional col As String = "")
+        SAPbouiCOM.Host.ClickItem(f.Items.Item(item), row, col)
+    End Sub
+
+    ' The user types v into the cell of a grid or matrix.
+    Public Sub Cell(f As SAPbouiCOM.Form, grid As String, col As String, row As Integer, v As String)
+        SAPbouiCOM.Host.TypeCell(f.Items.Item(grid), col, row, v)
+    End Sub
+
     ' Files the add-on reads beside its exe (in a test, the test host's folder) are put there for the call.
     Public Sub Beside(names As String(), a As Action)
         Dim put As New List(Of String)
