@@ -34,6 +34,7 @@ Public Class clsUpdateZUDocs
                     Me.LastErrorCode = lRetCode
                     Me.LastErrorDesc = sbocomp.GetLastErrorDescription
                     Me.LasrErrorSource = "Création Table IXVINOR_MAJ_ZUForm"
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTableMD)
                     CheckInstall = False
                     Exit Function
                 End If
@@ -115,6 +116,7 @@ Public Class clsUpdateZUDocs
                     Me.LastErrorCode = lRetCode
                     Me.LastErrorDesc = sbocomp.GetLastErrorDescription
                     Me.LasrErrorSource = "Création champ FormType"
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldMD)
                     CheckInstall = False
                     Exit Function
                 End If
@@ -134,6 +136,7 @@ Public Class clsUpdateZUDocs
                     Me.LastErrorCode = lRetCode
                     Me.LastErrorDesc = sbocomp.GetLastErrorDescription
                     Me.LasrErrorSource = "Création champ ZUNAME"
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldMD)
                     CheckInstall = False
                     Exit Function
                 End If
@@ -152,6 +155,7 @@ Public Class clsUpdateZUDocs
                     Me.LastErrorCode = lRetCode
                     Me.LastErrorDesc = sbocomp.GetLastErrorDescription
                     Me.LasrErrorSource = "Création champ SQL_CHECK"
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldMD)
                     CheckInstall = False
                     Exit Function
                 End If
@@ -444,7 +448,7 @@ Public Class clsUpdateZUDocs
                     For Each Champ In ColListChamp.Keys
                         Req = Req & ", T1." & Champ
                     Next
-                    Req += " from O" + TableName + " T0 inner join " + TableName + "1 T1 on T0.DocEntry=T1.DocEntry where T0.DocNum=" + NewForm.Items.Item("tDocNum").Specific.String
+                    Req += " from O" + TableName + " T0 inner join " + TableName + "1 T1 on T0.DocEntry=T1.DocEntry where T0.DocEntry='" + DocEntry.Trim() + "'"
 
                     MyGrid.DataTable.ExecuteQuery(Req)
                     NewForm.Settings.MatrixUID = "ZeGrid"

@@ -27,6 +27,9 @@ Public Class UpdateZUDocsFixture
         dl.CardCode = "C0001" : dl.DocDate = Today
         dl.Lines.ItemCode = "A0001" : dl.Lines.Quantity = 2 : dl.Lines.BaseType = 17 : dl.Lines.BaseEntry = 1 : dl.Lines.BaseLine = 0
         Assert.True(dl.Add() = 0, comp.GetLastErrorDescription)
+        ' Order number 1 of another series: its line is not one of order 1's.
+        Scalar("INSERT INTO ORDR (DocEntry, DocNum, ObjType, Series, CardCode) VALUES (900, 1, '17', 2, 'C0002')")
+        Scalar("INSERT INTO RDR1 (DocEntry, LineNum, VisOrder, ObjType, ItemCode, Quantity) VALUES (900, 0, 0, '17', 'A0002', 1)")
     End Sub
 
     ' The other tests get no event filter (GetFilter hands back the set itself, so it can't be kept aside) and no extension.
