@@ -62,7 +62,7 @@ Public Class ClsImpressions
                     ' The menu UID is the prefix plus the code, for example code "01" gives
                     ' "IXVINOR_SD_PRINT01"; MenuEvents matches on exactly this form.
                     Menus &= _
-                    "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_Print"" String=""" & impression.MenuName & """ Type=""1"" UniqueID=""IXVINOR_SD_PRINT" & impression.Code & """></Menu>"
+                    "        <Menu Checked=""0"" Enabled=""1"" FatherUID=""IXVINOR_SD-One_Print"" String=""" & System.Security.SecurityElement.Escape(impression.MenuName) & """ Type=""1"" UniqueID=""IXVINOR_SD_PRINT" & impression.Code & """></Menu>"
                 End If
             Next
 
@@ -178,6 +178,7 @@ Public Class ClsImpressions
                     ParamBoxType.Add(prmname, MyCrys.ParamType(prmname))
                 End If
             Next
+            MyCrys.Dispose()
 
             ' With nothing to ask, the report prints at once using only defaults.
             If ParamBox.Count = 0 Then
@@ -208,8 +209,9 @@ Public Class ClsImpressions
         Dim tpsc As Date
         tpsc = Now
 
+        Dim MyCrys As ICrystalDefinition.ICrystalReport = Nothing
         Try
-            Dim MyCrys As ICrystalDefinition.ICrystalReport = ImpressionTools.loadreport(Rpt)
+            MyCrys = ImpressionTools.loadreport(Rpt)
             Dim oRcset As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             MyCrys.ReplaceConType = ICrystalDefinition.ICrystalReport.en_ReplaceConType.ConTypeNONE
 
@@ -275,6 +277,7 @@ Public Class ClsImpressions
                 MyCrys.Dispose()
             End If
         Catch ex As Exception
+            If MyCrys IsNot Nothing Then MyCrys.Dispose()
             ' Errors are shown only for user-requested prints; Init runs stay silent.
             If Not Init Then
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation)
