@@ -285,6 +285,7 @@ Public Class FrmSaisieTempsRapide
 
             SBOTools.SboActiveForm.Freeze(False)
         Catch ex As Exception
+            SBOTools.SboActiveForm.Freeze(False)
             LogError("FrmSaisieTempsRapide.MenuEvent", ex)
             Exit Sub
 
@@ -649,7 +650,7 @@ Public Class FrmSaisieTempsRapide
                     Debut = False
                 End If
                 currentDate = currentDate.AddDays(1)
-                If fin And IsDate And currentDate = EndDate Then
+                If fin And IsDate And currentDate > EndDate Then
                     Refgrid.DataTable.SetValue("Hr fin", Refgrid.GetDataTableRowIndex(Row), 1800)
                 End If
                 Continue While
