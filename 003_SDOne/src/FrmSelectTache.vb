@@ -63,6 +63,7 @@ Public Class FrmSelectTache
         End Try
     End Sub
     Private Sub AddTaches()
+        Dim Frozen As Boolean = False
         Try
             Dim oRecordSetEtapes As SAPbobsCOM.Recordset
             Dim oRecordSetEnum As SAPbobsCOM.Recordset
@@ -78,6 +79,7 @@ Public Class FrmSelectTache
             If Grid.Rows.SelectedRows.Count = 0 Then Exit Sub
 
             SBOforms.Item(ParentForm).Freeze(True)
+            Frozen = True
             Code = ""
             For j = 0 To Grid.Rows.SelectedRows.Count - 1
                 GridSuivi.DataTable.Rows.Add(1)
@@ -128,10 +130,12 @@ Public Class FrmSelectTache
                 End If
             Next
             SBOforms.Item(ParentForm).Freeze(False)
+            Frozen = False
             ' Clearing FormUid first makes the handler ignore events raised while this form
             ' closes.
             FormUid = ""
             Form.Close()
+            Release()
 
             ' After the loop, Code holds the last selected task's code.
             Call frmDossier.Shared_LoadSuivi(ParentForm, StrClean(Code, False))
@@ -139,7 +143,14 @@ Public Class FrmSelectTache
 
         Catch ex As Exception
             LogError("FrmSelectTache.LoadSelect", ex)
+            If Frozen Then SBOforms.Item(ParentForm).Freeze(False)
         End Try
+    End Sub
+    Private Sub Release()
+        SBO = Nothing
+        For i As Integer = colForms.Count To 1 Step -1
+            If colForms.Item(i) Is Me Then colForms.Remove(i)
+        Next
     End Sub
     Private Sub SBO_ItemEvent(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean) Handles SBO.ItemEvent
         Try
@@ -153,9 +164,13 @@ Public Class FrmSelectTache
                     If pEvent.ItemUID = "2" Then
                         FormUid = ""
                         Form.Close()
+                        Release()
                     ElseIf pEvent.ItemUID = "bSelect" Then
                         AddTaches()
                     End If
+                ElseIf pEvent.EventType = SAPbouiCOM.BoEventTypes.et_FORM_CLOSE Then
+                    FormUid = ""
+                    Release()
                 End If
 
             End If
