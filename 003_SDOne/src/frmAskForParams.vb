@@ -112,12 +112,11 @@ Partial Class frmAskForParams
                                 ' Val reads only a dot as the decimal separator and stops at the
                                 ' first character it cannot parse, so a comma is swapped first:
                                 ' "12,50" becomes "12.50" and gives 12.5.
-                                If CType(obj.Specific, SAPbouiCOM.EditText).String = 0.0 Then
+                                If CType(obj.Specific, SAPbouiCOM.EditText).String = "" OrElse Val(CType(obj.Specific, SAPbouiCOM.EditText).Value.Replace(",", ".")) = 0.0 Then
                                     Continue For
                                 End If
                                 RptParams.Add(ParamList.Item(obj.UniqueID), Val(CType(obj.Specific, SAPbouiCOM.EditText).Value.Replace(",", ".")))
-                            Case SAPbouiCOM.BoDataType.dt_LONG_TEXT
-                            Case SAPbouiCOM.BoDataType.dt_SHORT_TEXT
+                            Case SAPbouiCOM.BoDataType.dt_LONG_TEXT, SAPbouiCOM.BoDataType.dt_SHORT_TEXT
                                 If obj.Type = SAPbouiCOM.BoFormItemTypes.it_EDIT Then
                                     If CType(obj.Specific, SAPbouiCOM.EditText).String <> "" Then
                                         RptParams.Add(ParamList.Item(obj.UniqueID), CType(obj.Specific, SAPbouiCOM.EditText).Value)
