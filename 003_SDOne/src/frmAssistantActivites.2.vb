@@ -233,11 +233,12 @@ Partial Public Class frmAssistantActivites
 
                 lRetCode = oActivity.Add()
 
-                ' The transaction is rolled back before GetLastError is read, and the waiter is
+                ' GetLastError is read before the transaction is rolled back, and the waiter is
                 ' closed on this path and in the Catch as well as at the end.
                 If lRetCode <> 0 Then
-                    SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                     SBOcomp.GetLastError(lRetCode, sErr)
+                    SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oRSet)
                     SBOTools.SetStatusBarMessage("La création de l'activité a échouée : " & sErr, SAPbouiCOM.BoMessageTime.bmt_Long, True)
                     cptWait.Close()
                     Exit Sub
