@@ -113,6 +113,7 @@ Partial Public Class frmAssistantActivites
                 rcTemp.MoveNext()
             End While
             rcTemp.MoveFirst()
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rcTemp)
 
             strSQL += "FROM OCLG T0 " + _
                         "INNER JOIN ""@IXVINOR_DOSSIER"" T1 ON T0.""U_IXVINOR_Dossier"" = T1.""Code"" " + _
@@ -164,6 +165,8 @@ Partial Public Class frmAssistantActivites
                 DocDossier.ValidValues.Add(CType(rcTemp.Fields.Item("Code").Value, String), CType(rcTemp.Fields.Item("U_Libelle").Value, String))
                 rcTemp.MoveNext()
             End While
+
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rcTemp)
 
             GR_3.Columns.Item("Libelle").Editable = False
 
@@ -253,7 +256,7 @@ Partial Public Class frmAssistantActivites
                     ' A field linked to a user table takes its list from that table's Code and
                     ' Name. Otherwise it takes the valid values defined for the field. With
                     ' neither, it stays a plain text column.
-                    If rwTema.Item("RTable") <> "" Then
+                    If rwTema.Item("RTable").ToString <> "" Then
                         GR_3.Columns.Item(rwTema.Item("Description").ToString).Type = BoGridColumnType.gct_ComboBox
                         ZUGrid = GR_3.Columns.Item(rwTema.Item("Description").ToString)
 
@@ -292,8 +295,9 @@ Partial Public Class frmAssistantActivites
                     End If
                 Catch ex As Exception
                     ' An error on one field is logged, and the remaining fields are still set up.
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rcValeur)
                     LogError("LoadGR_3:ValidValue des ZUs", ex)
+                Finally
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rcValeur)
                 End Try
             Next
 
