@@ -94,10 +94,10 @@ Partial Public Class frmAssistantActivites
             End If
         End If
         Dim hrFin As clsParamHoraires = Nothing
-        ' Here the end date is set to the start date, which collapses the row to one day. The
-        ' start and end hours are then taken from that day's setup.
-        If xDeb < Xfin Then
-            GridActivite.DataTable.SetValue("Date de fin", indexRow, xDeb)
+        ' Each day from the start date to the end date is read from the setup. The start hour
+        ' is taken from the first day's setup and the end hour from the last day's.
+        While xDeb <= Xfin
+            hrFin = Nothing
             Try
                 hrFin = New clsParamHoraires(xDeb.DayOfWeek)
             Catch ex As Exception
@@ -108,7 +108,7 @@ Partial Public Class frmAssistantActivites
                     Debut = False
                 End If
                 xDeb = xDeb.AddDays(1)
-                If fin And IsDate And xDeb = Xfin Then
+                If fin And IsDate And xDeb > Xfin Then
                     GridActivite.DataTable.SetValue("Heure de fin", indexRow, 1800)
                 End If
             End Try
@@ -127,7 +127,7 @@ Partial Public Class frmAssistantActivites
                     GridActivite.DataTable.SetValue("Heure de fin", indexRow, hrFin.HeureFin)
                 End If
             End If
-        End If
+        End While
         ' All three hour columns are recomputed from the grid values as adjusted above, not from
         ' the local totals.
         GridActivite.DataTable.SetValue("Heures de déplacement", indexRow, getValue("Trajet", GridActivite.DataTable.GetValue("Date de début", indexRow), GridActivite.DataTable.GetValue("Heure de début", indexRow), GridActivite.DataTable.GetValue("Date de fin", indexRow), GridActivite.DataTable.GetValue("Heure de fin", indexRow)))

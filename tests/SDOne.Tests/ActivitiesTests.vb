@@ -141,6 +141,8 @@ Public Class ActivitiesTests
         Cell(f, "GR_3", "Date de début", 0, "20261216")
         Cell(f, "GR_3", "Heure de début", 0, "800") : Cell(f, "GR_3", "Heure de fin", 0, "1200")
         Assert.Equal("40|20261216|4|0|160", Row(f, "GR_3", 0, "Taux horaire", "Date de fin", "Heures effectives", "Heures de déplacement", "Total"))
+        Cell(f, "GR_3", "Date de fin", 0, "20261218") ' over three days
+        Assert.Equal("20261218|800|1800", Row(f, "GR_3", 0, "Date de fin", "Heure de début", "Heure de fin"))
         Cell(f, "GR_3", "Tâche liée", 0, "ETU-REL")
         Assert.Equal("Relevé sur site|Prévoir échelle", Row(f, "GR_3", 0, "Remarques", "Contenus"))
         Cell(f, "GR_3", "Type de document", 0, "17") : Cell(f, "GR_3", "Document lié", 0, "1") : Cell(f, "GR_3", "Ligne de document", 0, "2")
