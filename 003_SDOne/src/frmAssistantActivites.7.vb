@@ -44,6 +44,7 @@ Partial Public Class frmAssistantActivites
         ' Only the first matching tracking row is read.
         oGrid.DataTable.SetValue("Remarques", indexRow, oRecordSet.Fields.Item("U_Description").Value)
         oGrid.DataTable.SetValue("Contenus", indexRow, oRecordSet.Fields.Item("U_commentaires").Value)
+        Marshal.ReleaseComObject(oRecordSet)
     End Sub
 
     Private Shared Function ControleChampsGR_3(pFormUID As String) As Boolean
