@@ -16,6 +16,7 @@ Partial Public Class frmAssistantActivites
         'Display of waiting message 
         Dim wait As New IXVINOR_Waiter.clsWaiter
         wait.Show("Désaffectation à la ligne de document." & vbNewLine & "Merci de bien vouloir patienter...", "CC")
+        Try
 
         blocLost = True
 
@@ -30,7 +31,7 @@ Partial Public Class frmAssistantActivites
 
         'delocalisation of the activities links to the order 
         For i = 0 To grdNewActivity.Rows.SelectedRows.Count - 1
-            idx = grdNewActivity.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)
+            idx = grdNewActivity.GetDataTableRowIndex(grdNewActivity.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))
 
             'If activity is in modification 
             If grdNewActivity.DataTable.GetValue("Index nouvelle activité", idx) <> "" Then
@@ -67,7 +68,9 @@ Partial Public Class frmAssistantActivites
 
 
         Next
+        Finally
         wait.Close()
+        End Try
 
     End Sub
 
