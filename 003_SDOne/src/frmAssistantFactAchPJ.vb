@@ -15,6 +15,7 @@ Public Class frmAssistantFactAchPJ
         End If
         Dim uid As String
         Dim SBOXmlDoc As New Xml.XmlDocument
+        Dim oForm As SAPbouiCOM.Form = Nothing
         Try
             Loading = True
             ' The shared counter gives each opened assistant its own form uid, so several can be
@@ -28,7 +29,7 @@ Public Class frmAssistantFactAchPJ
 
             FormLoadSettings("SD-One", uid, True, False, "")
 
-            Dim oForm As SAPbouiCOM.Form = SBOforms.Item(uid)
+            oForm = SBOforms.Item(uid)
             oForm.Freeze(True)
             oForm.SupportedModes = 1
 
@@ -57,7 +58,9 @@ Public Class frmAssistantFactAchPJ
             Loading = False
             FormResize(uid)
         Catch ex As Exception
+            Loading = False
             LogError("frmAssistantFactAchPJ.Load", ex)
+            If oForm IsNot Nothing Then oForm.Freeze(False)
         End Try
     End Sub
     Public Shared Sub beforeItemEvent(ByVal pFormUID As String, ByVal pEvent As SAPbouiCOM.ItemEvent, ByRef pbubbleevent As Boolean)
