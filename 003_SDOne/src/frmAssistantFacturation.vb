@@ -604,6 +604,7 @@ Public Class frmAssistantFacturation
 
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("SD-One : frmAssistantFacturation.creationDocument : " + ex.Message, 20, True)
+            htNotToAdd.Clear()
         End Try
         waiter.Close()
         Return htNotToAdd
