@@ -434,6 +434,9 @@ Partial Public Class frmAssistantValidationCommande
         ' Mise à jour du prochain numéro
         While codeDossier = "" OrElse Not n_UDP.EoF
             n_UDP.DoQuery("Select * from OUDP where ""Code"" ='" & Service.Replace("'", "''") & "'")
+            If n_UDP.EoF OrElse n_UDP.Fields.Item("U_IXVINOR_Next").Value.ToString = "" Then
+                Throw New Exception("Service " & Service & " : numéro de dossier suivant non défini")
+            End If
 
             If Not n_UDP.EoF Then
                 nomService = n_UDP.Fields.Item("Name").Value.ToString
@@ -576,9 +579,9 @@ Partial Public Class frmAssistantValidationCommande
                 cde.Lines.BaseEntry = doc.DocEntry
                 cde.Lines.Quantity = doc.Lines.Quantity
                 DI.UserFieldsCopy(doc.Lines, cde.Lines, True)
-                ' NbDepenses is not reset between lines. Only the document's first kept line
-                ' expense fills the initial slot, and every later one calls Add before it is
-                ' filled.
+                ' NbDepenses is reset for each line, so the first kept expense of every line
+                ' fills that line's initial slot, and every later one calls Add first.
+                NbDepenses = 0
                 For k = 0 To doc.Lines.Expenses.Count - 1
                     doc.Lines.Expenses.SetCurrentLine(k)
 
@@ -601,6 +604,7 @@ Partial Public Class frmAssistantValidationCommande
             Next
 
             For i = 0 To doc.SpecialLines.Count - 1
+                doc.SpecialLines.SetCurrentLine(i)
                 cde.SpecialLines.LineType = doc.SpecialLines.LineType
                 If cde.SpecialLines.Count <> doc.SpecialLines.Count Then
                     cde.SpecialLines.Add()

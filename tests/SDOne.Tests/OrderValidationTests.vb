@@ -73,6 +73,7 @@ Public Class OrderValidationTests
     <Fact>
     Public Sub Menu_CaseFileTasksFeesAndOrder()
         HostForms.Open("139", "1") ' the case screen opens over an active window
+        Scalar("INSERT INTO QUT10 (DocEntry, LineSeq, ObjType, LineType, AftLineNum, LineText) VALUES (4, 0, '23', 'T', 0, 'Accès par la cour'), (4, 1, '23', 'S', 0, NULL)")
         Dim f = Assistant()
         Assert.Equal("2,3,4", Rows(f)) ' open quotations only
         Click(f, "ZeGrid", -1, "Code Client")
@@ -87,6 +88,7 @@ Public Class OrderValidationTests
         Assert.Equal("00001", Q("SELECT U_IXVINOR_Next FROM OUDP WHERE Code = 3"))
         Assert.Equal("ADM00000|PRJ002|ADM00000|C", Q("SELECT CONCAT_WS('|', H.U_IXVINOR_Dossier, H.Project, L.U_IXVINOR_Dossier, H.DocStatus) FROM OQUT H JOIN QUT1 L ON L.DocEntry = H.DocEntry WHERE H.DocEntry = 4"))
         Assert.Equal("C0002|9|ADM00000|23|4|S0002|PRJ002", Q("SELECT CONCAT_WS('|', H.CardCode, H.Series, H.U_IXVINOR_Dossier, L.BaseType, L.BaseEntry, L.ItemCode, L.Project) FROM ORDR H JOIN RDR1 L ON L.DocEntry = H.DocEntry WHERE H.DocEntry > 1"))
+        Assert.Equal("T,S", Q("SELECT GROUP_CONCAT(LineType ORDER BY LineSeq) FROM RDR10 WHERE DocEntry > 1")) ' each special line keeps its type
         Assert.True(Said("Le dossier ADM00000 a été créé et le devis copié en commande."))
         Assert.True(f.Closed)
         Assert.NotNull(Last("IXVINOR_Dossier"))
