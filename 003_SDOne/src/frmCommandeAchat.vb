@@ -55,8 +55,8 @@ Public Class frmCommandeAchat
                 vActivite.DocEntry = vTmp.Fields.Item(0).Value.ToString
                 vActivite.DocType = 22
                 vActivite.Recontact = vTmp.Fields.Item(3).Value
-                ' An earlier activity is detected by DocEntry alone.
-                vTmp.DoQuery("Select '1' from OCLG where ""DocEntry""='" & vActivite.DocEntry.Replace("'", "''") & "'")
+                ' An earlier activity is detected by DocEntry and document type.
+                vTmp.DoQuery("Select '1' from OCLG where ""DocEntry""='" & vActivite.DocEntry.Replace("'", "''") & "' and ""DocType""='22'")
                 If Not vTmp.EoF Then
                     If SBOapp.MessageBox("Une activité a déjà été créée pour cette commande, voulez-vous en créer une autre?", 1, "Oui", "Non") <> 1 Then Exit Sub
                 End If
@@ -89,6 +89,8 @@ Public Class frmCommandeAchat
                         CType(SboActiveForm.Items.Item("5").Specific, SAPbouiCOM.EditText).Value = SBOcomp.GetNewObjectKey
                         SboActiveForm.Items.Item("1").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
                     End If
+                Else
+                    SBOapp.MessageBox(SBOcomp.GetLastErrorDescription)
                 End If
             End If
         End If
