@@ -88,11 +88,10 @@ Public Class frmCreationTacheDossier
                     End If
                 Case BoEventTypes.et_ITEM_PRESSED
                     Select Case pEvent.ItemUID
-                        ' The form closes after CreationTache returns, including when it stopped
-                        ' on a validation message.
+                        ' CreationTache closes the form once the task and its tracking line are
+                        ' saved.
                         Case "1"
                             CreationTache(sformUID)
-                            SBOforms.Item(sformUID).Close()
                     End Select
                 Case BoEventTypes.et_COMBO_SELECT
                     Select Case pEvent.ItemUID
@@ -158,21 +157,25 @@ Public Class frmCreationTacheDossier
                 "FROM ""@IXVINOR_SUIVITACHE"" T0 " & _
                 "INNER JOIN ""@IXVINOR_TACHE"" T1 ON T0.""U_Tache"" = T1.""Code"" " & _
                 "WHERE COALESCE(T1.""U_TacheSup"",'') = '' AND T0.""U_Dossier"" = '" & Replace(SBOforms.Item(sFormUID).DataSources.UserDataSources.Item("codeDoss").ValueEx.ToString, "'", "''") & "'"
-        oRecordset.DoQuery(sSQL)
-        While Not oRecordset.EoF
-            oCombo.ValidValues.Add(oRecordset.Fields.Item("Tache").Value.ToString, oRecordset.Fields.Item("Description").Value.ToString)
-            oRecordset.MoveNext()
-        End While
+        If oCombo.ValidValues.Count = 0 Then
+            oRecordset.DoQuery(sSQL)
+            While Not oRecordset.EoF
+                oCombo.ValidValues.Add(oRecordset.Fields.Item("Tache").Value.ToString, oRecordset.Fields.Item("Description").Value.ToString)
+                oRecordset.MoveNext()
+            End While
+        End If
 
         System.Runtime.InteropServices.Marshal.ReleaseComObject(oCombo)
 
         oCombo = SBOforms.Item(sFormUID).Items.Item("cbStatus").Specific
         sSQL = "SELECT ""Code"", ""Name"" FROM ""@IXVINOR_TACHESTATUS"""
-        oRecordset.DoQuery(sSQL)
-        While Not oRecordset.EoF
-            oCombo.ValidValues.Add(oRecordset.Fields.Item("Code").Value, oRecordset.Fields.Item("Name").Value.ToString)
-            oRecordset.MoveNext()
-        End While
+        If oCombo.ValidValues.Count = 0 Then
+            oRecordset.DoQuery(sSQL)
+            While Not oRecordset.EoF
+                oCombo.ValidValues.Add(oRecordset.Fields.Item("Code").Value, oRecordset.Fields.Item("Name").Value.ToString)
+                oRecordset.MoveNext()
+            End While
+        End If
 
         tmpDate = Now
 
@@ -403,18 +406,27 @@ Public Class frmCreationTacheDossier
                 sInsert = sInsert & ")"
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordset)
                 ' This row goes through ADO, not the DI API. The task from oTache.Add is already
-                ' saved, so an error here leaves the task without a tracking line and is only
-                ' logged.
-                ADOcnSBO.Execute(sInsert)
+                ' saved, so on an error here the task is removed again, the error is shown and
+                ' the form stays open.
+                Try
+                    ADOcnSBO.Execute(sInsert)
+                Catch exInsert As Exception
+                    LogError("frmCreationTacheDossier.CreationTache", exInsert)
+                    If oTache.GetByKey(sTache) Then oTache.Remove()
+                    SetStatusBarMessage(exInsert.Message, BoMessageTime.bmt_Medium, True)
+                    Exit Sub
+                End Try
                 ' Reloads the case form's task list. That form is found by the UID kept in
                 ' formDoss, and the new task code is passed along.
                 frmDossier.Shared_LoadSuivi(SBOforms.Item(sFormUID).DataSources.UserDataSources.Item("formDoss").ValueEx, sTache)
+                SBOforms.Item(sFormUID).Close()
             End If
         Catch ex As Exception
             LogError("frmCreationTacheDossier.CreationTache", ex)
+        Finally
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordset)
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFieldsWA)
         End Try
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordset)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oFieldsWA)
 
     End Sub
 

@@ -305,6 +305,8 @@ Public Class CaseFileTests
         ' A new task of the group, planned long ago: the late view shows it.
         Click(f, "bCreaTache")
         Dim c = Derniere("IXVINOR_CTD")
+        Saisir(c, "tLibTache", "Métré") : Click(c, "1") ' no parent task yet: the form stays open
+        Assert.False(c.Closed)
         For Each kv In {({"cTacheSup", "ETU"}), ({"tIdTache", "ETU9"}), ({"tLibTache", "Métré"}), ({"cbStatus", "AF"}), ({"tDateDeb", "06/01/2020"}), ({"tDateFinPr", "10/01/2020"})}
             Saisir(c, kv(0), kv(1))
         Next
