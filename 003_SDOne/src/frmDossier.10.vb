@@ -39,11 +39,11 @@ Partial Public Class frmDossier
                 End If
             Next intRow
 
-            ' No code matched, so the grid is reset to single selection and collapsed before the
+            ' No code matched, so the grid is cleared, kept in extended selection and collapsed before the
             ' description pass. That pass does not stop at its first match.
             ZeGridTache.Rows.SelectedRows.Clear()
             ZeGridTache.Rows.CollapseAll()
-            ZeGridTache.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
+            ZeGridTache.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Extended
 
             For lRow = 0 To ZeGridTache.Rows.Count - 1
                 lRowGrid = ZeGridTache.GetDataTableRowIndex(lRow)
@@ -79,6 +79,7 @@ Partial Public Class frmDossier
                     ZeGridTache.DataTable.SetValue("Date fin", ZeGridTache.GetDataTableRowIndex(pevent.Row), Now())
                 End If
             End If
+            Marshal.ReleaseComObject(Tache)
         Catch ex As Exception
             LogError("frmDossier.UpdateDateFinTaches", ex)
         End Try
