@@ -70,12 +70,15 @@ Partial Public Class frmDossier
                 ' set for a loss.
                 oItm.Item("tResult").ForeColor = -1
                 oItm.Item("tPrcMarge").ForeColor = -1
+                For Each sLnk As String In New String() {"LnkCdes", "LnkBL", "LnkFacture", "LnkAcpts", "LnkDAcpts", "LnkPCdes", "LnkPBL", "LnkPFactur", "LnkPAcpts", "LnkPDAcpts", "LnkVteSto", "LnkAct", "LnkPFactC", "LnkEncaiss", "LnkFactC", "LnkVarSto", "LnkDecaiss", "LnkActC", "LnkAvoir", "LnkPAvoir", "LnkAcptC", "LnkPAcptC"}
+                    oItm.Item(sLnk).Enabled = False
+                Next
                 SboForm.Freeze(False)
                 Exit Sub
             End If
             SboForm.Freeze(False)
-            ' The form moves to pane 10 while the totals are computed. Pane 7 is set back only at
-            ' the end of the Try block.
+            ' The form moves to pane 10 while the totals are computed. Pane 7 is set back at the
+            ' end of the Try block, or in the Catch after an error.
             SboForm.PaneLevel = 10
 
             SboForm.Freeze(True)
@@ -349,6 +352,7 @@ Partial Public Class frmDossier
                 SboUserDataSources.Item("PAcompteC").Value = "0"
                 oItm.Item("LnkPAcptC").Enabled = False
             End If
+            Rset.Close()
 
             ' The three totals are not rounded. Only the result, the margin and the extra
             ' indicator are rounded to 2 decimals.
@@ -399,6 +403,7 @@ Partial Public Class frmDossier
                 SboFormItems.Item("lIndSup").Visible = False
                 SboFormItems.Item("tIndSup").Visible = False
             End If
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
 
 
             ' The result and extra indicator are set in bold on every full load.
@@ -421,6 +426,7 @@ Partial Public Class frmDossier
             ' Errors are logged and not rethrown, so the caller sees no failure and the tab keeps
             ' whatever values were already written.
             LogError("frmDossier.LoadSynthese", Ex)
+            SboForm.PaneLevel = 7
         End Try
         ' This sits after the Try block so the form is unfrozen after an error too. The early Exit
         ' Sub paths skip it, and they all leave before any freeze except the init branch.
