@@ -20,8 +20,8 @@ Partial Public Class frmDossier
     ''' </summary>
     Private Sub LoadMarges(Optional ByVal pinit As Boolean = False, Optional ByVal pActDetail As Boolean = False)
 
+        Dim oRs As SAPbobsCOM.Recordset = Nothing
         Try
-            Dim oRs As SAPbobsCOM.Recordset
             Dim oDatas As SAPbouiCOM.UserDataSources
             Dim FldList As String
             Dim oMargParams As clsParamGeneraux.clsMargeDossierParams
@@ -596,6 +596,11 @@ Partial Public Class frmDossier
             ' Errors are logged and not rethrown, and the Freeze(False) below still runs after a
             ' caught error.
             LogError("frmDossier.LoadMarges", ex)
+        Finally
+            If oRs IsNot Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                oRs = Nothing
+            End If
         End Try
         SboForm.Freeze(False)
     End Sub
