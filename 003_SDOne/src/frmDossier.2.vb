@@ -20,6 +20,7 @@ Partial Public Class frmDossier
         ' The event filter in force on entry is kept so it can be put back at the end. The restore
         ' sits after the Try block, so it also runs when the load fails and is logged.
         Dim OldFilt = SBOapp.GetFilter
+        Dim myWaiter As clsWaiter = Nothing
 
         Try
             ' The id takes the counter before it is incremented, so every call gets a distinct id:
@@ -61,7 +62,7 @@ Partial Public Class frmDossier
 
 
             Dim i As Integer
-            Dim myWaiter As New clsWaiter
+            myWaiter = New clsWaiter
             myWaiter.Show("Traitement en cours..." & Chr(13) & Chr(10) & "Merci de bien vouloir patienter...", "CC")
 
             ' Waits up to 20 x 500 ms = 10 seconds for the active form to stop being modal. The
@@ -77,6 +78,7 @@ Partial Public Class frmDossier
             ' filter was changed.
             If SBOtools.SboActiveForm.Modal = True Then
                 SBOtools.SetStatusBarMessage("Message système actif, impossible de charger la fenêtre", BoMessageTime.bmt_Medium, True)
+                myWaiter.Close()
                 Exit Sub
             End If
 
@@ -374,6 +376,12 @@ Partial Public Class frmDossier
 
         Catch ex As Exception
             LogError("frmDossier.Load", ex)
+            Try
+                If SboForm IsNot Nothing Then SboForm.Freeze(False)
+            Catch ex2 As Exception
+
+            End Try
+            If myWaiter IsNot Nothing Then myWaiter.Close()
         End Try
 
         SBOapp.SetFilter(OldFilt)
