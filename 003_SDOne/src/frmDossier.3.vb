@@ -104,6 +104,8 @@ Partial Public Class frmDossier
                                     FrmSelect.KeyColumn = "Code"
                                     FrmSelect.SQL_Select(False, Nothing) = ZeSQL
                                 End If
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(RsTemp)
+                                RsTemp = Nothing
                             Else
                                 ' Outside find mode the picker on tCodeDos is always cancelled.
                                 pBubbleEvent = False
