@@ -28,6 +28,7 @@ Partial Public Class frmDossier
             rs.DoQuery("Select ""U_Status"" from ""@IXVINOR_DOSSIER"" where ""Code""='" & Replace(CType(SboFormItems.Item("tCodeDos").Specific, SAPbouiCOM.EditText).Value, "'", "''") & "'")
             Exec_PrepareListDocDossier(CType(SboFormItems.Item("tCodeDos").Specific, SAPbouiCOM.EditText).Value)
             If Not rs.EoF Then
+                Dim prevStatus As String = rs.Fields.Item(0).Value.ToString
                 If rs.Fields.Item(0).Value.ToString = CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).Selected.Value Then
                     'Pas de modif
                     Exit Try
@@ -116,9 +117,10 @@ Partial Public Class frmDossier
                                     If Not rs.EoF Then
                                         SBOapp.MessageBox("Impossible d'annuler ce dossier, des factures et/ou des BL ont été générés", 1, "Ok", "", "")
                                         CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive("O", SAPbouiCOM.BoSearchKey.psk_ByValue)
+                                    Else
+                                        SboUserDataSources.Item("FinDos").ValueEx = Format(Now, "yyyyMMdd")
+                                        SboForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                                     End If
-                                    SboUserDataSources.Item("FinDos").ValueEx = Format(Now, "yyyyMMdd")
-                                    SboForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                                 Else
                                     CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive("O", SAPbouiCOM.BoSearchKey.psk_ByValue)
                                 End If
@@ -139,10 +141,12 @@ Partial Public Class frmDossier
                                     rs.DoQuery("Select '1' from ""IXVINOR_SD1_ListeDocs""  where ""U_IXVINOR_Dossier""='" & Replace(CType(SboFormItems.Item("tCodeDos").Specific, SAPbouiCOM.EditText).Value, "'", "''") & "' and ""ObjType"" in('24','18','204','15','13','203')")
                                     If Not rs.EoF Then
                                         SBOapp.MessageBox("Impossible d'annuler ce dossier, des factures et/ou des BL ont été générés", 1, "Ok", "", "")
-                                        CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive("O", SAPbouiCOM.BoSearchKey.psk_ByValue)
+                                        CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive("C", SAPbouiCOM.BoSearchKey.psk_ByValue)
+                                        SboForm.Mode = SAPbouiCOM.BoFormMode.fm_VIEW_MODE
+                                    Else
+                                        SboUserDataSources.Item("FinDos").ValueEx = Format(Now, "yyyyMMdd")
+                                        SboForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                                     End If
-                                    SboUserDataSources.Item("FinDos").ValueEx = Format(Now, "yyyyMMdd")
-                                    SboForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
                                 Else
                                     CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive("C", SAPbouiCOM.BoSearchKey.psk_ByValue)
                                     SboForm.Mode = SAPbouiCOM.BoFormMode.fm_VIEW_MODE
@@ -166,7 +170,7 @@ Partial Public Class frmDossier
 
                 ' If the save fails, the combo is reset to the value read earlier.
                 If Not SaveDossier() Then
-                    CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive(rs.Fields.Item(0).Value.ToString, SAPbouiCOM.BoSearchKey.psk_ByValue)
+                    CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).SelectExclusive(prevStatus, SAPbouiCOM.BoSearchKey.psk_ByValue)
                 End If
             End If
         Catch ex As Exception

@@ -214,6 +214,16 @@ Public Class CaseFileTests
         Assert.Equal("W|W", T(f, "cStatDos") & "|" & Q("SELECT U_Status FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'S-2'"))
         Saisir(f, "cStatDos", "A") ' confirmed
         Assert.Equal("A", Q("SELECT U_Status FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'S-2'"))
+        ' A case with an invoice: the cancel is refused and the case stays open, with no end date.
+        Dossier("S-4")
+        Dim inv As SAPbobsCOM.Documents = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInvoices)
+        inv.CardCode = "C0001" : inv.DocDate = Today : inv.Lines.ItemCode = "S0001" : inv.Lines.Quantity = 1
+        inv.Lines.UserFields.Fields.Item("U_IXVINOR_Dossier").Value = "S-4"
+        Assert.Equal(0, inv.Add())
+        f = Ouvrir("S-4")
+        Saisir(f, "cStatDos", "A") ' confirmed
+        Assert.Contains("Impossible d'annuler ce dossier", _out.ToString)
+        Assert.Equal("O|", Q("SELECT CONCAT(U_Status, '|', COALESCE(U_DateFin, '')) FROM ""@IXVINOR_DOSSIER"" WHERE Code = 'S-4'"))
         ' A user who may update cases but not close them; without the case right, view mode.
         Dossier("S-3")
         Scalar("REPLACE INTO USR3 (UserLink, PermId, Permission) VALUES (2, 'IXVINOR_Dossier', 'F')")
