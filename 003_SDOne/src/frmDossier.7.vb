@@ -84,6 +84,7 @@ Partial Public Class frmDossier
             End If
         Catch ex As Exception
             LogError("frmDossier.Navigate", ex)
+            SboForm.Freeze(False)
         End Try
     End Sub
 
