@@ -7,6 +7,7 @@ Partial Public Class frmDossier
     ''' </summary>
     Private Sub LoadSuivi(Optional ByVal sCodeTache As String = "")
 
+        Dim RecTaches As SAPbobsCOM.Recordset = Nothing
         Try
             Dim dNow As Date = Now
             Dim zeSQL As String = My.Resources.CommonQueries.Req_SousTaches
@@ -50,7 +51,7 @@ Partial Public Class frmDossier
             SboForm.Freeze(True)
 
             ' get grid's column validity values
-            Dim RecTaches As SAPbobsCOM.Recordset = DirectCast(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
+            RecTaches = DirectCast(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
             Dim zeComboColumn As SAPbouiCOM.ComboBoxColumn
             Dim zeCol As SAPbouiCOM.GridColumn
 
@@ -286,6 +287,9 @@ Partial Public Class frmDossier
         Catch ex As Exception
             ' Errors are logged and not rethrown, so the caller gets no failure signal.
             LogError("frmDossier.LoadSuivi", ex)
+            If SboForm IsNot Nothing Then SboForm.Freeze(False)
+        Finally
+            If RecTaches IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RecTaches)
         End Try
     End Sub
 
