@@ -92,11 +92,12 @@ Public Class frmDossierZU
         End Try
     End Sub
     Public Shared Sub UpdateParams(ByVal pFormUID As String)
+        Dim oRs As Recordset = Nothing
         Try
-            Dim oRs As Recordset
             oRs = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
-            ' The table is emptied and then rewritten from the grid. Nothing wraps this in a
-            ' transaction, so an error partway leaves only the rows inserted before it.
+            ' The table is emptied and then rewritten from the grid inside one transaction,
+            ' so an error partway rolls back to the rows saved before.
+            SBOcomp.StartTransaction()
             oRs.DoQuery("Delete from ""@IXVINOR_DOSSIERZU""")
             Dim oGrid As Grid
             oGrid = SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific
@@ -114,10 +115,15 @@ Public Class frmDossierZU
                 oRs.DoQuery("Insert into ""@IXVINOR_DOSSIERZU"" (""Code"",""Name"",""U_FieldID"",""U_Description"", ""U_PosX"", ""U_IsDisplayed"", ""U_IsReadOnly"", ""U_DisplayType"")  Select cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(8)), cast(coalesce(max(cast(""Code"" as integer)+1),'0') as varchar(8)),  '" & _
                     Replace(ZU, "'", "''") & "', '" & StrClean(Descr, False) & "', " & pos.ToString() & ", '" & Replace(isDisplayed, "'", "''") & "', '" & Replace(isReadOnly, "'", "''") & "','" & Replace(DispType, "'", "''") & "' from  ""@IXVINOR_DOSSIERZU"" ")
             Next
-            ' Reached only when every insert succeeded; errors are logged instead.
+            SBOcomp.EndTransaction(BoWfTransOpt.wf_Commit)
+            ' Reached only when every insert succeeded; errors are logged and shown instead.
             SBOapp.SetStatusBarMessage("Sauvegarde des ZU effectuées.", BoMessageTime.bmt_Short, False)
         Catch ex As Exception
+            If SBOcomp.InTransaction Then SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
             LogError("frmDossierZU.UpdateParams", ex)
+            SBOapp.SetStatusBarMessage("Erreur lors de la sauvegarde des ZU : " & ex.Message, BoMessageTime.bmt_Short, True)
+        Finally
+            If oRs IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
         End Try
     End Sub
 End Class
