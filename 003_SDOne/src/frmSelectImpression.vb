@@ -16,7 +16,8 @@ Public Class frmSelectImpression
     Private Shared colForms As New Collection
 
     Public Shared Sub frmSelectImpression_load(ByVal pformUid As String)
-        colForms.Add(New frmSelectImpression(pformUid))
+        Dim f As New frmSelectImpression(pformUid)
+        If f.FormUID IsNot Nothing Then colForms.Add(f, f.FormUID)
     End Sub
     Public Shared Sub ItemEvent(ByVal pformUID As String, ByVal pEvent As SAPbouiCOM.ItemEvent, ByRef pbubbleEvent As Boolean)
 
@@ -25,6 +26,7 @@ Public Class frmSelectImpression
             For Each f As frmSelectImpression In colForms
                 If f.FormUID = pformUID Then f.DoItemEvent(pEvent)
             Next
+            If pEvent.EventType = SAPbouiCOM.BoEventTypes.et_FORM_CLOSE AndAlso colForms.Contains(pformUID) Then colForms.Remove(pformUID)
         End If
 
     End Sub
