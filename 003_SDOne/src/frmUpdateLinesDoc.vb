@@ -59,7 +59,8 @@ Public Class frmUpdateLinesDoc
         ' gives OINV and INV1. A Hashtable does not enumerate in insertion order, so tables are
         ' processed in no fixed order.
         Dim oTables As New Hashtable
-        Dim oRset As SAPbobsCOM.Recordset
+        Dim oRset As SAPbobsCOM.Recordset = Nothing
+        Dim FBIDialog As Form1 = Nothing
         Dim sMsg As String
         ' Counts the selected groups. The first one opens the phrase and later ones append ",
         ' ...".
@@ -121,7 +122,7 @@ Public Class frmUpdateLinesDoc
             If SBOapp.MessageBox(sMsg, 1, "Oui", "Non", "") = 2 Then
                 Return False
             End If
-            Dim FBIDialog As New Form1
+            FBIDialog = New Form1
             FBIDialog.ShowInTaskbar = False
             FBIDialog.Show()
 
@@ -192,6 +193,9 @@ Public Class frmUpdateLinesDoc
 
             SBOapp.SetStatusBarMessage("Une exception s'est produite lors de la mise à jour des lignes de documents : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
             Return False
+        Finally
+            If oRset IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+            If FBIDialog IsNot Nothing Then FBIDialog.Close()
         End Try
     End Function
 #End Region
