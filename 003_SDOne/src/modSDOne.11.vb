@@ -65,6 +65,7 @@ Partial Module modSDOne
                     If ret <> 0 Then
                         Fatal("Impossible de modifier le champ 'Description' pour la table 'IXVINOR_TACHE' : " & SBOcomp.GetLastErrorDescription)
                     End If
+                    modif = True
                 End If
             End If
             System.Runtime.InteropServices.Marshal.ReleaseComObject(UDF)
