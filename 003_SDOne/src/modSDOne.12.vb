@@ -176,7 +176,7 @@ Partial Module modSDOne
             udf.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             ' Status values are likewise tied to the codes of the linked status table, which has
             ' to exist before this field is added.
-            udf.LinkedTable = "@IXVINOR_TACHESTATUS"
+            udf.LinkedTable = "IXVINOR_TACHESTATUS"
             udf.EditSize = 8
             retour = udf.Add()
             If retour <> 0 Then Call Fatal("Impossible de créer le champ 'Status' pour la table 'IXVINOR_SUIVITACHE' : " & SBOcomp.GetLastErrorDescription)
