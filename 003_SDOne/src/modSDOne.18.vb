@@ -518,6 +518,7 @@ Partial Module modSDOne
         Catch ex As Exception
             ' Every failure, including those reported with Fatal, ends here and is only shown in
             ' the status bar. Steps completed before the failure stay in place.
+            SBOapp.MetadataAutoRefresh = True
             SBOTools.StatusBarSetText("SD-One : " & ex.Message & vbCrLf & "Stacktrace=" & ex.StackTrace & vbCrLf & "Source=" & ex.Source & vbCrLf & "TargetSite=" & ex.TargetSite.Name, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
         End Try
 
