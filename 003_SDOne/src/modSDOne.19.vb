@@ -65,7 +65,11 @@ Partial Module modSDOne
             lLen = 8 - lRecordSet.Fields.Item("U_IXVINOR_Cpt").Value
             ' Worked example: U_IXVINOR_Cpt = 3, Name "AB" and U_IXVINOR_Next "12007" give the
             ' prefix "AB 12" (length 5 = lLen) and a 3-digit counter. The name is padded to 3
-            ' characters, and Next must hold at least 5 - Cpt characters or Substring throws.
+            ' characters, and a row whose Next holds fewer than 5 - Cpt characters is skipped.
+            If lRecordSet.Fields.Item("U_IXVINOR_Next").Value.ToString.Length < 5 - lNoUse Then
+                lRecordSet.MoveNext()
+                Continue While
+            End If
             lName = Left(lRecordSet.Fields.Item("Name").Value.ToString & "   ", 3).Substring(0, 3) & lRecordSet.Fields.Item("U_IXVINOR_Next").Value.ToString.Substring(0, 5 - lNoUse)
             lSQL = ""
             If SBOTools.IsB1HVersion Then
