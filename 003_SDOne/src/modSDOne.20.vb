@@ -241,6 +241,7 @@ Partial Module modSDOne
         listAuth.Add("94", "60")
 
         For Each Key In listAuth.Keys
+            If Rs IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
             Rs = SBObob.GetSystemPermission(SBOcomp.UserName, Key)
             ' Read-only ("R") and full ("F") permission both grant access to the document type.
             If SBObob.ConvertEnumValueToValidValue("BoPermission", Rs.Fields.Item(0).Value) = "R" OrElse SBObob.ConvertEnumValueToValidValue("BoPermission", Rs.Fields.Item(0).Value) = "F" Then
@@ -270,8 +271,8 @@ Partial Module modSDOne
 
         DefaultManual = clsParamGeneraux.isManualDossier
 
-        ' Only the recordset from the last permission check is still referenced here, so only that
-        ' one is released.
+        ' Earlier recordsets are released in the loop; the one from the last permission check is
+        ' released here.
         System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
         System.Runtime.InteropServices.Marshal.ReleaseComObject(SBObob)
     End Sub
@@ -469,7 +470,7 @@ Partial Module modSDOne
         Dim dateD As Date
         Dim dateF As Date
 
-        Dim sboBob As SAPbobsCOM.SBObob
+        Dim sboBob As SAPbobsCOM.SBObob = Nothing
         Dim hd As Integer, hf As Integer
         Dim frmPere As SAPbouiCOM.Form
         Try
@@ -504,6 +505,8 @@ Partial Module modSDOne
 
         Catch ex As Exception
 
+        Finally
+            If sboBob IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(sboBob)
         End Try
 
     End Sub
