@@ -61,9 +61,9 @@ Partial Module modSDOne
         oRecordSet.DoQuery("select ""empID"" from OHEM inner Join OUSR on OUSR.""USERID""=OHEM.""userId"" where OUSR.""USER_CODE""='" & StrClean(SBOcomp.UserName) & "'")
 
         ' Nothing is selected when the user has no linked employee. The empID is passed with
-        ' psk_Index, so it is read as a position in the list, not matched against the values.
+        ' psk_ByValue, so it is matched against the values, not read as a position in the list.
         If Not oRecordSet.EoF Then
-            oCombo.SelectExclusive(oRecordSet.Fields.Item(0).Value.ToString, BoSearchKey.psk_Index)
+            oCombo.SelectExclusive(oRecordSet.Fields.Item(0).Value.ToString, BoSearchKey.psk_ByValue)
         End If
 
     End Sub

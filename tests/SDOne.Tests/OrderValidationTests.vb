@@ -81,6 +81,7 @@ Public Class OrderValidationTests
         Assert.False(f.Items.Item("bOk").Enabled)
         Click(f, "ZeGrid", 1, "Dossier")
         Assert.Equal("Créer le dossier", CType(f.Items.Item("bOk").Specific, Button).Caption)
+        Assert.Equal("1", CType(f.Items.Item("cRespons").Specific, ComboBox).Selected.Value) ' the user's own employee
         Ok(f, "tLibDos=Révision garage;cTypeDoss=INST;cProjet=PRJ002;cSouche=9;cCreerTac=Y", 1)
         Assert.Equal("ADM00000|Révision garage|O|C0002|INST|PRJ002|3", Dossiers())
         Assert.Equal("T1,T2", Q("SELECT GROUP_CONCAT(U_Tache ORDER BY U_Ordre) FROM ""@IXVINOR_SUIVITACHE"" WHERE U_Dossier = 'ADM00000'"))
