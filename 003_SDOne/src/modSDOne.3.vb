@@ -64,12 +64,14 @@ Partial Module modSDOne
 							Dim oGrid10000003 As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("ZeGrid").Specific
 
 							' The link type is set only when this value does not start with "-";
-							' otherwise the column keeps the link type from the previous click.
+							' otherwise the link does not open.
 							obj = Objets.StrOnlyNums(CStr(oGrid10000003.DataTable.GetValue("ObjType", pEvent.Row)), False, False, False)
 							If obj.StartsWith("-") = False Then
 								' The link type is set per row just before the link opens, so one
 								' column can open a different object type on each row.
 								CType(oGrid10000003.Columns.Item(">"), SAPbouiCOM.EditTextColumn).LinkedObjectType = obj
+							Else
+								pBubbleEvent = False
 							End If
 
 						End If
