@@ -44,7 +44,7 @@ Partial Module modSDOne
         ' Each grid column either reuses the entry found by scanning forward from j, or gets a
         ' newly appended entry that j then points to.
         For i = 0 To oGrid.Columns.Count - 1
-            Do While j < oIColsPrf.Count - 1
+            Do While j < oIColsPrf.Count
                 If oIColsPrf.Item(j).ItemNumber = ItemUid Then GoTo ColumnExists
                 j = j + 1
             Loop
@@ -70,7 +70,7 @@ ColumnExists:
         For j = 0 To oIColsPrf.Count - 1
         Next
 
-        oIColsPrf.ToXMLFile("c:/test.xml")
+        oIColsPrf.ToXMLFile(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "test.xml"))
 
         ' The collected column settings are written back in one call, for the user and form type
         ' set in oIParams.
