@@ -383,9 +383,10 @@ Partial Module modSDOne
             PreParamBase()
 
         Catch ex As Exception
-            ' Any exception is shown in the status bar only and is not rethrown. No step after the
-            ' failing one runs.
+            ' Any exception is shown in the status bar only and is not rethrown. Apart from
+            ' switching metadata auto refresh back on, no step after the failing one runs.
             SBOTools.StatusBarSetText("SD-One : " & ex.Message & ControlChars.CrLf & "Stacktrace=" & ex.StackTrace & ControlChars.CrLf & "Source=" & ex.Source & ControlChars.CrLf & "TargetSite=" & ex.TargetSite.Name, CType(5, SAPbouiCOM.BoMessageTime), SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+            SBOapp.MetadataAutoRefresh = True
         End Try
     End Sub
 
@@ -450,6 +451,7 @@ Partial Module modSDOne
             If pL <> 0 Then
                 Fatal("Impossible de mettre à jour le champ '" & pUDFName & "' pour la table '" & pTableName & "' : " & SBOcomp.GetLastErrorDescription())
             End If
+            Marshal.ReleaseComObject(oB1UserFieldMD)
             Return True
         End If
         Marshal.ReleaseComObject(oB1UserFieldMD)
