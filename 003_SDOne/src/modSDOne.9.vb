@@ -294,7 +294,7 @@ Partial Module modSDOne
             uo.Description = "SD-One : Code prospect"
             uo.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             ' The size is 15 so that a full CardCode fits when it is copied in below.
-            uo.Size = 15
+            uo.EditSize = 15
             ret = uo.Add()
             If ret <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_SD1_PRPCODE' pour la table 'OCRD' : " & SBOcomp.GetLastErrorDescription)
             System.Runtime.InteropServices.Marshal.ReleaseComObject(uo)
