@@ -597,10 +597,7 @@ Partial Public Class frmDossier
             ' caught error.
             LogError("frmDossier.LoadMarges", ex)
         Finally
-            If oRs IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
-                oRs = Nothing
-            End If
+            If oRs IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
         End Try
         SboForm.Freeze(False)
     End Sub

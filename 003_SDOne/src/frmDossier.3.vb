@@ -105,7 +105,6 @@ Partial Public Class frmDossier
                                     FrmSelect.SQL_Select(False, Nothing) = ZeSQL
                                 End If
                                 System.Runtime.InteropServices.Marshal.ReleaseComObject(RsTemp)
-                                RsTemp = Nothing
                             Else
                                 ' Outside find mode the picker on tCodeDos is always cancelled.
                                 pBubbleEvent = False

@@ -29,7 +29,7 @@ Partial Public Class frmDossier
             Exec_PrepareListDocDossier(CType(SboFormItems.Item("tCodeDos").Specific, SAPbouiCOM.EditText).Value)
             If Not rs.EoF Then
                 Dim prevStatus As String = rs.Fields.Item(0).Value.ToString
-                If rs.Fields.Item(0).Value.ToString = CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).Selected.Value Then
+                If prevStatus = CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).Selected.Value Then
                     'Pas de modif
                     Exit Try
                 ElseIf Not SBOTools.HasAuth("IXVINOR_CancelDos") = "F" AndAlso Left(CType(SboFormItems.Item("cStatDos").Specific, SAPbouiCOM.ComboBox).Selected.Value, 1) = "A" Then
