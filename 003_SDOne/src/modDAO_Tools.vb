@@ -1,3 +1,3 @@
-' Data access helpers of the add-on (imported by frmDossier.12).
+' Data access helpers of the add-on (imported by frmDossier.OpenAttachment.vb).
 Module modDAO_Tools
 End Module

@@ -1,4 +1,4 @@
-' Global helpers of the add-on (imported by modSDOne.15).
+' Global helpers of the add-on (imported by modSDOne.InstallUsersDepartmentsItemGroups.vb).
 Module modGlobal
 
     ''' <summary>
