@@ -181,8 +181,8 @@ Public Class frmChangAffectationActivite
                 Return
             End If
             Dim oGrid As SAPbouiCOM.Grid = SBOforms.Item(sFormUID).Items.Item("grCmd").Specific
-            ' Selection stays off while the DataTable is refilled. initGridColonne switches it
-            ' back on once the columns are configured.
+            ' Selection by the client stays off: GridSelect adds or removes each clicked row, so
+            ' several orders can be selected.
             oGrid.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_None
             ' The query runs twice: the recordset only tests for rows, and the DataTable fills the
             ' grid.
@@ -206,7 +206,7 @@ Public Class frmChangAffectationActivite
                 oGridCol.Item("Facture de prépaiement").Editable = False
                 CType(oGridCol.Item("Facture de prépaiement"), SAPbouiCOM.EditTextColumn).LinkedObjectType = 13
                 oGrid.AutoResizeColumns()
-                oGrid.SelectionMode() = SAPbouiCOM.BoMatrixSelect.ms_Single
+                oGrid.SelectionMode() = SAPbouiCOM.BoMatrixSelect.ms_None
         End Select
         oGridCol = Nothing
     End Sub
@@ -258,7 +258,7 @@ Public Class frmChangAffectationActivite
                 sQuery = "SELECT Act.ClgCode, Cmd.DocEntry AS 'CmdDocEntry', Cmd.DocNum AS 'CmdDocNum', lCmd.LineNum AS 'CmdLineNum', Fac.DocEntry AS 'FacDocEntry', Fac.DocNum AS 'FacDocNum', lFac.LineNum AS 'FacLineNum' " & _
                         "FROM OCLG Act " & _
                         "INNER JOIN ORDR Cmd ON Cmd.DocNum = Act.U_IXVINOR_LinkedOrder AND Act.U_IXVINOR_LinkedOrder = " & CLng(sCommande).ToString() & " AND Act.U_IXVINOR_LinkedObj = '17' " & _
-                        "INNER JOIN RDR1 lCmd ON lCmd.DocEntry = Cmd.DocEntry AND lCmd.LineNum = Act.U_IXVINOR_LinkOrdrL " & _
+                        "INNER JOIN RDR1 lCmd ON lCmd.DocEntry = Cmd.DocEntry AND lCmd.LineNum = Act.U_IXVINOR_LinkOrdrL AND Act.U_IXVINOR_Dossier = lCmd.U_IXVINOR_Dossier " & _
                         "INNER JOIN INV1 lFac ON lFac.BaseEntry = lCmd.DocEntry AND lFac.BaseLine = lCmd.LineNum AND lFac.BaseType = 17 AND lFac.U_IXVINOR_Dossier = lCmd.U_IXVINOR_Dossier AND lFac.LineStatus <> 'C' " & _
                         "INNER JOIN OINV Fac ON Fac.DocEntry = lFac.DocEntry AND Fac.isIns = 'Y' AND Fac.DocStatus <> 'C'"
                 oRs.DoQuery(sQuery)

@@ -235,6 +235,21 @@ Public Class ActivitiesTests
         Click(f, "grCmd", 0, "Commande") : Click(f, "bAff")
         Assert.True(f.Closed)
         Assert.Equal("13|3|0|13|7,17|1|2|-1|", Acts("U_IXVINOR_LinkedObj, U_IXVINOR_LinkedOrder, U_IXVINOR_LinkOrdrL, COALESCE(DocType, ''), COALESCE(DocEntry, '')"))
+        ' Two orders picked (order 2 of D0002, prepayment invoice 4) move both; an activity of D0002 on order 1's line stays.
+        Scalar("INSERT INTO ORDR (DocEntry, DocNum, ObjType, DocStatus, CardCode, U_IXVINOR_Dossier) VALUES (2, 2, '17', 'O', 'C0001', 'D0002');" &
+               "INSERT INTO RDR1 (DocEntry, LineNum, LineStatus, ItemCode, Price, U_IXVINOR_Dossier) VALUES (2, 0, 'O', 'S0001', 65, 'D0002');" &
+               "INSERT INTO OINV (DocEntry, DocNum, ObjType, DocStatus, isIns, CardCode, U_IXVINOR_Dossier) VALUES (8, 4, '13', 'O', 'Y', 'C0001', 'D0002');" &
+               "INSERT INTO INV1 (DocEntry, LineNum, LineStatus, ItemCode, BaseType, BaseEntry, BaseLine, U_IXVINOR_Dossier) VALUES (8, 0, 'O', 'S0001', 17, 2, 0, 'D0002');" &
+               "INSERT INTO OCLG (ClgCode, CardCode, Recontact, Action, CntctType, Closed, U_IXVINOR_Dossier, U_IXVINOR_LinkedObj, U_IXVINOR_LinkedOrder, U_IXVINOR_LinkOrdrL) VALUES (" &
+               Base + 3 & ", 'C0001', '2026-12-10', 'M', 1, 'N', 'D0002', '17', '2', 0), (" & Base + 4 & ", 'C0001', '2026-12-10', 'M', 1, 'N', 'D0002', '17', '1', 1), (" & Base + 5 & ", 'C0001', '2026-12-10', 'M', 1, 'N', 'D0001', '17', '1', 1)")
+        Try
+            Host.ClickMenu("IXVINOR_ChangAffActDoc")
+            f = Last("IXVINOR_CAAD")
+            Click(f, "grCmd", 0, "Commande") : Click(f, "grCmd", 1, "Commande") : Click(f, "bAff")
+            Assert.Equal("13|3|0,17|1|2,13|4|0,17|1|1,13|3|0", Acts("U_IXVINOR_LinkedObj, U_IXVINOR_LinkedOrder, U_IXVINOR_LinkOrdrL"))
+        Finally
+            Scalar("DELETE FROM ORDR WHERE DocEntry = 2; DELETE FROM RDR1 WHERE DocEntry = 2; DELETE FROM OINV WHERE DocEntry = 8; DELETE FROM INV1 WHERE DocEntry = 8")
+        End Try
     End Sub
 
     <Fact>
