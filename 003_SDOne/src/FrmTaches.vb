@@ -182,18 +182,18 @@ Public Class FrmTaches
                 Exit Sub
             End If
 
-            ' A task referenced in @IXVINOR_SUIVITACHE or @IXVINOR_TACHESDOSSIERS counts as in use
-            ' and is not deleted.
-            lRs.DoQuery("Select 1 from ""@IXVINOR_SUIVITACHE"" where ""U_Tache""='" + _
-                        SqlEscape(oGrid.DataTable.GetValue("Code Tache", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))) + "' ")
+            ' A task, or one of the sub-tasks deleted with it, referenced in @IXVINOR_SUIVITACHE or
+            ' @IXVINOR_TACHESDOSSIERS counts as in use and is not deleted.
+            lRs.DoQuery("Select 1 from ""@IXVINOR_SUIVITACHE"" where ""U_Tache"" IN (Select ""Code"" from ""@IXVINOR_TACHE"" where '" + _
+                        SqlEscape(oGrid.DataTable.GetValue("Code Tache", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))) + "' IN (""Code"", ""U_TacheSup"")) ")
 
             If Not lRs.EoF Then
                 SBOapp.MessageBox("Impossible de supprimer la tâche. Celle-ci est utilisé.")
                 Exit Sub
             End If
 
-            lRs.DoQuery("Select 1 from ""@IXVINOR_TACHESDOSSIERS"" where ""U_IdTache"" ='" + _
-                        SqlEscape(oGrid.DataTable.GetValue("Code Tache", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))) + "' ")
+            lRs.DoQuery("Select 1 from ""@IXVINOR_TACHESDOSSIERS"" where ""U_IdTache"" IN (Select ""Code"" from ""@IXVINOR_TACHE"" where '" + _
+                        SqlEscape(oGrid.DataTable.GetValue("Code Tache", oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))) + "' IN (""Code"", ""U_TacheSup"")) ")
 
             If Not lRs.EoF Then
                 SBOapp.MessageBox("Impossible de supprimer la tâche. Celle-ci est utilisé.")

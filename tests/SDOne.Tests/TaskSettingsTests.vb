@@ -104,6 +104,13 @@ Public Class TaskSettingsTests
         Next
         Assert.Equal(2, Text.RegularExpressions.Regex.Matches(_out.ToString, "Impossible de supprimer la tâche").Count)
         Assert.Equal(3, Count("""@IXVINOR_TACHE"""))
+        ' A parent whose sub-task is followed on a case file is kept, with the sub-task.
+        Tasks("T36|Groupe||0", "T37|Tâche|T36|10")
+        Scalar("INSERT INTO ""@IXVINOR_SUIVITACHE"" (""Code"",""Name"",""U_Dossier"",""U_Tache"") VALUES ('2','2','D1','T37')")
+        f = Open("IXVINOR_ListesTaches", "IXVINOR_Taches")
+        G(f).Columns.Item("Code Tache").Click(Array.IndexOf(Codes(f).Split(","c), "T36"))
+        f.Items.Item("bDelete").Click()
+        Assert.Equal(5, Count("""@IXVINOR_TACHE"""))
     End Sub
 
     <Fact>
