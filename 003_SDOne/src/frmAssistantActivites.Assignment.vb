@@ -236,7 +236,7 @@ Partial Public Class frmAssistantActivites
         ' Each selected GR_5 row is handled on its own. The target line is read again on each pass
         ' and is always the first selection in GR_4.
         For index_oGR_AS_Nouvelles = 0 To oGR_AS_Nouvelles.Rows.SelectedRows.Count - 1
-            selectedRow_As_Nouvelles = oGR_AS_Nouvelles.Rows.SelectedRows.Item(index_oGR_AS_Nouvelles, BoOrderType.ot_RowOrder)
+            selectedRow_As_Nouvelles = oGR_AS_Nouvelles.GetDataTableRowIndex(oGR_AS_Nouvelles.Rows.SelectedRows.Item(index_oGR_AS_Nouvelles, BoOrderType.ot_RowOrder))
             activite_a_mettre_a_jour = oGR_AS_Nouvelles_Ligne.GetDataTableRowIndex(oGR_AS_Nouvelles_Ligne.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder))
 
             ' A non-empty index means a planned activity that exists only in GR_3. An empty index

@@ -254,7 +254,7 @@ Public Class frmChangAffectationActivite
             Dim sCommande As String
             Dim i As Integer
             For i = 0 To oSelectedRows.Count - 1
-                sCommande = oGrid.DataTable.GetValue("Commande", oSelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                sCommande = oGrid.DataTable.GetValue("Commande", oGrid.GetDataTableRowIndex(oSelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))
                 sQuery = "SELECT Act.ClgCode, Cmd.DocEntry AS 'CmdDocEntry', Cmd.DocNum AS 'CmdDocNum', lCmd.LineNum AS 'CmdLineNum', Fac.DocEntry AS 'FacDocEntry', Fac.DocNum AS 'FacDocNum', lFac.LineNum AS 'FacLineNum' " & _
                         "FROM OCLG Act " & _
                         "INNER JOIN ORDR Cmd ON Cmd.DocNum = Act.U_IXVINOR_LinkedOrder AND Act.U_IXVINOR_LinkedOrder = " & CLng(sCommande).ToString() & " AND Act.U_IXVINOR_LinkedObj = '17' " & _

@@ -267,7 +267,7 @@ Partial Public Class frmDossier
             Dim ZeNow As Date = Now
             Dim ZeGrid As SAPbouiCOM.Grid = SboFormItems.Item("ZeGridPJ").Specific
             ' Only the first selected row is used. With no selection this throws and is logged.
-            Dim Row As Integer = ZeGrid.Rows.SelectedRows().Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)
+            Dim Row As Integer = ZeGrid.GetDataTableRowIndex(ZeGrid.Rows.SelectedRows().Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
             Dim ZeKey As String = ZeGrid.DataTable.GetValue("Code", Row)
             Dim FileAc As String
             Dim ZeUserTable As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_DOSSIER_PJ")

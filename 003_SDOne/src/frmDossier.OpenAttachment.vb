@@ -30,7 +30,7 @@ Partial Public Class frmDossier
             Dim grdOrder As SAPbouiCOM.Grid = SboFormItems.Item("ZeGridPJ").Specific
             ' Row order means the lowest selected row index is used, not the first row the user
             ' clicked.
-            Dim RowToUse As Integer = grdOrder.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)
+            Dim RowToUse As Integer = grdOrder.GetDataTableRowIndex(grdOrder.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
             Dim strCodePJModale As String = CStr(grdOrder.DataTable.GetValue("Code", RowToUse))
             'Sur un clic on va rechercher le mail dans la table
             Dim utTableMail As SAPbobsCOM.UserTable

@@ -694,7 +694,7 @@ ByVal pEvent As SAPbouiCOM.ItemEvent)
             End If
 
             If oGrid.Rows.SelectedRows.Count = 0 Then Exit Sub
-            Dim Row = oGrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)
+            Dim Row = oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder))
             Dim Code As String = oGrid.DataTable.GetValue("Code", Row)
             Dim UserTable = SBOcomp.UserTables.Item("IXVINOR_SD_IMPR")
 
