@@ -233,14 +233,15 @@ Public Class frmRechercheArticle
             End If
 
             ' The current choice is read before the list is emptied and is re-applied only if its
-            ' code comes back. The data source itself is not reset here.
+            ' code comes back. Levels 2 to 4 are emptied once read, so a choice no longer offered is
+            ' dropped.
             sname = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).DataSources.UserDataSources.Item("Fabricant").ValueEx
 
             oRecSet.DoQuery("SELECT OMRC.""FirmCode"", OMRC.""FirmName"" FROM OMRC")
             OComboBox = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).Items.Item("cFabricant").Specific
             If OComboBox.ValidValues.Count > 0 Then
-                For Each ValidValue In OComboBox.ValidValues
-                    OComboBox.ValidValues.Remove(ValidValue.Value, SAPbouiCOM.BoSearchKey.psk_ByValue)
+                For i As Integer = OComboBox.ValidValues.Count - 1 To 0 Step -1
+                    OComboBox.ValidValues.Remove(i, SAPbouiCOM.BoSearchKey.psk_Index)
                 Next
             End If
             ' An empty value means no filter. loadSelect adds no condition for an empty data
@@ -260,8 +261,8 @@ Public Class frmRechercheArticle
             oRecSet.DoQuery(bf)
             OComboBox = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).Items.Item("cFam1").Specific
             If OComboBox.ValidValues.Count > 0 Then
-                For Each Fam1 In OComboBox.ValidValues
-                    OComboBox.ValidValues.Remove(Fam1.Value, SAPbouiCOM.BoSearchKey.psk_ByValue)
+                For i As Integer = OComboBox.ValidValues.Count - 1 To 0 Step -1
+                    OComboBox.ValidValues.Remove(i, SAPbouiCOM.BoSearchKey.psk_Index)
                 Next
             End If
             OComboBox.ValidValues.Add("", "Pas de filtre")
@@ -289,11 +290,12 @@ Public Class frmRechercheArticle
                 oRecSet.DoQuery(bf & " GROUP BY T1.""Code"", T1.""U_Famille2"" ")
 
                 sname = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).DataSources.UserDataSources.Item("Fam2").ValueEx
+                CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).DataSources.UserDataSources.Item("Fam2").ValueEx = ""
                 OComboBox = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).Items.Item("cFam2").Specific
 
                 If OComboBox.ValidValues.Count > 0 Then
-                    For Each Fam2 In OComboBox.ValidValues
-                        OComboBox.ValidValues.Remove(Fam2.Value, SAPbouiCOM.BoSearchKey.psk_ByValue)
+                    For i As Integer = OComboBox.ValidValues.Count - 1 To 0 Step -1
+                        OComboBox.ValidValues.Remove(i, SAPbouiCOM.BoSearchKey.psk_Index)
                     Next
                 End If
 
@@ -328,13 +330,14 @@ Public Class frmRechercheArticle
                 End If
 
                 sname = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).DataSources.UserDataSources.Item("Fam3").ValueEx
+                CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).DataSources.UserDataSources.Item("Fam3").ValueEx = ""
 
                 oRecSet.DoQuery(bf & " GROUP BY T2.""Code"", T2.""U_Famille3"" ")
                 OComboBox = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).Items.Item("cFam3").Specific
 
                 If OComboBox.ValidValues.Count > 0 Then
-                    For Each Fam3 In OComboBox.ValidValues
-                        OComboBox.ValidValues.Remove(Fam3.Value, SAPbouiCOM.BoSearchKey.psk_ByValue)
+                    For i As Integer = OComboBox.ValidValues.Count - 1 To 0 Step -1
+                        OComboBox.ValidValues.Remove(i, SAPbouiCOM.BoSearchKey.psk_Index)
                     Next
                 End If
 
@@ -372,13 +375,14 @@ Public Class frmRechercheArticle
                 End If
 
                 sname = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).DataSources.UserDataSources.Item("Fam4").ValueEx
+                CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).DataSources.UserDataSources.Item("Fam4").ValueEx = ""
 
                 oRecSet.DoQuery(bf & " GROUP BY T3.""Code"", T3.""U_Famille4"" ")
                 OComboBox = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).Items.Item("cFam4").Specific
 
                 If OComboBox.ValidValues.Count > 0 Then
-                    For Each Fam4 In OComboBox.ValidValues
-                        OComboBox.ValidValues.Remove(Fam4.Value, SAPbouiCOM.BoSearchKey.psk_ByValue)
+                    For i As Integer = OComboBox.ValidValues.Count - 1 To 0 Step -1
+                        OComboBox.ValidValues.Remove(i, SAPbouiCOM.BoSearchKey.psk_Index)
                     Next
                 End If
 

@@ -233,6 +233,9 @@ Public Class SettingsTests
             Assert.Equal(3, fam2.ValidValues.Count) ' no filter, F21, F22
             Host.TypeInto(s.Items.Item("cFam2"), "F22")
             Assert.Equal("A0002|Ecrans", Rows(s, "ZeGrid", "Code Article", "Famille 2"))
+            Host.TypeInto(s.Items.Item("cFam1"), "101") ' the level 2 choice is no longer offered: dropped
+            Assert.Equal("S0001", Rows(s, "ZeGrid", "Code Article"))
+            Host.TypeInto(s.Items.Item("cFam1"), "")
             Host.TypeInto(s.Items.Item("cFam2"), "")
             Click(s, "ZeGrid", 0, "Code Article") : Click(s, "ZeGrid", 2, "Code Article")
             Click(s, "bSelect")
