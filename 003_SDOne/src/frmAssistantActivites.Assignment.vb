@@ -211,6 +211,7 @@ Partial Public Class frmAssistantActivites
 
         Dim oWaiter As New clsWaiter
         oWaiter.Show("Affectation à la ligne de document." & vbNewLine & "Merci de bien vouloir patienter...", "CC")
+        Try
 
         blocLost = True
 
@@ -312,7 +313,9 @@ Partial Public Class frmAssistantActivites
 
         Next
 
+        Finally
         oWaiter.Close()
+        End Try
 
     End Sub
 
