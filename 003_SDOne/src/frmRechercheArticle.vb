@@ -192,7 +192,6 @@ Public Class frmRechercheArticle
         Dim sname As String
         Dim oRecSet As SAPbobsCOM.Recordset
         Dim OComboBox As SAPbouiCOM.ComboBox
-        Dim ValidValue, Fam1, Fam2, Fam3, Fam4 As SAPbouiCOM.ValidValue
         Dim nbNiveau As Integer
         Dim bf As String
 
@@ -240,9 +239,7 @@ Public Class frmRechercheArticle
             oRecSet.DoQuery("SELECT OMRC.""FirmCode"", OMRC.""FirmName"" FROM OMRC")
             OComboBox = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).Items.Item("cFabricant").Specific
             If OComboBox.ValidValues.Count > 0 Then
-                For i As Integer = OComboBox.ValidValues.Count - 1 To 0 Step -1
-                    OComboBox.ValidValues.Remove(i, SAPbouiCOM.BoSearchKey.psk_Index)
-                Next
+                IXVINOR_SBOClass.SBOTools.ClearComboBox(OComboBox)
             End If
             ' An empty value means no filter. loadSelect adds no condition for an empty data
             ' source.
@@ -261,9 +258,7 @@ Public Class frmRechercheArticle
             oRecSet.DoQuery(bf)
             OComboBox = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).Items.Item("cFam1").Specific
             If OComboBox.ValidValues.Count > 0 Then
-                For i As Integer = OComboBox.ValidValues.Count - 1 To 0 Step -1
-                    OComboBox.ValidValues.Remove(i, SAPbouiCOM.BoSearchKey.psk_Index)
-                Next
+                IXVINOR_SBOClass.SBOTools.ClearComboBox(OComboBox)
             End If
             OComboBox.ValidValues.Add("", "Pas de filtre")
 
@@ -294,9 +289,7 @@ Public Class frmRechercheArticle
                 OComboBox = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).Items.Item("cFam2").Specific
 
                 If OComboBox.ValidValues.Count > 0 Then
-                    For i As Integer = OComboBox.ValidValues.Count - 1 To 0 Step -1
-                        OComboBox.ValidValues.Remove(i, SAPbouiCOM.BoSearchKey.psk_Index)
-                    Next
+                    IXVINOR_SBOClass.SBOTools.ClearComboBox(OComboBox)
                 End If
 
                 ' With zero or one row the list stays empty, without even the "Pas de filtre"
@@ -336,9 +329,7 @@ Public Class frmRechercheArticle
                 OComboBox = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).Items.Item("cFam3").Specific
 
                 If OComboBox.ValidValues.Count > 0 Then
-                    For i As Integer = OComboBox.ValidValues.Count - 1 To 0 Step -1
-                        OComboBox.ValidValues.Remove(i, SAPbouiCOM.BoSearchKey.psk_Index)
-                    Next
+                    IXVINOR_SBOClass.SBOTools.ClearComboBox(OComboBox)
                 End If
 
                 If oRecSet.RecordCount > 1 Then
@@ -381,9 +372,7 @@ Public Class frmRechercheArticle
                 OComboBox = CType(SBOforms.Item(pformuid), SAPbouiCOM.Form).Items.Item("cFam4").Specific
 
                 If OComboBox.ValidValues.Count > 0 Then
-                    For i As Integer = OComboBox.ValidValues.Count - 1 To 0 Step -1
-                        OComboBox.ValidValues.Remove(i, SAPbouiCOM.BoSearchKey.psk_Index)
-                    Next
+                    IXVINOR_SBOClass.SBOTools.ClearComboBox(OComboBox)
                 End If
 
                 If oRecSet.RecordCount > 1 Then
